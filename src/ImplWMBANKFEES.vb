@@ -100,7 +100,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            FreeDbContext(m_oRdset, p_oCmd)
+            FreeDbContext(m_oRdset, p_oCmd, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30009]" + e.Message + "<!--" + e.StackTrace + "-->")
@@ -1655,7 +1655,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            FreeDbContext(m_oRdset, p_oCmd)
+            FreeDbContext(m_oRdset, p_oCmd, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30005]" + e.Message + "<!--" + e.StackTrace + "-->")

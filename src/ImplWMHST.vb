@@ -8,7 +8,7 @@ Imports System.Text.RegularExpressions
 Imports System.Runtime.InteropServices
 
 Partial Public Class ImplWMHST
-    Inherits WEBMONITOR.BASE
+    Inherits BASE
     <DllImport("kernel32.dll", EntryPoint:="GetThreadLocale", CharSet:=CharSet.Auto)>
     Private Shared Function GetThreadLocale() As Integer
     End Function

@@ -684,11 +684,6 @@ Partial Public Class ImplWMRPT
 
     End Function
 
-    ' Doubles single quotes so the value stays inside its SQL string literal
-    Private Function m_SqlText(ByVal p_strValue As String) As String
-        m_SqlText = Replace(p_strValue, "'", "''")
-    End Function
-
     ' Keeps only digits, commas, spaces and single minus signs of a numeric value or list
     Private Function m_SqlNumber(ByVal p_strValue As String) As String
         Dim l_strOutPut As New System.Text.StringBuilder("", 64)

@@ -186,4 +186,8 @@ Partial Public Class ImplWMRPT
 
 	End Sub
 
+	Public Sub ImplGenIntermediateFile(ByVal p_XmlFileName As String, ByVal p_strRptId As String, ByRef p_strFormat As String, ByRef p_strType As String, ByRef p_strAlert1 As String, ByRef p_strAlert2 As String, ByRef p_strRptName As String)
+		Throw New NotImplementedException()
+	End Sub
+
 End Class
