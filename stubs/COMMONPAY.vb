@@ -9,24 +9,58 @@ Namespace COMMONPAY
 
     Public Class TOOLS
 
+        <Runtime.InteropServices.DllImport("kernel32.dll")>
+        Private Shared Function GetThreadLocale() As Integer
+        End Function
+
         Public Function GetPagination(ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strCountSql As String, ByRef p_oCmd As Command, Optional ByVal p_strExtra As String = "") As String
-            Throw New NotImplementedException()
+            ' The count SQL names its one column NUMELMNT; an empty current page is page 1.
+            Dim l_iPageSize As Integer = Math.Max(1, CInt(p_strPageSize))
+            Dim l_iCurrent As Integer = If(String.IsNullOrEmpty(p_strCurrentPage), 1, CInt(p_strCurrentPage))
+            p_oCmd.CommandText = p_strCountSql
+            Dim l_oRs As Recordset = p_oCmd.Execute()
+            Dim l_lngCount As Long = If(l_oRs.EOF, 0, CLng(l_oRs.Fields(0).Value))
+            l_oRs.Close()
+            Dim l_lngMaxPages As Long = Math.Max(1, (l_lngCount + l_iPageSize - 1) \ l_iPageSize)
+            Return "<pagination><pagesize>" & l_iPageSize & "</pagesize><numelmt>" & l_lngCount & "</numelmt><maxpages>" & l_lngMaxPages & "</maxpages><currentpage>" & l_iCurrent & "</currentpage></pagination>"
         End Function
 
         Public Function LimitSql(ByVal p_strSql As String, ByVal p_strPageSize As String, ByVal p_strCurrentPage As String, ByVal p_iDsnFiType As Short) As String
-            Throw New NotImplementedException()
+            ' The rows of one page: Oracle's ROWNUM form for DsnFiType 2, SQL Server's OFFSET/FETCH for 1.
+            Dim l_iPageSize As Integer = CInt(p_strPageSize)
+            Dim l_iFirst As Integer = (If(String.IsNullOrEmpty(p_strCurrentPage), 1, CInt(p_strCurrentPage)) - 1) * l_iPageSize
+            If p_iDsnFiType = 1 Then Return p_strSql & " OFFSET " & l_iFirst & " ROWS FETCH NEXT " & l_iPageSize & " ROWS ONLY"
+            Return "SELECT * FROM (SELECT LIMITSQL_T.*, ROWNUM AS LIMITSQL_RNUM FROM (" & p_strSql & ") LIMITSQL_T WHERE ROWNUM <= " & (l_iFirst + l_iPageSize) & ") WHERE LIMITSQL_RNUM > " & l_iFirst
         End Function
 
         Public Function GetTagValue(ByVal p_strXPath As String, ByVal p_oNavigator As XPathNavigator, ByVal p_oNsMgr As XmlNamespaceManager) As String
-            Throw New NotImplementedException()
+            Dim l_oNode As XPathNavigator = p_oNavigator.SelectSingleNode(p_strXPath, p_oNsMgr)
+            Return If(l_oNode Is Nothing, "", l_oNode.Value)
         End Function
 
         Public Sub DbDataBinding(ByRef p_strXml As StringBuilder, ByRef p_oRs As Recordset, ByVal p_blnFlag1 As Boolean, ByVal p_blnFlag2 As Boolean)
-            Throw New NotImplementedException()
+            ' One <col i="NAME"> a field of the current row; p_blnFlag1 writes dates in the thread
+            ' locale's order, p_blnFlag2 leaves out NULL fields.
+            For l_i As Integer = 0 To p_oRs.Fields.Count - 1
+                Dim l_objValue As Object = p_oRs.Fields(l_i).Value
+                If p_blnFlag2 AndAlso l_objValue Is DBNull.Value Then Continue For
+                p_strXml.Append("<col i=""").Append(p_oRs.Fields(l_i).Name).Append("""><![CDATA[")
+                If p_blnFlag1 AndAlso TypeOf l_objValue Is Date Then
+                    p_strXml.Append(CDate(l_objValue).ToString(If(GetThreadLocale() = 1033, "MM/dd/yyyy HH:mm:ss", "dd/MM/yyyy HH:mm:ss")))
+                Else
+                    p_strXml.Append(DbElmntBinding(p_oRs, l_i))
+                End If
+                p_strXml.Append("]]></col>")
+            Next
         End Sub
 
         Public Function DbElmntBinding(ByRef p_oRs As Recordset, ByVal p_iIndex As Integer) As String
-            Throw New NotImplementedException()
+            ' The text of one field of the current row: "" for NULL, invariant numbers and ISO dates.
+            Dim l_objValue As Object = p_oRs.Fields(p_iIndex).Value
+            If l_objValue Is DBNull.Value OrElse l_objValue Is Nothing Then Return ""
+            If TypeOf l_objValue Is Date Then Return CDate(l_objValue).ToString("yyyy-MM-dd HH:mm:ss")
+            If TypeOf l_objValue Is Byte() Then Return Convert.ToBase64String(CType(l_objValue, Byte()))
+            Return Convert.ToString(l_objValue, Globalization.CultureInfo.InvariantCulture)
         End Function
 
         Public Sub FormatRequest(ByRef p_oCmd As Command, ByVal p_iFilterId As Object, ByRef p_strWhere As StringBuilder)
@@ -38,35 +72,49 @@ Namespace COMMONPAY
         End Sub
 
         Public Function FormatISOAmount(ByVal p_strCurrency As String, ByVal p_dblAmount As Double) As String
-            Throw New NotImplementedException()
+            ' As many decimals as the currency has minor units (ISO 4217).
+            Dim l_iDecimals As Integer = 2
+            Select Case If(p_strCurrency, "").Trim().ToUpperInvariant()
+                Case "BIF", "CLP", "DJF", "GNF", "ISK", "JPY", "KMF", "KRW", "PYG", "RWF", "UGX", "VND", "VUV", "XAF", "XOF", "XPF"
+                    l_iDecimals = 0
+                Case "BHD", "IQD", "JOD", "KWD", "LYD", "OMR", "TND"
+                    l_iDecimals = 3
+            End Select
+            Return p_dblAmount.ToString("F" & l_iDecimals, Globalization.CultureInfo.InvariantCulture)
         End Function
 
         Public Function AmountToDbl(ByVal p_strAmount As String) As Double
-            Throw New NotImplementedException()
+            ' Amounts read from the database as text, with a comma or a point for decimals.
+            If String.IsNullOrWhiteSpace(p_strAmount) Then Return 0
+            Return Double.Parse(p_strAmount.Trim().Replace(" ", "").Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
         End Function
 
         Public Function GetDateFromJulian(ByVal p_iJulian As Integer) As String
-            Throw New NotImplementedException()
+            ' The inverse of ImplConvertDateToJulian: Julian day 2440588 is 1970-01-01, written
+            ' month first for the 1033 thread locale and day first otherwise.
+            Return New Date(1970, 1, 1).AddDays(p_iJulian - 2440588).ToString(If(GetThreadLocale() = 1033, "MM/dd/yyyy", "dd/MM/yyyy"), Globalization.CultureInfo.InvariantCulture)
         End Function
 
         Public Function Base64ToTxt(ByVal p_strText As String) As String
-            Throw New NotImplementedException()
+            Return Encoding.UTF8.GetString(Convert.FromBase64String(p_strText))
         End Function
 
         Public Function TxtToBase64(ByVal p_strText As String) As String
-            Throw New NotImplementedException()
+            Return Convert.ToBase64String(Encoding.UTF8.GetBytes(p_strText))
         End Function
 
         Public Function TranslateCause(ByVal p_strCause As String) As String
-            Throw New NotImplementedException()
+            ' No translation table is shipped: the cause is shown as the partner sent it.
+            Return If(p_strCause, "").Trim()
         End Function
 
         Public Function XmlEncode(ByVal p_strText As String) As String
-            Throw New NotImplementedException()
+            Return Security.SecurityElement.Escape(If(p_strText, ""))
         End Function
 
         Public Function IsValidNumber(ByVal p_strText As String) As Boolean
-            Throw New NotImplementedException()
+            ' A whole number written with digits only (the numeric keys of a posted form).
+            Return Not String.IsNullOrEmpty(p_strText) AndAlso p_strText.All(Function(c) Char.IsAsciiDigit(c))
         End Function
 
         Public Function GetUsrLang(ByVal p_strUser As String, ByRef p_oCmd As Command) As Integer
