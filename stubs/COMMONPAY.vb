@@ -64,11 +64,31 @@ Namespace COMMONPAY
         End Function
 
         Public Sub FormatRequest(ByRef p_oCmd As Command, ByVal p_iFilterId As Object, ByRef p_strWhere As StringBuilder)
-            Throw New NotImplementedException()
+            ' A saved filter (WMFILTER) is one ELEMENTPAY row a criterion, whose SELECTION is
+            ' the SQL condition of that criterion: each is added with AND.
+            Dim l_oRs As Recordset = Query(p_oCmd, "SELECT SELECTION FROM ELEMENTPAY WHERE IDFILTER = ? ORDER BY NATURE", p_iFilterId)
+            While Not l_oRs.EOF
+                If Not String.IsNullOrWhiteSpace(l_oRs.Fields(0).Value.ToString()) Then p_strWhere.Append(" AND ").Append(l_oRs.Fields(0).Value.ToString().Trim())
+                l_oRs.MoveNext()
+            End While
+            l_oRs.Close()
         End Sub
 
         Public Sub FormatField(ByRef p_oCmd As Command, ByVal p_strIdModel As String, ByRef p_objField As Hashtable, ByRef p_strField As StringBuilder, ByRef p_strXml As StringBuilder)
-            Throw New NotImplementedException()
+            ' A display model is saved like a filter: one ELEMENTPAY row a column, NATURE its
+            ' field id and SELECTION its column. The caller gets the SELECT list, the field ids
+            ' by column name and the <item i="id"/> list.
+            Dim l_oRs As Recordset = Query(p_oCmd, "SELECT NATURE, SELECTION FROM ELEMENTPAY WHERE IDFILTER = ? ORDER BY NATURE", p_strIdModel)
+            While Not l_oRs.EOF
+                Dim l_strId As String = l_oRs.Fields(0).Value.ToString()
+                Dim l_strColumn As String = l_oRs.Fields(1).Value.ToString().Trim()
+                p_strXml.Append("<item i=""").Append(l_strId).Append("""/>")
+                p_objField.Add(l_strColumn.Substring(l_strColumn.LastIndexOf("."c) + 1), l_strId)
+                If p_strField.Length > 0 Then p_strField.Append(",")
+                p_strField.Append(l_strColumn)
+                l_oRs.MoveNext()
+            End While
+            l_oRs.Close()
         End Sub
 
         Public Function FormatISOAmount(ByVal p_strCurrency As String, ByVal p_dblAmount As Double) As String
@@ -118,16 +138,57 @@ Namespace COMMONPAY
         End Function
 
         Public Function GetUsrLang(ByVal p_strUser As String, ByRef p_oCmd As Command) As Integer
-            Throw New NotImplementedException()
+            ' The user's language number (UTILS.NUMLANG), 0 when the user has none.
+            Dim l_oRs As Recordset = Query(p_oCmd, "SELECT NUMLANG FROM UTILS WHERE VUNAME = ?", p_strUser)
+            GetUsrLang = If(l_oRs.EOF OrElse l_oRs.Fields(0).Value Is DBNull.Value, 0, CInt(l_oRs.Fields(0).Value))
+            l_oRs.Close()
         End Function
 
         Public Sub GetLstNotif(ByRef p_oCmd As Command, ByRef p_strXml As StringBuilder, ByVal p_strEntity As String)
-            Throw New NotImplementedException()
+            ' The entity's notification groups, offered as the report's alert groups (GRP1, GRP2).
+            Dim l_oRs As Recordset = Query(p_oCmd, "SELECT GRPNAME FROM WMNOTIFGRP WHERE VPNAME = ? ORDER BY GRPNAME", p_strEntity)
+            p_strXml.Append("<lstnotif>")
+            While Not l_oRs.EOF
+                p_strXml.Append("<item><![CDATA[").Append(l_oRs.Fields(0).Value.ToString()).Append("]]></item>")
+                l_oRs.MoveNext()
+            End While
+            p_strXml.Append("</lstnotif>")
+            l_oRs.Close()
         End Sub
 
         Public Sub goAsyncMode(ByRef p_strIdAll As String, ByRef p_strListId As String, ByRef p_strFormat As String, ByRef p_strCmdName As String, ByRef p_strProcess As StringBuilder, ByRef p_arrListId As String(), ByRef p_oCmd As Command, ByVal p_strTable As String, ByVal p_strIdColumn As String, ByVal p_strExtra As String, ByVal p_blnFlag As Boolean)
-            Throw New NotImplementedException()
+            ' The choices of a paged list: NB_REF (p_strCmdName) and NB_REF_RMV (p_strFormat) are
+            ' "µname=id" items. With NB_REF_ALL = "ALL", p_strListId (the list's own query, on
+            ' p_strTable) becomes the comma list of its ids and p_strProcess the removed ids;
+            ' otherwise p_arrListId holds the NB_REF items, from index 1.
+            p_arrListId = If(p_strCmdName, "").Split("µ"c)
+            If String.Compare(p_strIdAll, "ALL") <> 0 Then Exit Sub
+            For Each l_strItem As String In If(p_strFormat, "").Split("µ"c).Skip(1)
+                If p_strProcess.Length > 0 Then p_strProcess.Append(",")
+                p_strProcess.Append(l_strItem.Substring(l_strItem.IndexOf("="c) + 1))
+            Next
+            If String.IsNullOrEmpty(p_strListId) Then Exit Sub
+            If Not Text.RegularExpressions.Regex.IsMatch(p_strListId, "^\s*SELECT\s[^;]*\sFROM\s+" & p_strTable & "\s[^;]*$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                Throw New ArgumentException("Invalid list request")
+            End If
+            Dim l_oRs As Recordset = Query(p_oCmd, p_strListId)
+            Dim l_lstIds As New List(Of String)
+            While Not l_oRs.EOF
+                l_lstIds.Add(l_oRs.Fields(0).Value.ToString())
+                l_oRs.MoveNext()
+            End While
+            l_oRs.Close()
+            p_strListId = String.Join(",", l_lstIds)
         End Sub
+
+        ''' <summary>Runs p_strSql with its values on the connection of p_oCmd, leaving p_oCmd as it was.</summary>
+        Private Shared Function Query(ByVal p_oCmd As Command, ByVal p_strSql As String, ParamArray p_arrValues As Object()) As Recordset
+            Dim l_oCmd As New Command With {.ActiveConnection = p_oCmd.ActiveConnection, .CommandTimeout = p_oCmd.CommandTimeout, .CommandText = p_strSql}
+            For Each l_objValue As Object In p_arrValues
+                l_oCmd.Parameters.Append(l_oCmd.CreateParameter("", 200, 1, 0, l_objValue))
+            Next
+            Return l_oCmd.Execute()
+        End Function
 
     End Class
 
