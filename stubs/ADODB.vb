@@ -31,6 +31,9 @@ Namespace ADODB
     End Enum
 
     Public Enum DataTypeEnum
+        adDouble = 5
+        adDBTimeStamp = 135
+        adVarChar = 200
         adLongVarChar = 201
     End Enum
 
