@@ -207,6 +207,7 @@ Partial Public Class ImplWMRPT
 		Dim l_lstOrderBy As New List(Of String)
 		Dim l_arrColumns As String() = {"WMFILE.VPNAME", "WMFILE.TYPEPTC", "WMFILE.VXNAME", "WMFILE.VCNAME"}
 		Dim l_strTable As String = "WMFILE"
+		Dim l_strDate As String = "WMFILE.STATUS_DATE"
 		Dim l_strDevRef As String = ""
 		Dim l_strMeasure As String = "LISTSELECTED"
 		Dim l_strSuffix As String = ""
@@ -263,8 +264,8 @@ Partial Public Class ImplWMRPT
 			If l_iRptType = 1 Then
 				l_strMeasure = "ELMNTMESURE" : l_strSuffix = "1" : l_iFirstGrp = 3
 			ElseIf l_iRptType = 2 Then
-				l_strMeasure = "ELMNTMESUREPAY" : l_strSuffix = "2" : l_iFirstGrp = 5 : l_strTable = "VIR"
-				l_arrColumns = New String() {"VIR.VCNAME", "VIR.VPNAME", "VIR.IDCAT", "VIR.ACCT_FROM"}
+				l_strMeasure = "ELMNTMESUREPAY" : l_strSuffix = "2" : l_iFirstGrp = 5 : l_strTable = "VIR" : l_strDate = "VIR.OP_DATE"
+				l_arrColumns = New String() {"WMFILE.VCNAME", "VIR.VPNAME", "VIR.IDCAT", "VIR.ACCT_FROM"}
 			ElseIf l_iRptType <> 0 Then
 				RaiseComException(ERROR2)
 			End If
@@ -274,7 +275,7 @@ Partial Public Class ImplWMRPT
 			m_ViewModRptTemplate(l_oCmd, l_oXml, p_strRptId)
 			l_oXml.Append("</values><period><begin>").Append(l_dtBegin.ToString("yyyy-MM-dd")).Append("</begin><end>").Append(l_dtEnd.AddDays(-1).ToString("yyyy-MM-dd")).Append("</end></period>")
 
-			l_oWhere.Append(l_strTable).Append(".STATUS_DATE >= ? AND ").Append(l_strTable).Append(".STATUS_DATE < ?")
+			l_oWhere.Append(l_strDate).Append(" >= ? AND ").Append(l_strDate).Append(" < ?")
 			l_lstValues.Add(l_dtBegin)
 			l_lstValues.Add(l_dtEnd)
 			If l_oData.ContainsKey("RPTSTATUS" & l_strSuffix) Then
