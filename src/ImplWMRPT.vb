@@ -191,8 +191,9 @@ Partial Public Class ImplWMRPT
 	''' p_strRptId of the current user and entity: its definition (as the MODRPT view gives it), the
 	''' period covered, one row per group of its type (WMFILE for types 0 and 1, VIR for 2) and,
 	''' when amounts are summed, the currencies without a rate. Hands back its format (RPTFMTTYPE,
-	''' RPTFMTTYPE1 or RPTFMTTYPE2 by type), type, alert groups and name. RPTPERIODTYPE 0 to 3 is
-	''' the last whole day, week, month or year before today; data filters are comma lists.
+	''' RPTFMTTYPE1 or RPTFMTTYPE2 by type), type, alert groups and name. The period applies to
+	''' WMFILE.STATUS_DATE (VIR.OP_DATE for payments); RPTPERIODTYPE 0 to 3 is the last whole day,
+	''' week, month or year before today. Data filters are comma lists.
 	''' </summary>
 	Public Sub ImplGenIntermediateFile(ByVal p_XmlFileName As String, ByVal p_strRptId As String, ByRef p_strFormat As String, ByRef p_strType As String, ByRef p_strAlert1 As String, ByRef p_strAlert2 As String, ByRef p_strRptName As String)
 		Dim l_oConn As Connection = New ConnectionClass()
