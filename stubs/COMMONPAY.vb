@@ -26,7 +26,7 @@ Namespace COMMONPAY
         End Function
 
         Public Function LimitSql(ByVal p_strSql As String, ByVal p_strPageSize As String, ByVal p_strCurrentPage As String, ByVal p_iDsnFiType As Short) As String
-            ' The rows of one page: Oracle's ROWNUM form for DsnFiType 2, SQL Server's OFFSET/FETCH for 1.
+            ' The rows of one page: Oracle's ROWNUM form for DsnFiType 2 (row number in SQLROWNUM, which the callers skip), SQL Server's OFFSET/FETCH for 1.
             Dim l_iPageSize As Integer = CInt(p_strPageSize)
             Dim l_iFirst As Integer = (If(String.IsNullOrEmpty(p_strCurrentPage), 1, CInt(p_strCurrentPage)) - 1) * l_iPageSize
             If p_iDsnFiType = 1 Then Return p_strSql & " OFFSET " & l_iFirst & " ROWS FETCH NEXT " & l_iPageSize & " ROWS ONLY"
