@@ -39,11 +39,11 @@ Namespace COMMONPAY
         End Function
 
         Public Sub DbDataBinding(ByRef p_strXml As StringBuilder, ByRef p_oRs As Recordset, ByVal p_blnFlag1 As Boolean, ByVal p_blnFlag2 As Boolean)
-            ' One <col i="NAME"> a field of the current row; p_blnFlag1 writes dates in the thread
-            ' locale's order, p_blnFlag2 leaves out NULL fields.
+            ' One <col i="NAME"> a field of the current row but LimitSql's row number; p_blnFlag1
+            ' writes dates in the thread locale's order, p_blnFlag2 leaves out NULL fields.
             For l_i As Integer = 0 To p_oRs.Fields.Count - 1
                 Dim l_objValue As Object = p_oRs.Fields(l_i).Value
-                If p_blnFlag2 AndAlso l_objValue Is DBNull.Value Then Continue For
+                If (p_blnFlag2 AndAlso l_objValue Is DBNull.Value) OrElse p_oRs.Fields(l_i).Name = "SQLROWNUM" Then Continue For
                 p_strXml.Append("<col i=""").Append(p_oRs.Fields(l_i).Name).Append("""><![CDATA[")
                 If p_blnFlag1 AndAlso TypeOf l_objValue Is Date Then
                     p_strXml.Append(CDate(l_objValue).ToString(If(GetThreadLocale() = 1033, "MM/dd/yyyy HH:mm:ss", "dd/MM/yyyy HH:mm:ss")))
