@@ -14,12 +14,17 @@ Namespace COMMONPAY
         End Function
 
         Public Function GetPagination(ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strCountSql As String, ByRef p_oCmd As Command, Optional ByVal p_strExtra As String = "") As String
-            ' The count SQL names its one column NUMELMNT; an empty current page is page 1.
+            ' The count SQL names its one column NUMELMNT, its rows are added (a UNION ALL of
+            ' counts, as LstFilter's); an empty current page is page 1.
             Dim l_iPageSize As Integer = Math.Max(1, CInt(p_strPageSize))
             Dim l_iCurrent As Integer = If(String.IsNullOrEmpty(p_strCurrentPage), 1, CInt(p_strCurrentPage))
             p_oCmd.CommandText = p_strCountSql
             Dim l_oRs As Recordset = p_oCmd.Execute()
-            Dim l_lngCount As Long = If(l_oRs.EOF, 0, CLng(l_oRs.Fields(0).Value))
+            Dim l_lngCount As Long = 0
+            While Not l_oRs.EOF
+                l_lngCount += CLng(l_oRs.Fields(0).Value)
+                l_oRs.MoveNext()
+            End While
             l_oRs.Close()
             Dim l_lngMaxPages As Long = Math.Max(1, (l_lngCount + l_iPageSize - 1) \ l_iPageSize)
             Return "<pagination><pagesize>" & l_iPageSize & "</pagesize><numelmt>" & l_lngCount & "</numelmt><maxpages>" & l_lngMaxPages & "</maxpages><currentpage>" & l_iCurrent & "</currentpage></pagination>"
