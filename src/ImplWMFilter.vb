@@ -1367,8 +1367,8 @@ Public Class ImplWMFILTER
            l_oRs = l_oCommand.Execute()
 
            If l_oRs.Fields("NUM").Value <> 1 Then
-               l_oRs.Close()
-               l_oRs = Nothing
+               ' the filter just inserted is rolled back, and the connection closed
+               FreeDbContext(l_oRs, l_oCommand, l_oConnection, l_iTransaction)
 
                l_iReturn = 1
                Return l_iReturn
