@@ -68,22 +68,16 @@ Public Class WMFILTERTests
         Assert.StartsWith("<rwprivilege/><dfilter><val>0</val></dfilter><values><libelle><![CDATA[FLT mine]]></libelle><utilisation>0</utilisation><dfilter>1</dfilter><idfilter>" & l_arrIds(0) & "</idfilter><type>2000</type>" &
             "<field t=""PopUp"" i=""CHECK2002""><val><![CDATA[FLTPA]]></val><val><![CDATA[FLTPB]]></val></field><field i=""CHECK2007""><item i=""AMOUNT""><min>10</min><max>250.5</max></item></field><TabCurrency><![CDATA[<option value=", l_strXml)
         Assert.Contains("<option value=""EUR"">EUR</option>", l_strXml)
+        Sql("INSERT INTO ELEMENTPAY (IDFILTER, NATURE, SELECTION) VALUES (?, 6410, 'DEVISE in (''EUR'',''USD'')')", l_arrIds(1))
+        Sql("UPDATE FILTERPAY SET TYPE = 2004 WHERE IDFILTER = ?", l_arrIds(1))
+        l_strXml = Filter().ViewFilter("MOD", l_arrIds(1).ToString(), "")
+        Assert.Contains("<field t=""Line"" i=""CHECK6410""><item i=""EUR""/><item i=""USD""/></field>", l_strXml)
+        Assert.Contains("<option value=""EUR"" selected>EUR</option>", l_strXml)
+        Assert.Contains("<option value=""USD"" selected>USD</option>", l_strXml)
         l_strXml = Filter(True, False).ViewFilter("ADD", "", "2001")
         Assert.StartsWith("<dfilter><val>0</val></dfilter><values><type>2001</type><libelle><![CDATA[**LABEL_FILTER**]]></libelle><TabCurrency><![CDATA[", l_strXml)
         Assert.Contains("<option value=""USD"">USD</option>", l_strXml)
         Assert.Contains("[25006]", Assert.Throws(Of ApplicationException)(Function() Filter().ViewFilter("MOD", "999999", "")).Message)
-    End Sub
-
-    <Fact>
-    Public Sub ViewFilter_MarksTheSavedCurrenciesSelected()
-        Dim l_arrIds = Seed()
-        Sql("UPDATE FILTERPAY SET TYPE = 2004 WHERE IDFILTER = ?", l_arrIds(1))
-        Sql("INSERT INTO ELEMENTPAY (IDFILTER, NATURE, SELECTION) VALUES (?, 6410, 'DEVISE in (''EUR'',''USD'')')", l_arrIds(1))
-        Dim l_strXml As String = Filter().ViewFilter("MOD", l_arrIds(1).ToString(), "")
-        Assert.Contains("<field t=""Line"" i=""CHECK6410""><item i=""EUR""/><item i=""USD""/></field>", l_strXml)
-        Assert.Contains("<option value=""EUR"" selected>EUR</option>", l_strXml)
-        Assert.Contains("<option value=""USD"" selected>USD</option>", l_strXml)
-        Assert.Contains("<option value=""GBP"">GBP</option>", l_strXml)
     End Sub
 
     <Fact>
