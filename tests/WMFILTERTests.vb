@@ -127,6 +127,7 @@ Public Class WMFILTERTests
         Assert.Equal(0, Filter().Delete(l_arrIds(2).ToString()))
         Assert.Equal(2L, CLng(Sql("SELECT COUNT(*) FROM FILTERPAY WHERE IDFILTER IN (?, ?, ?)", l_arrIds(0), l_arrIds(1), l_arrIds(2))))
         Assert.Equal(0L, CLng(Sql("SELECT COUNT(*) FROM FILTERPAY WHERE IDFILTER = ?", l_arrIds(0))))
+        Sql("DELETE FROM ELEMENTPAY WHERE IDFILTER = ?", l_arrIds(0))
         Assert.Contains("Invalid number", Assert.Throws(Of ApplicationException)(Function() Filter().Delete("1 OR 1=1")).Message)
     End Sub
 
