@@ -26,11 +26,11 @@ Namespace COMMONPAY
         End Function
 
         Public Function LimitSql(ByVal p_strSql As String, ByVal p_strPageSize As String, ByVal p_strCurrentPage As String, ByVal p_iDsnFiType As Short) As String
-            ' The rows of one page: Oracle's ROWNUM form for DsnFiType 2, SQL Server's OFFSET/FETCH for 1.
+            ' The rows of one page: Oracle's ROWNUM form for DsnFiType 2 (row number in SQLROWNUM, which the callers skip), SQL Server's OFFSET/FETCH for 1.
             Dim l_iPageSize As Integer = CInt(p_strPageSize)
             Dim l_iFirst As Integer = (If(String.IsNullOrEmpty(p_strCurrentPage), 1, CInt(p_strCurrentPage)) - 1) * l_iPageSize
             If p_iDsnFiType = 1 Then Return p_strSql & " OFFSET " & l_iFirst & " ROWS FETCH NEXT " & l_iPageSize & " ROWS ONLY"
-            Return "SELECT * FROM (SELECT LIMITSQL_T.*, ROWNUM AS LIMITSQL_RNUM FROM (" & p_strSql & ") LIMITSQL_T WHERE ROWNUM <= " & (l_iFirst + l_iPageSize) & ") WHERE LIMITSQL_RNUM > " & l_iFirst
+            Return "SELECT * FROM (SELECT LIMITSQL_T.*, ROWNUM AS SQLROWNUM FROM (" & p_strSql & ") LIMITSQL_T WHERE ROWNUM <= " & (l_iFirst + l_iPageSize) & ") WHERE SQLROWNUM > " & l_iFirst
         End Function
 
         Public Function GetTagValue(ByVal p_strXPath As String, ByVal p_oNavigator As XPathNavigator, ByVal p_oNsMgr As XmlNamespaceManager) As String
@@ -39,11 +39,11 @@ Namespace COMMONPAY
         End Function
 
         Public Sub DbDataBinding(ByRef p_strXml As StringBuilder, ByRef p_oRs As Recordset, ByVal p_blnFlag1 As Boolean, ByVal p_blnFlag2 As Boolean)
-            ' One <col i="NAME"> a field of the current row; p_blnFlag1 writes dates in the thread
-            ' locale's order, p_blnFlag2 leaves out NULL fields.
+            ' One <col i="NAME"> a field of the current row but LimitSql's row number; p_blnFlag1
+            ' writes dates in the thread locale's order, p_blnFlag2 leaves out NULL fields.
             For l_i As Integer = 0 To p_oRs.Fields.Count - 1
                 Dim l_objValue As Object = p_oRs.Fields(l_i).Value
-                If p_blnFlag2 AndAlso l_objValue Is DBNull.Value Then Continue For
+                If (p_blnFlag2 AndAlso l_objValue Is DBNull.Value) OrElse p_oRs.Fields(l_i).Name = "SQLROWNUM" Then Continue For
                 p_strXml.Append("<col i=""").Append(p_oRs.Fields(l_i).Name).Append("""><![CDATA[")
                 If p_blnFlag1 AndAlso TypeOf l_objValue Is Date Then
                     p_strXml.Append(CDate(l_objValue).ToString(If(GetThreadLocale() = 1033, "MM/dd/yyyy HH:mm:ss", "dd/MM/yyyy HH:mm:ss")))
