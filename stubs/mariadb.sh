@@ -18,6 +18,8 @@ if ! command -v mariadbd >/dev/null && ! command -v mysqld >/dev/null \
   SUDO=""; [ "$(id -u)" -ne 0 ] && SUDO="sudo"
   $SUDO apt-get update </dev/null
   $SUDO apt-get install -y --no-install-recommends mariadb-server mariadb-client </dev/null
+  # The package may start its own server on 3306: this script runs its own instead.
+  $SUDO service mariadb stop </dev/null >/dev/null 2>&1 || true
 fi
 export PATH="$PATH:/usr/sbin:/usr/bin"
 SERVER="$(command -v mariadbd || command -v mysqld)"
