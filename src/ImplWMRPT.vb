@@ -356,9 +356,9 @@ Partial Public Class ImplWMRPT
 			FreeDbContext(l_oRs, l_oCmd, l_oConn, 0)
 			If Not WriteStackTrace Then
 				WriteStackTrace = True
-				RaiseComException("[28009]" & objException.Message & "<!--" & objException.StackTrace & "-->")
+				RaiseComException("[" & "28009" & "]" & objException.Message & "<!--" & objException.StackTrace & "-->")
 			Else
-				RaiseComException("[28009]" & objException.Message)
+				RaiseComException("[" & "28009" & "]" & objException.Message)
 			End If
 		Finally
 			l_oXml = Nothing
