@@ -30,7 +30,7 @@ Namespace COMMONPAY
             Dim l_iPageSize As Integer = CInt(p_strPageSize)
             Dim l_iFirst As Integer = (If(String.IsNullOrEmpty(p_strCurrentPage), 1, CInt(p_strCurrentPage)) - 1) * l_iPageSize
             If p_iDsnFiType = 1 Then Return p_strSql & " OFFSET " & l_iFirst & " ROWS FETCH NEXT " & l_iPageSize & " ROWS ONLY"
-            Return "SELECT * FROM (SELECT LIMITSQL_T.*, ROWNUM AS LIMITSQL_RNUM FROM (" & p_strSql & ") LIMITSQL_T WHERE ROWNUM <= " & (l_iFirst + l_iPageSize) & ") WHERE LIMITSQL_RNUM > " & l_iFirst
+            Return "SELECT * FROM (SELECT LIMITSQL_T.*, ROWNUM AS SQLROWNUM FROM (" & p_strSql & ") LIMITSQL_T WHERE ROWNUM <= " & (l_iFirst + l_iPageSize) & ") WHERE SQLROWNUM > " & l_iFirst
         End Function
 
         Public Function GetTagValue(ByVal p_strXPath As String, ByVal p_oNavigator As XPathNavigator, ByVal p_oNsMgr As XmlNamespaceManager) As String
