@@ -45,7 +45,18 @@ Namespace SERVEROBRLib
         Public Function NextXMLValue() As Object
             If m_oReader Is Nothing Then Return ""
             While Not m_oReader.EOF
-                If m_oReader.NodeType = XmlNodeType.Element AndAlso m_oReader.Name = m_strTag Then Return m_oReader.ReadOuterXml()
+                If m_oReader.NodeType = XmlNodeType.Element AndAlso m_oReader.Name = m_strTag Then
+                    ' The element as the file writes it: the reader would repeat on it the namespace
+                    ' declarations of its ancestors, which the callers declare again (or, default, not at all).
+                    Dim l_lstOwn As New List(Of String)
+                    While m_oReader.MoveToNextAttribute()
+                        If m_oReader.Name = "xmlns" OrElse m_oReader.Prefix = "xmlns" Then l_lstOwn.Add(m_oReader.Name)
+                    End While
+                    m_oReader.MoveToElement()
+                    Dim l_strXml As String = m_oReader.ReadOuterXml()
+                    Dim l_iEnd As Integer = l_strXml.IndexOf(">"c)
+                    Return Text.RegularExpressions.Regex.Replace(l_strXml.Substring(0, l_iEnd), "\s(xmlns(?::[\w.-]+)?)=""[^""]*""", Function(m) If(l_lstOwn.Contains(m.Groups(1).Value), m.Value, "")) & l_strXml.Substring(l_iEnd)
+                End If
                 m_oReader.Read()
             End While
             Return ""
