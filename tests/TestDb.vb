@@ -1,5 +1,8 @@
 Imports MySqlConnector
 
+' The classes share one database: run them one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>What the tests share: a facade set up as a page sets it, on the MariaDB stand-in
 ''' (WEBMONITOR_DSN, as for the start), and a way to put rows in place.</summary>
 Public Module TestDb
