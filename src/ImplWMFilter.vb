@@ -611,7 +611,7 @@ Public Class ImplWMFILTER
                    p_strXml.Append("<item i=""DATE""><begin>")
                    p_strXml.Append(If(GetThreadLocale = 1033, l_ocol.Item(0).Value.Substring(5, 2) & "/" & l_ocol.Item(0).Value.Substring(8, 2) & "/" & l_ocol.Item(0).Value.Substring(0, 4), l_ocol.Item(0).Value.Substring(8, 2) & "/" & l_ocol.Item(0).Value.Substring(5, 2) & "/" & l_ocol.Item(0).Value.Substring(0, 4)))
                    p_strXml.Append("</begin><end>")
-                   p_strXml.Append(If(GetThreadLocale = 1033, l_ocol.Item(1).Value.Substring(5, 2) & "/" & If(CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1 < 10, "0" & (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString, (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString) & "/" & l_ocol.Item(1).Value.Substring(0, 4), If(CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1 < 10, "0" & (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString, (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString) & "/" & l_ocol.Item(1).Value.Substring(5, 2) & "/" & l_ocol.Item(1).Value.Substring(0, 4)))
+                   p_strXml.Append(Date.ParseExact(l_ocol.Item(1).Value, "yyyy-MM-dd", CultureInfo.InvariantCulture).AddDays(-1).ToString(If(GetThreadLocale = 1033, "MM/dd/yyyy", "dd/MM/yyyy"), CultureInfo.InvariantCulture))
                    p_strXml.Append("</end></item>")
                    p_strXml.Append("</field>")
                ElseIf (CInt(l_oRs.Fields("NATURE").Value) = 5011) Then
@@ -772,7 +772,7 @@ Public Class ImplWMFILTER
                    p_strXml.Append("<item i=""DATE""><begin>")
                    p_strXml.Append(If(GetThreadLocale = 1033, l_ocol.Item(0).Value.Substring(5, 2) & "/" & l_ocol.Item(0).Value.Substring(8, 2) & "/" & l_ocol.Item(0).Value.Substring(0, 4), l_ocol.Item(0).Value.Substring(8, 2) & "/" & l_ocol.Item(0).Value.Substring(5, 2) & "/" & l_ocol.Item(0).Value.Substring(0, 4)))
                    p_strXml.Append("</begin><end>")
-                   p_strXml.Append(If(GetThreadLocale = 1033, l_ocol.Item(1).Value.Substring(5, 2) & "/" & If(CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1 < 10, "0" & (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString, (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString) & "/" & l_ocol.Item(1).Value.Substring(0, 4), If(CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1 < 10, "0" & (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString, (CInt(l_ocol.Item(1).Value.Substring(8, 2)) - 1).ToString) & "/" & l_ocol.Item(1).Value.Substring(5, 2) & "/" & l_ocol.Item(1).Value.Substring(0, 4)))
+                   p_strXml.Append(Date.ParseExact(l_ocol.Item(1).Value, "yyyy-MM-dd", CultureInfo.InvariantCulture).AddDays(-1).ToString(If(GetThreadLocale = 1033, "MM/dd/yyyy", "dd/MM/yyyy"), CultureInfo.InvariantCulture))
                    p_strXml.Append("</end></item>")
                    p_strXml.Append("</field>")
                ElseIf (CInt(l_oRs.Fields("NATURE").Value) = 7014) Then

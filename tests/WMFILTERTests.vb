@@ -74,6 +74,10 @@ Public Class WMFILTERTests
         Assert.Contains("<field t=""Line"" i=""CHECK6410""><item i=""EUR""/><item i=""USD""/></field>", l_strXml)
         Assert.Contains("<option value=""EUR"" selected>EUR</option>", l_strXml)
         Assert.Contains("<option value=""USD"" selected>USD</option>", l_strXml)
+        ' A period is saved up to the day after its end: 2024-03-01 shows the end 02/29/2024
+        Sql("INSERT INTO ELEMENTPAY (IDFILTER, NATURE, SELECTION) VALUES (?, 5008, 'STATUS_DATE >= {d ''2024-02-01''} AND STATUS_DATE < {d ''2024-03-01''}')", l_arrIds(1))
+        Sql("UPDATE FILTERPAY SET TYPE = 2003 WHERE IDFILTER = ?", l_arrIds(1))
+        Assert.Contains("<field i=""CHECK5008""><item i=""DATE""><begin>02/01/2024</begin><end>02/29/2024</end></item></field>", CStr(Filter().ViewFilter("MOD", l_arrIds(1).ToString(), "")))
         l_strXml = Filter(True, False).ViewFilter("ADD", "", "2001")
         Assert.StartsWith("<dfilter><val>0</val></dfilter><values><type>2001</type><libelle><![CDATA[**LABEL_FILTER**]]></libelle><TabCurrency><![CDATA[", l_strXml)
         Assert.Contains("<option value=""USD"">USD</option>", l_strXml)
