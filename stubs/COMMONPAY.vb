@@ -190,7 +190,7 @@ Namespace COMMONPAY
         Private Shared Function Query(ByVal p_oCmd As Command, ByVal p_strSql As String, ParamArray p_arrValues As Object()) As Recordset
             Dim l_oCmd As New Command With {.ActiveConnection = p_oCmd.ActiveConnection, .CommandTimeout = p_oCmd.CommandTimeout, .CommandText = p_strSql}
             For Each l_objValue As Object In p_arrValues
-                l_oCmd.Parameters.Append(l_oCmd.CreateParameter("", 200, 1, 0, l_objValue))
+                l_oCmd.Parameters.Append(l_oCmd.CreateParameter("", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 0, l_objValue))
             Next
             Return l_oCmd.Execute()
         End Function
