@@ -81,7 +81,7 @@ Public Class ImplWMSECURITY
             m_ClearParams(l_oDbCommand)
 
             l_strXml.Append("<lstcontract>")
-            If Not String.IsNullOrEmpty(p_strCurrentPage) Then
+            If Not l_oRs.EOF AndAlso Not String.IsNullOrEmpty(p_strCurrentPage) Then
                 l_oRs.Move((CInt(p_strCurrentPage) - 1) * CInt(p_strPageSize))
             End If
             While (Not l_oRs.EOF) AndAlso (l_i < CInt(p_strPageSize))
@@ -231,7 +231,7 @@ Public Class ImplWMSECURITY
             m_ClearParams(l_oDbCommand)
 
             l_strXml.Append("<lstcontract>")
-            If Not String.IsNullOrEmpty(p_strCurrentPage) Then
+            If Not l_oRs.EOF AndAlso Not String.IsNullOrEmpty(p_strCurrentPage) Then
                 l_oRs.Move((CInt(p_strCurrentPage) - 1) * CInt(p_strPageSize))
             End If
             While (Not l_oRs.EOF) AndAlso (l_i < CInt(p_strPageSize))
@@ -307,7 +307,7 @@ Public Class ImplWMSECURITY
             m_ClearParams(l_oDbCommand)
 
             l_strXml.Append("<list>")
-            If Not String.IsNullOrEmpty(p_strCurrentPage) Then
+            If Not l_oRs.EOF AndAlso Not String.IsNullOrEmpty(p_strCurrentPage) Then
                 l_oRs.Move((CInt(p_strCurrentPage) - 1) * CInt(p_strPageSize))
             End If
             While (Not l_oRs.EOF) AndAlso (l_i < CInt(p_strPageSize))
@@ -364,7 +364,7 @@ Public Class ImplWMSECURITY
                 Using l_oCert As X509Certificate2 = l_oRequest.CreateSelfSigned(DateTimeOffset.UtcNow.AddDays(-1), DateTimeOffset.UtcNow.AddYears(5))
                     l_lngTrans = l_oDbConnection.BeginTrans()
                     m_Execute(l_oDbCommand, "DELETE FROM WMEBICSCERT WHERE VPNAME = ? AND ALIAS = ?", p_strVpName, p_strAlias)
-                    m_Execute(l_oDbCommand, "INSERT INTO WMEBICSCERT (VPNAME,ALIAS,STATUS,CERT,PRIVKEY,DATECERT) VALUES (?,?,0,?,?,SYSDATE)", _
+                    m_Execute(l_oDbCommand, "INSERT INTO WMEBICSCERT (VPNAME,ALIAS,STATUS,CERT,PRIVKEY,DATECERT) VALUES (?,?,0,?,?,{fn now()})", _
                               p_strVpName, p_strAlias, Convert.ToBase64String(l_oCert.RawData), Convert.ToBase64String(l_oRsa.ExportPkcs8PrivateKey()))
                     l_oDbConnection.CommitTrans()
                 End Using

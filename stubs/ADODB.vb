@@ -288,6 +288,8 @@ Namespace ADODB
 
         Public Sub Move(ByVal NumRecords As Integer)
             CheckOpen()
+            ' As ADO: an error on an empty Recordset, or when moving forward from EOF.
+            If m_lstRows.Count = 0 OrElse (EOF AndAlso NumRecords > 0) Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
             m_iPos = Math.Max(0, Math.Min(m_lstRows.Count, m_iPos + NumRecords))
         End Sub
 

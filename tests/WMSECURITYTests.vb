@@ -33,6 +33,8 @@ Public Class WMSECURITYTests
         Assert.Contains("<numelmt>3</numelmt>", l_strXml)
         Assert.Equal("911001=0 911003=0", Access(l_strXml))
         Assert.Equal("911002=1", Access(Sec().LstContractAccess("SECTU1", "2", "2")))
+        ' An entity with no contract: the empty list
+        Assert.Contains("<lstcontract></lstcontract>", NewFacade("SECTNONE", "SECTADM").SECURITY().LstContractAccess("SECTU1", "1", "2"))
         Assert.Throws(Of ApplicationException)(Function() Sec().LstContractAccess("SECTU1", "x", "2"))
     End Sub
 
@@ -77,6 +79,7 @@ Public Class WMSECURITYTests
         l_strXml = Sec().LstContractEbicsT("1", "1", " AND WMRIGHTENTITY.VCNAME LIKE 'CTR%'", "9002", "desc")
         Assert.Contains("<lstfield filedid=""9002"" orderby=""desc"">", l_strXml)
         Assert.Contains("<col i=""9002""><![CDATA[CTR2]]></col>", l_strXml)
+        Assert.Contains("<lstcontract></lstcontract>", NewFacade("SECTNONE", "SECTADM").SECURITY().LstContractEbicsT("1", "10", "", "", ""))
         Assert.StartsWith("[27002]Unknown field", Assert.Throws(Of ApplicationException)(Function() Sec().LstContractEbicsT("1", "10", "", "9003", "")).Message)
     End Sub
 
@@ -88,6 +91,7 @@ Public Class WMSECURITYTests
         Assert.Contains("<openerformname>frmAccess</openerformname>", l_strXml)
         Assert.Contains("<item><id><![CDATA[SECTU2]]></id><libelle><![CDATA[Durand - Paul]]></libelle></item>", l_strXml)
         Assert.Contains("<list><item><id><![CDATA[SECTP2]]></id><libelle><![CDATA[Partner two]]></libelle></item></list>", Sec().LstSelectMenu("2", "1", "ENTITE", "frmEbics"))
+        Assert.Contains("<list></list>", NewFacade("SECTNONE", "SECTADM").SECURITY().LstSelectMenu("1", "10", "UTILS", "frm"))
         Assert.StartsWith("[27004]Unknown type", Assert.Throws(Of ApplicationException)(Function() Sec().LstSelectMenu("1", "10", "OTHER", "frm")).Message)
     End Sub
 
@@ -96,6 +100,7 @@ Public Class WMSECURITYTests
         Sec().GenNewCert("SECTP1", "ALIAS1")
         Dim l_oCert = Security.Cryptography.X509Certificates.X509CertificateLoader.LoadCertificate(Convert.FromBase64String(CStr(Sql("SELECT CERT FROM WMEBICSCERT WHERE VPNAME = 'SECTP1' AND ALIAS = 'ALIAS1'"))))
         Assert.Equal("CN=ALIAS1, O=SECTP1", l_oCert.Subject)
+        Assert.Equal(Date.Today, CDate(Sql("SELECT DATECERT FROM WMEBICSCERT WHERE ALIAS = 'ALIAS1'")).Date)
         Using l_oKey = Security.Cryptography.RSA.Create()
             l_oKey.ImportPkcs8PrivateKey(Convert.FromBase64String(CStr(Sql("SELECT PRIVKEY FROM WMEBICSCERT WHERE ALIAS = 'ALIAS1' AND STATUS = 0"))), Nothing)
             Assert.Equal(l_oCert.PublicKey.GetRSAPublicKey().ExportRSAPublicKey(), l_oKey.ExportRSAPublicKey())
