@@ -1849,7 +1849,7 @@ Public Class ImplWMBANKFEES
                     m_intPos = m_strLine.IndexOf(":Document ")
 
                     If m_intPos > 0 Then
-                        m_GetNameSpace = m_strLine.Substring(m_strLine.IndexOf("<") + 1, m_intPos)
+                        m_GetNameSpace = m_strLine.Substring(m_strLine.LastIndexOf("<", m_intPos) + 1, m_intPos - m_strLine.LastIndexOf("<", m_intPos))
 
                     End If
 

@@ -2161,11 +2161,11 @@ Public Class ImplWMFILTER
                p_strSqlField.Append("' AND VCNAME IS NOT NULL)")
 
                If Not String.IsNullOrEmpty((p_strWord.Trim())) Then
-                   p_strSqlCount.Append(" WHERE {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
+                   p_strSqlCount.Append(" AND {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
                    p_strSqlCount.Append(p_strWord.Trim.Replace("'", "''"))
                    p_strSqlCount.Append("%')}")
 
-                   p_strSqlField.Append(" WHERE {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
+                   p_strSqlField.Append(" AND {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
                    p_strSqlField.Append(p_strWord.Trim.Replace("'", "''"))
                    p_strSqlField.Append("%')}")
                End If
@@ -2398,11 +2398,11 @@ Public Class ImplWMFILTER
                p_strSqlField.Append("' AND VCNAME IS NOT NULL)")
 
                If Not String.IsNullOrEmpty((p_strWord.Trim())) Then
-                   p_strSqlCount.Append(" WHERE {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
+                   p_strSqlCount.Append(" AND {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
                    p_strSqlCount.Append(p_strWord.Trim.Replace("'", "''"))
                    p_strSqlCount.Append("%')}")
 
-                   p_strSqlField.Append(" WHERE {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
+                   p_strSqlField.Append(" AND {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
                    p_strSqlField.Append(p_strWord.Trim.Replace("'", "''"))
                    p_strSqlField.Append("%')}")
                End If
@@ -2577,11 +2577,11 @@ Public Class ImplWMFILTER
                p_strSqlField.Append("' AND VCNAME IS NOT NULL)")
 
                If Not String.IsNullOrEmpty((p_strWord.Trim())) Then
-                   p_strSqlCount.Append(" WHERE {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
+                   p_strSqlCount.Append(" AND {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
                    p_strSqlCount.Append(p_strWord.Trim.Replace("'", "''"))
                    p_strSqlCount.Append("%')}")
 
-                   p_strSqlField.Append(" WHERE {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
+                   p_strSqlField.Append(" AND {fn UCASE(UTILS.NOM_UTIL)} like {fn UCASE('")
                    p_strSqlField.Append(p_strWord.Trim.Replace("'", "''"))
                    p_strSqlField.Append("%')}")
                End If

@@ -72,7 +72,7 @@ Partial Public Class ImplWMHST
                     m_TestSecurity(L_CmdADO, "", "", p_strHstComId)
 
                     '--- Sélection des données
-                    L_sql.Append(" UNION ALL ")
+                    If L_sql.Length > 0 Then L_sql.Append(" UNION ALL ")
                     L_sql.Append("SELECT TYPE AS STATUS,DATETIME AS STATUS_DATE,'' AS STATUS_VUNAME FROM HST_TRF WHERE IDFICVFS = ")
                     L_sql.Append(p_strHstComId)
                 End If

@@ -1480,7 +1480,7 @@ Public Class ImplWMMOBBANK
                     m_intIndexNameSpace = m_strReadLine.IndexOf(":Document ")
 
                     If (m_intIndexNameSpace > 0) Then
-                        m_strReturn = m_strReadLine.Substring(m_strReadLine.IndexOf("<") + 1, m_intIndexNameSpace)
+                        m_strReturn = m_strReadLine.Substring(m_strReadLine.LastIndexOf("<", m_intIndexNameSpace) + 1, m_intIndexNameSpace - m_strReadLine.LastIndexOf("<", m_intIndexNameSpace))
                     End If
                 Else
                     m_inti = m_inti + 1

@@ -499,11 +499,11 @@ Partial Public Class ImplWMRPT
 
         ElseIf String.Compare(p_strField, "50") = 0 OrElse String.Compare(p_strField, "60") = 0 Then
             If Not String.IsNullOrEmpty(p_strWhere) Then
-                p_strWhere = " VCNAME like '" & p_strWhere & "%' AND "
+                p_strWhere = " VCNAME like '" & p_strWhere.Replace("'", "''") & "%' AND "
             End If
             ' Limits the list to VCNAME values whose ENTITE row has TYPE_PARTENAIRE other than 1.
             ' Codes 51 and 61 below take those equal to 1.
-            p_strWhere = " VCNAME IN (SELECT VPNAME FROM ENTITE WHERE TYPE_PARTENAIRE<>1) AND "
+            p_strWhere &= " VCNAME IN (SELECT VPNAME FROM ENTITE WHERE TYPE_PARTENAIRE<>1) AND "
             If Not String.IsNullOrEmpty(p_strOrderBy) Then
                 If p_strOrderBy = "1" Then
                     p_strOrderBy = " ORDER BY VCNAME DESC "
@@ -524,9 +524,9 @@ Partial Public Class ImplWMRPT
 
         ElseIf String.Compare(p_strField, "51") = 0 OrElse String.Compare(p_strField, "61") = 0 Then
             If Not String.IsNullOrEmpty(p_strWhere) Then
-                p_strWhere = " VPNAME like '" & p_strWhere & "%' AND "
+                p_strWhere = " VPNAME like '" & p_strWhere.Replace("'", "''") & "%' AND "
             End If
-            p_strWhere = " VPNAME IN (SELECT VPNAME FROM ENTITE WHERE TYPE_PARTENAIRE=1) AND "
+            p_strWhere &= " VPNAME IN (SELECT VPNAME FROM ENTITE WHERE TYPE_PARTENAIRE=1) AND "
             If Not String.IsNullOrEmpty(p_strOrderBy) Then
                 If p_strOrderBy = "1" Then
                     p_strOrderBy = " ORDER BY VPNAME DESC "

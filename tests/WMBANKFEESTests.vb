@@ -50,10 +50,12 @@ Public Class WMBANKFEESTests
     End Sub
 
     <Fact>
-    Public Sub ImportFile_ReadsADocumentInTheDefaultNamespace()
-        Imported(s_strXml.Replace("xmlns:c=", "xmlns=").Replace("<c:", "<").Replace("</c:", "</"))
-        Assert.Equal(2L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM WMCAMT086FEESSTMT WHERE IDFILE" & OfEntity)))
-        Assert.Equal(3L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM WMCAMT086LSTSRVCFACT WHERE IDSTMT" & StmtOfEntity)))
+    Public Sub ImportFile_ReadsADocumentInTheDefaultNamespaceOrOnTheDeclarationsLine()
+        For Each l_strXml In {s_strXml.Replace("xmlns:c=", "xmlns=").Replace("<c:", "<").Replace("</c:", "</"), s_strXml.Replace("?>" & vbLf, "?>")}
+            Imported(l_strXml)
+            Assert.Equal(2L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM WMCAMT086FEESSTMT WHERE IDFILE" & OfEntity)))
+            Assert.Equal(3L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM WMCAMT086LSTSRVCFACT WHERE IDSTMT" & StmtOfEntity)))
+        Next
     End Sub
 
     <Fact>

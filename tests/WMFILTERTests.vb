@@ -104,9 +104,14 @@ Public Class WMFILTERTests
             "<pagination><pagesize>1</pagesize><numelmt>2</numelmt><maxpages>2</maxpages><currentpage>2</currentpage></pagination>" &
             "<list><item><id><![CDATA[FLTPA]]></id><libelle><![CDATA[FLTPA]]></libelle></item></list>", l_strXml)
         Assert.StartsWith("<rwprivilege/>", CStr(Filter().GetCritere(Form("FILTERTYPE=filtertype2001&FIELD=3003"))))
-        Sql("DELETE FROM WMRIGHTUSER WHERE WMREID = 9801") : Sql("DELETE FROM UTILS WHERE VUNAME = 'FLTU1'")
-        Sql("INSERT INTO WMRIGHTUSER (WMREID, VUNAME) VALUES (9801, 'FLTU1')") : Sql("INSERT INTO UTILS (VUNAME, VPNAME, NOM_UTIL, PRENOM_UTIL) VALUES ('FLTU1', 'FLTPA', 'Durand', 'Ann')")
-        Assert.Contains("<id><![CDATA[FLTU1]]></id>", CStr(Filter().GetCritere(Form("FILTERTYPE=filtertype2003&FIELD=5001&word=dur"))))
+        Sql("DELETE FROM WMRIGHTUSER WHERE WMREID = 9801") : Sql("DELETE FROM UTILS WHERE VUNAME IN ('FLTU1', 'FLTU2')")
+        Sql("INSERT INTO WMRIGHTUSER (WMREID, VUNAME) VALUES (9801, 'FLTU1')") : Sql("INSERT INTO UTILS (VUNAME, VPNAME, NOM_UTIL, PRENOM_UTIL) VALUES ('FLTU1', 'FLTPA', 'Durand', 'Ann'), ('FLTU2', 'FLTPA', 'Martin', 'Leo')")
+        ' The user list of each filter type, narrowed by the word
+        For Each l_strField In {"2003&FIELD=5001", "2004&FIELD=6416", "2005&FIELD=7010", "2006&FIELD=8524"}
+            l_strXml = CStr(Filter().GetCritere(Form("FILTERTYPE=filtertype" & l_strField & "&word=dur")))
+            Assert.Contains("<id><![CDATA[FLTU1]]></id>", l_strXml)
+            Assert.DoesNotContain("FLTU2", l_strXml)
+        Next
         Assert.Contains("Unknown type", Assert.Throws(Of ApplicationException)(Function() Filter().GetCritere(Form("FILTERTYPE=2000&FIELD=2002"))).Message)
         Assert.Contains("Unknown field", Assert.Throws(Of ApplicationException)(Function() Filter().GetCritere(Form("FILTERTYPE=filtertype2000&FIELD=3002"))).Message)
     End Sub

@@ -123,6 +123,8 @@ Public Class WMHSTHistoryTests
         Dim l_strXml As String = Hst().HstMobileStatus("730910", "730950")
         Assert.StartsWith("<status idsign=""730910"" idcom=""730950""><row><col i=""STATUS""><![CDATA[1]]>", l_strXml)
         Assert.Equal(4, Split(l_strXml, "<row>").Length - 1)
+        ' The transfer alone: its two statuses
+        Assert.Equal(2, Split(CStr(Hst().HstMobileStatus("", "730950")), "<row>").Length - 1)
         Refused("Invalid Parameter", Function() Hst().HstMobileStatus("730910", "-2"))
     End Sub
 

@@ -31,6 +31,10 @@ Public Class WMMOBBANKTests
         Using l_oZip As New Compression.GZipStream(New MemoryStream(Convert.FromBase64String(Sql("SELECT ORIFILE FROM WMASISRFILE WHERE IDMESS = 'MOBMSG1'"))), Compression.CompressionMode.Decompress)
             Assert.Equal(s_strXml, New StreamReader(l_oZip).ReadToEnd())
         End Using
+        ' The Document element on the XML declaration's line
+        Imported(s_strXml.Replace("?>" & vbLf, "?>"))
+        Assert.Equal(2L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM WMASISRMODIF WHERE IDMESS = 'MOBMSG1'")))
+        Assert.Equal(2L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM WMASISRTRN WHERE IDMESS = 'MOBMSG1'")))
     End Sub
 
     <Fact>

@@ -60,6 +60,10 @@ Public Class WMRPTReportTests
     Public Sub RptSelect_ListsTheValuesTheUserMayChoose()
         Assert.Contains("<numelmt>2</numelmt><maxpages>1</maxpages><currentpage>1</currentpage></pagination><list><item><id><![CDATA[RPTE2]]></id></item><item><id><![CDATA[RPTE]]></id></item></list>", Report().RptSelect("10", "1", "10", "", "1"))
         Assert.Contains("<list><item><id><![CDATA[RPTC1]]></id></item></list>", Report().RptSelect("13", "1", "10", "RPTC1", "0"))
+        ' Partners (50) and banks (51) by ENTITE.TYPE_PARTENAIRE, narrowed by the prefix
+        Sql("DELETE FROM ENTITE WHERE VPNAME LIKE 'RPT%'; INSERT INTO ENTITE (VPNAME, TYPE_PARTENAIRE) VALUES ('RPTC1', 0), ('RPTC2', 0), ('RPTE', 1), ('RPTE2', 1)")
+        Assert.Contains("<list><item><id><![CDATA[RPTC2]]></id></item></list>", Report().RptSelect("50", "1", "10", "RPTC2", "0"))
+        Assert.Contains("<list><item><id><![CDATA[RPTE2]]></id></item></list>", Report().RptSelect("51", "1", "10", "RPTE2", "0"))
     End Sub
 
     <Fact>
@@ -94,6 +98,11 @@ Public Class WMRPTReportTests
             "<row><col i=""RPTGRPBY1""><![CDATA[RPTC1]]></col><col i=""SAMOUNT""><![CDATA[150", l_strXml)
         Assert.Contains("<col i=""NBRFILE""><![CDATA[2]]></col><col i=""NBRTRS""><![CDATA[3]]></col></row><row><col i=""RPTGRPBY1""><![CDATA[RPTC2]]></col><col i=""SAMOUNT""><![CDATA[0", l_strXml)
         Assert.EndsWith("</lstrow><devncv><row><col i=""DEVREF""><![CDATA[GBP]]></col></row></devncv></report>", l_strXml)
+        ' By protocol: an EBICS file's protocol is kept whole
+        Sql("INSERT INTO WMFILE (REFTFI, VPNAME, VCNAME, TYPEPTC, DEVREF, AMOUNT, NBR_TRANS, STATUS, STATUS_DATE) VALUES (7306, 'RPTE', 'RPTC1', 268435456, 'EUR', 40, 1, 3, {ts '2024-02-10 10:00:00'})")
+        Dim l_strId As String = Report().CreateRpt(Values("RPTTYPE=0&RPTNAME=Ebics&RPTPERIODCHK=P1&perioddatestart=2/1/2024&perioddateend=2/29/2024&listselected=2&RPTGRPBY1=11&RPTDATAFILTER1=268435456&RPTFMTTYPE=2")).ToString()
+        Report().GenIntermediateFile(l_strFile, l_strId, l_strFormat, l_strType, l_strAlert1, l_strAlert2, l_strName)
+        Assert.Contains("<lstrow><row><col i=""RPTGRPBY1""><![CDATA[268435456]]></col><col i=""SAMOUNT""><![CDATA[40", IO.File.ReadAllText(l_strFile))
     End Sub
 
     <Fact>
