@@ -2,7 +2,11 @@
 ' here. Only the members the code calls, handing on to MySqlConnector against the MariaDB
 ' stand-in (stubs/mariadb.sh). Recordsets are client-side copies of the rows; the `?` markers of
 ' a Command are bound to its parameters in Append order. Enum values are ADO's.
+' Three Oracle forms that MariaDB can't run, even in sql_mode=ORACLE, are written in MariaDB's
+' words before the SQL is sent (see Command.ToMariaDb): TO_CHAR(d,'DY','NLS_DATE_LANGUAGE=AMERICAN'),
+' SYSDATE - 7*n (days) and TO_CHAR(d,'IW') (ISO week).
 Imports System.Data
+Imports System.Text.RegularExpressions
 Imports MySqlConnector
 
 Namespace ADODB
@@ -159,7 +163,7 @@ Namespace ADODB
 
         Public Function Execute(Optional ByRef RecordsAffected As Object = Nothing, Optional ByRef Parameters As Object = Nothing, Optional ByVal Options As Integer = -1) As Recordset
             Dim l_oConn As MySqlConnection = ActiveConnection.Native
-            Using l_oCmd As New MySqlCommand(CommandText, l_oConn, ActiveConnection.Transaction)
+            Using l_oCmd As New MySqlCommand(ToMariaDb(CommandText), l_oConn, ActiveConnection.Transaction)
                 l_oCmd.CommandTimeout = CommandTimeout
                 Dim l_arrValues() As Object = If(TryCast(Parameters, Object()), Enumerable.Range(0, Me.Parameters.Count).Select(Function(i) Me.Parameters(i).Value).ToArray())
                 For Each l_objValue As Object In l_arrValues
@@ -175,6 +179,13 @@ Namespace ADODB
                     Return l_oRs
                 End Using
             End Using
+        End Function
+
+        ''' <summary>Oracle's day abbreviation, date less 7*n days and ISO week, as MariaDB writes them; nothing else changes.</summary>
+        Private Shared Function ToMariaDb(ByVal p_strSql As String) As String
+            p_strSql = Regex.Replace(p_strSql, "to_char\(([^(),]+),'DY','NLS_DATE_LANGUAGE=AMERICAN'\)", "ELT(WEEKDAY($1)+1,'MON','TUE','WED','THU','FRI','SAT','SUN')", RegexOptions.IgnoreCase)
+            p_strSql = Regex.Replace(p_strSql, "SYSDATE - 7\*(\d+)", "SYSDATE - INTERVAL 7*$1 DAY", RegexOptions.IgnoreCase)
+            Return Regex.Replace(p_strSql, "to_char\(([^(),]+),'IW'\)", "DATE_FORMAT($1,'%v')", RegexOptions.IgnoreCase)
         End Function
     End Class
 

@@ -115,6 +115,17 @@ Public Class WMHSTHistoryTests
         Assert.Contains("<col i=""REFTFI""><![CDATA[730910]]>", Hst().HstSignByUsr("1-0"))
         Assert.Equal(1, Split(Hst().HstSignByUsr("2-1"), "<row>").Length - 1)
         Refused("Period unknown.", Function() Hst().HstSignByUsr("2-9"))
+        ' "*": a count a day of this week so far (Monday 1), then one each of the three weeks before, as Oracle reads them (calendar year, ISO week)
+        Sql("INSERT INTO WMFILE (REFTFI,VPNAME,AMOUNT,DEVREF) VALUES (730913,'HSTH',1,'EUR'),(730914,'HSTH',1,'EUR'),(730915,'HSTH',1,'EUR');
+             INSERT INTO WMSTATUS_S_TFI (REF_TFI,STATUS,STATUS_DATE,STATUS_VUNAME) VALUES (730913,11018,SYSDATE - INTERVAL 7 DAY,'UHSTH'),
+             (730914,11018,SYSDATE - INTERVAL 14 DAY,'UHSTH'),(730915,11018,SYSDATE - INTERVAL 21 DAY,'UHSTH'),(730915,11019,SYSDATE - INTERVAL 21 DAY,'UHSTH')")
+        Dim l_arrDates As Date() = {Date.Today, Date.Today, Date.Today.AddDays(-1), Date.Today.AddDays(-7), Date.Today.AddDays(-14), Date.Today.AddDays(-21), Date.Today.AddDays(-21)}
+        Dim l_iDow As Integer = (CInt(Date.Today.DayOfWeek) + 6) Mod 7 + 1
+        Dim l_lstCounts = Enumerable.Range(0, l_iDow).Select(Function(k) l_arrDates.Count(Function(d) d = Date.Today.AddDays(-k))).Concat(
+            Enumerable.Range(1, 3).Select(Function(n) l_arrDates.Count(Function(d) d.Year = Date.Today.AddDays(-7 * n).Year AndAlso Globalization.ISOWeek.GetWeekOfYear(d) = Globalization.ISOWeek.GetWeekOfYear(Date.Today.AddDays(-7 * n))))).ToList()
+        Assert.Equal($"<hstsignusr dow=""{l_iDow}"">" & String.Concat(l_lstCounts.Select(Function(c, i) $"<cn i=""{i}"">{c}</cn>")) & "</hstsignusr>", CStr(Hst().HstSignByUsr("*")))
+        ' The week code of three weeks back lists its two signatures
+        Assert.Equal(2, Split(Hst().HstSignByUsr(l_iDow & "-" & (l_iDow + 2)), "<col i=""REFTFI""><![CDATA[730915]]>").Length - 1)
     End Sub
 
     <Fact>
