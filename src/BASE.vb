@@ -283,8 +283,8 @@ Public Class BASE
         ' This keeps TIMEOUT in step with the default of 30 seconds, giving 30000.
         TIMEOUT = m_iDbTo * 1000
         ' All instances share one semaphore with a single slot. Only the first construction
-        ' creates it, and later instances reuse it.
-        If g_Semaphore Is Nothing Then g_Semaphore = New Semaphore(1, 1)
+        ' sets it, even when two run at once, and later instances reuse it.
+        If g_Semaphore Is Nothing Then Interlocked.CompareExchange(g_Semaphore, New Semaphore(1, 1), Nothing)
     End Sub
 
 #End Region

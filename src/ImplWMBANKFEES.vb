@@ -470,6 +470,7 @@ Public Class ImplWMBANKFEES
 
         Catch e As Exception
             Dim m_oRdset1 As ADODB.Recordset = Nothing
+            If m_objXmlDoc IsNot Nothing Then m_objXmlDoc.CloseDoc()
             FreeDbContext(m_oRdset1, m_oCmd1, m_oCn1, m_intTB)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
@@ -1251,7 +1252,7 @@ Public Class ImplWMBANKFEES
 
                         m_objNodeIterCalMethodD = m_objNodeChildIter.Current.Select(p_strNameSpace & "TaxClctn/" & p_strNameSpace & "MtdD", nsmgr)
 
-                        If Not m_objNodeIterCalMethodD Is Nothing Then
+                        If Not m_objNodeIterCalMethodD Is Nothing AndAlso m_objNodeIterCalMethodD.Count >= 1 Then
 
                             m_strGuidCalMethodD = Guid.NewGuid()
 
@@ -1882,6 +1883,9 @@ Public Class ImplWMBANKFEES
     End Function
 
 
+    ' The services of the statements the user holds a right on, as the fee-type reports read them.
+    Private Const m_RIGHTSRVC As String = " AND WMCAMT086LSTSRVCFACT.IDSTMT IN (SELECT WMCAMT086FEESSTMT.IDSTMT FROM WMCAMT086FEESSTMT, WMCAMT086FILE, WMRIGHTENTITY, WMRIGHTUSER WHERE WMCAMT086FEESSTMT.IDFILE = WMCAMT086FILE.IDFILE AND WMRIGHTENTITY.VPNAME = WMCAMT086FILE.VPNAME AND WMRIGHTENTITY.VXNAME = WMCAMT086FILE.VXNAME AND WMRIGHTENTITY.VCNAME = WMCAMT086FILE.VCNAME AND WMRIGHTENTITY.PROTOCOLE = WMCAMT086FILE.PROTOCOLE AND WMRIGHTENTITY.CONTRACTMODE = 0 AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID AND WMRIGHTUSER.VUNAME = ?) "
+
     Public Function m_GetModeCalc(ByVal p_strCmonsvrcid As String, ByVal p_strCmonsvrcidissr As String, ByVal p_strMethod As String, ByRef p_oCmd As ADODB.Command, ByVal p_strWhere As String, Optional ByVal p_strSenderid As String = Nothing,
                                   Optional ByVal p_strBksvrcid As String = Nothing) As String
 
@@ -1937,10 +1941,11 @@ Public Class ImplWMBANKFEES
 
             End If
 
+            m_vSQL.Append(m_RIGHTSRVC)
 
             p_oCmd.CommandText = m_vSQL.ToString
 
-            m_oRdset = p_oCmd.Execute
+            m_oRdset = p_oCmd.Execute(, New Object() {User_Name})
 
             If Not m_oRdset.EOF Then
 
@@ -2030,9 +2035,11 @@ Public Class ImplWMBANKFEES
 
             End If
 
+            m_vSQL.Append(m_RIGHTSRVC)
+
             p_oCmd.CommandText = m_vSQL.ToString
 
-            m_oRdset = p_oCmd.Execute
+            m_oRdset = p_oCmd.Execute(, New Object() {User_Name})
 
             If Not m_oRdset.EOF Then
 
@@ -2085,12 +2092,13 @@ Public Class ImplWMBANKFEES
             m_vSQL.Append(p_strCmonsvrcidissr.Replace("'", "''"))
             m_vSQL.Append("' ")
             m_vSQL.Append(p_strWhere)
+            m_vSQL.Append(m_RIGHTSRVC)
             m_vSQL.Append("GROUP BY WMCAMT086FEESSTMT.CASHACCTID) T")
 
 
             p_oCmd.CommandText = m_vSQL.ToString
 
-            m_oRdset = p_oCmd.Execute
+            m_oRdset = p_oCmd.Execute(, New Object() {User_Name})
 
             If Not m_oRdset.EOF Then
                 While Not m_oRdset.EOF
@@ -2264,6 +2272,7 @@ Public Class ImplWMBANKFEES
             End If
 
             m_vReturn.Append("</devref>")
+            m_oRdset.Close()
 
 
             m_strSqlQuery.Append("SELECT ")
@@ -2672,6 +2681,7 @@ Public Class ImplWMBANKFEES
             End If
 
             m_vReturn.Append("</devref>")
+            m_oRdset.Close()
 
 
             m_strSqlQuery.Append("SELECT WMCAMT086FEESSTMT.SENDERID,WMCAMT086LSTSRVCFACT.BKSVRCID,")

@@ -554,6 +554,9 @@ Public Class ImplWMFILTER
                l_oRs.MoveNext
            End While
 
+           l_oRs.Close()
+           l_oRs = Nothing
+
        Catch ex As Exception
            FreeDbContext(l_oRs, Nothing, Nothing, 0)
 
@@ -1540,7 +1543,11 @@ Public Class ImplWMFILTER
 
                If Not String.IsNullOrEmpty(p_strCurrentPage) Then
                    l_oRs.Move((CInt(p_strCurrentPage) - 1) * CInt(p_strPageSize))
-                   l_arrFilter = l_oRs.GetRows(CInt(p_strPageSize))
+                   If Not l_oRs.EOF Then
+                       l_arrFilter = l_oRs.GetRows(CInt(p_strPageSize))
+                   Else
+                       l_arrFilter = Array.CreateInstance(GetType(System.String), 0, 0)
+                   End If
                Else
                    l_arrFilter = l_oRs.GetRows(CInt(p_strPageSize))
                End If

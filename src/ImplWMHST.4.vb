@@ -474,7 +474,11 @@ Partial Public Class ImplWMHST
                 If Not String.IsNullOrEmpty(p_strCurrentPage) Then
                     '-- S'il existe une page courante
                     L_RsADO.Move(((CType(p_strCurrentPage, Integer)) - 1) * (CType(p_strPageSize, Integer)))
-                    L_tabValues2 = L_RsADO.GetRows(CType(p_strPageSize, Integer))
+                    If Not L_RsADO.EOF Then
+                        L_tabValues2 = L_RsADO.GetRows(CType(p_strPageSize, Integer))
+                    Else
+                        L_tabValues2 = Array.CreateInstance(GetType(System.String), 0, 0)
+                    End If
                 Else
                     L_tabValues2 = L_RsADO.GetRows(CType(p_strPageSize, Integer))
                 End If

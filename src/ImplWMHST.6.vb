@@ -261,6 +261,9 @@ Partial Public Class ImplWMHST
             ' ************************************************** 
             m_sql.Append(" SELECT STATUS,STATUS_DATE,STATUS_FULLVUNAME,OP_DATE,AMOUNT,CURRENCY_AMOUNT,ACCT_FROM,CAUSE,IDCAUSE from STATUS_VIR where IDTRSVIR=")
             m_sql.Append(p_strIdTrs)
+            ' Only a transaction of the history the security test passed.
+            m_sql.Append(" AND IDTRSVIR IN (SELECT IDTRSVIR FROM PAYCORRID WHERE IDFIC = ?)")
+            m_cmdExec.Parameters.Append(m_cmdExec.CreateParameter("IDFIC", 131, 1, , p_strHstId))
             m_sql.Append(" ORDER BY STATUS_DATE DESC")
             m_cmdExec.CommandText = m_sql.ToString
             m_rs = m_cmdExec.Execute
@@ -480,7 +483,11 @@ Partial Public Class ImplWMHST
             If Not m_rs.EOF Then
                 If Not String.IsNullOrEmpty(p_strCurrentPage) Then
                     m_rs.Move((CType(p_strCurrentPage, Integer) - 1) * CType(p_strPageSize, Integer))
-                    m_res = m_rs.GetRows(CType(p_strPageSize, Integer))
+                    If Not m_rs.EOF Then
+                        m_res = m_rs.GetRows(CType(p_strPageSize, Integer))
+                    Else
+                        m_res = Array.CreateInstance(GetType(System.String), 0, 0)
+                    End If
                 Else
                     m_res = m_rs.GetRows(CType(p_strPageSize, Integer))
                 End If

@@ -172,7 +172,8 @@ End Function
 
 	''' <summary>
 	''' Returns the pagination block followed by one page of AP_EXEC_HST rows for the series and
-	''' batch. The lsthstap element is added only when rows exist.
+	''' batch. The lsthstap element is added only when the series has rows; a page past the last
+	''' gives it empty.
 	''' </summary>
 	Public Function ImplPayEditHstSeries(ByVal p_strIdSerie As String, ByVal p_strIdBatch As String, ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strHstId As String) As String
 
@@ -216,6 +217,7 @@ End Function
 			If Not l_recRecordset.EOF Then
 				l_strStatus = l_recRecordset.Fields.Item("STATUS").Value.ToString
 			End If
+			l_recRecordset.Close()
 
 			l_strSQLNumElmt.Append("SELECT COUNT(*) AS NUMELMNT FROM AP_EXEC_HST WHERE AP_EXEC_HST.IDAP = ")
 			l_strSQLNumElmt.Append(Long.Parse(p_strIdSerie))
@@ -246,7 +248,11 @@ End Function
 					' and reads rows 41 to 60. GetRows returns fewer rows when fewer remain. An
 					' empty page number reads the first page.
 					l_recRecordset.Move((CInt(p_strCurrentPage) - 1) * CInt(p_strPageSize))
-					l_arrResult = l_recRecordset.GetRows(CInt(p_strPageSize))
+					If Not l_recRecordset.EOF Then
+						l_arrResult = l_recRecordset.GetRows(CInt(p_strPageSize))
+					Else
+						l_arrResult = Array.CreateInstance(GetType(System.String), 0, 0)
+					End If
 				Else
 					l_arrResult = l_recRecordset.GetRows(CInt(p_strPageSize))
 				End If

@@ -64,6 +64,7 @@ Partial Public Class ImplWMHST
             If (CLng(l_oRecordset.Fields("CNT").Value) = 0) Then
                 RaiseComException("YOU DO NOT HAVE ENOUGH RIGHT")
             End If
+            l_oRecordset.Close()
         Catch l_excError As Exception
             ' Only the recordset is released here. The command and its connection belong to the
             ' caller, so empty ones are passed.
@@ -184,7 +185,7 @@ Partial Public Class ImplWMHST
         Dim l_tabNbRef As String()
         Dim l_lngI As Integer
         Dim l_strHstid As String
-        ' One File object serves every id in the list. Its properties are overwritten for each row
+        ' One File object serves every id in the list. Its properties are set anew for each row
         ' found.
         Dim l_oFileLinkRet As New SERVERCOMLib.File
         ImplRetryRecv = 0
@@ -247,6 +248,8 @@ Partial Public Class ImplWMHST
                         End If
                         If Not l_oRecordset.Fields("NUMREQEX").Value Is DBNull.Value Then
                             l_oFileLinkRet.Reference = l_oRecordset.Fields("NUMREQEX").Value
+                        Else
+                            l_oFileLinkRet.Reference = ""
                         End If
                         ' A record is written only when Recv reports success. It uses the
                         ' RequestID the File holds after the call and the database's {fn now()} as
@@ -350,6 +353,8 @@ Partial Public Class ImplWMHST
                         End If
                         If Not l_oRecordset.Fields("NUMREQEX").Value Is DBNull.Value Then
                             l_oFileLinkRet.Reference = l_oRecordset.Fields("NUMREQEX").Value
+                        Else
+                            l_oFileLinkRet.Reference = ""
                         End If
                         ' A NULL IDFICVFS is sent as FileID 0.
                         If l_oRecordset.Fields("IDFICVFS").Value Is DBNull.Value Then

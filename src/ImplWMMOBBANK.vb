@@ -382,6 +382,7 @@ Public Class ImplWMMOBBANK
 
         Catch ErrComObj As System.Exception
 
+            If m_objFastXmlFile IsNot Nothing Then m_objFastXmlFile.CloseDoc()
             FreeDbContext(Nothing, m_oCmd, m_oCn, m_lngBeginTrans)
 
             If (Not WriteStackTrace) Then

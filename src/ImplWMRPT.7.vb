@@ -319,7 +319,8 @@ Partial Public Class ImplWMRPT
 
                 If String.Compare(p_objValues.Item("ELMNTMESUREPAY").ToString(), "3") = 0 Then
 
-                    If p_objValues.Item("AMOELMNTMESU3") IsNot Nothing Then
+                    If p_objValues.Item("AMOELMNTMESU3") IsNot Nothing AndAlso
+                       String.IsNullOrEmpty(p_objValues.Item("AMOELMNTMESU3").ToString()) = False Then
                         l_strbSqlSp.Append("INSERT INTO WMREPORTDATA (RPTDATANAME,RPTID,TFLOAT) VALUES ('AMOELMNTMESU3',")
                         l_strbSqlSp.Append(p_lngIdRpt)
                         l_strbSqlSp.Append(",")

@@ -511,7 +511,7 @@ Partial Public Class ImplWMRPT
                     l_strOutPut.Append("]]></srvc>")
 
                     l_strOutPut.Append("<id>")
-                    l_strOutPut.Append(l_clRS.Fields("ID").Value)
+                    l_strOutPut.Append(XmlEncode(l_clRS.Fields("ID").Value.ToString))
                     l_strOutPut.Append("</id>")
 
                     l_strOutPut.Append("<label><![CDATA[")
@@ -645,7 +645,7 @@ Partial Public Class ImplWMRPT
                     l_strOutPut.Append("]]></srvc>")
 
                     l_strOutPut.Append("<id>")
-                    l_strOutPut.Append(l_clRS.Fields("ID").Value)
+                    l_strOutPut.Append(XmlEncode(l_clRS.Fields("ID").Value.ToString))
                     l_strOutPut.Append("</id>")
 
                     l_strOutPut.Append("<label><![CDATA[")

@@ -40,18 +40,22 @@ Imports System.Runtime.InteropServices
 
 
     Public Function AuditUsrOnlineBanking(ByVal p_strWhere As String, ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strFieldId As String, ByVal p_strOrderBy As String, ByVal p_iFilterId As Integer, ByVal p_iModelId As Integer) As String Implements _WMRPT.AuditUsrOnlineBanking
+        CtrlParam(If(p_strWhere Is Nothing, "", p_strWhere), "^[^;]+$|^$", "") 'Where sql text
         AuditUsrOnlineBanking = ImplAuditUsrOnlineBanking(p_strWhere, p_strCurrentPage, p_strPageSize, p_strFieldId, p_strOrderBy, p_iFilterId, p_iModelId)
     End Function
 
     Public Function AuditUsrPayTrs(ByVal p_strWhere As String, ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strFieldId As String, ByVal p_strOrderBy As String, ByVal p_iFilterId As Integer, ByVal p_iModelId As Integer) As String Implements _WMRPT.AuditUsrPayTrs
+        CtrlParam(If(p_strWhere Is Nothing, "", p_strWhere), "^[^;]+$|^$", "") 'Where sql text
         AuditUsrPayTrs = ImplAuditUsrPayTrs(p_strWhere, p_strCurrentPage, p_strPageSize, p_strFieldId, p_strOrderBy, p_iFilterId, p_iModelId)
     End Function
 
     Public Function AuditUsrPayRm(ByVal p_strWhere As String, ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strFieldId As String, ByVal p_strOrderBy As String, ByVal p_iFilterId As Integer, ByVal p_iModelId As Integer) As String Implements _WMRPT.AuditUsrPayRm
+        CtrlParam(If(p_strWhere Is Nothing, "", p_strWhere), "^[^;]+$|^$", "") 'Where sql text
         AuditUsrPayRm = ImplAuditUsrPayRm(p_strWhere, p_strCurrentPage, p_strPageSize, p_strFieldId, p_strOrderBy, p_iFilterId, p_iModelId)
     End Function
 
     Public Function AuditUsrSign(ByVal p_strWhere As String, ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strFieldId As String, ByVal p_strOrderBy As String, ByVal p_iFilterId As Integer, ByVal p_iModelId As Integer) As String Implements _WMRPT.AuditUsrSign
+        CtrlParam(If(p_strWhere Is Nothing, "", p_strWhere), "^[^;]+$|^$", "") 'Where sql text
         AuditUsrSign = ImplAuditUsrSign(p_strWhere, p_strCurrentPage, p_strPageSize, p_strFieldId, p_strOrderBy, p_iFilterId, p_iModelId)
     End Function
 

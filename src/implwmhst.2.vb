@@ -105,8 +105,10 @@ Partial Public Class ImplWMHST
                     End If
                 End If
                 If p_ParamHashTable.ContainsValue("2014") Then
-                    l_strSqlfield.Append(",WMFILE.DEVREF")
-                    p_ParamHashTable.Add("DEVREF", "2015")
+                    If Not p_ParamHashTable.ContainsValue("2015") Then
+                        l_strSqlfield.Append(",WMFILE.DEVREF")
+                        p_ParamHashTable.Add("DEVREF", "2015")
+                    End If
                     If Not p_ParamHashTable.ContainsValue("2010") And Not p_ParamHashTable.ContainsValue("2010BIS") Then
                         l_strSqlfield.Append(",WMFILE.STATUS")
                         p_ParamHashTable.Add("STATUS", "2010BIS")

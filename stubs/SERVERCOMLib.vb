@@ -1,6 +1,6 @@
 ' Stand-in for SERVERCOMLib.File, the client of the maker's file-transfer server, which commands
-' other machines and is not rebuilt here. It keeps the request the code sets up, accepts it, and
-' hands back a new request id for each call.
+' other machines and is not rebuilt here. It records the request the code sets up (Requests),
+' accepts it, and hands back a new request id for each call.
 Namespace SERVERCOMLib
 
     Public Class File
@@ -14,8 +14,12 @@ Namespace SERVERCOMLib
         Public Property FileID As String
         Public Property RequestID As String
 
+        ''' <summary>The requests asked, as "entity/service/client ref reference", oldest first.</summary>
+        Public Shared ReadOnly Requests As New List(Of String)
+
         ''' <summary>Asks the server to receive the transfer again: accepted.</summary>
         Public Function Recv() As Integer
+            Requests.Add(EntityName & "/" & ServiceName & "/" & ClientName & " ref " & Reference)
             RequestID = Guid.NewGuid().ToString("N").Substring(0, 16).ToUpperInvariant()
             Return 1
         End Function

@@ -91,8 +91,8 @@ Public Class WMBANKFEESTests
     <Fact>
     Public Sub TypeFees_TotalsTheFeesByCommonCodeAndCurrency()
         RatesInPlace()
-        ' The counts read the services of every file: none of this class's codes but its own.
-        Sql("DELETE FROM WMCAMT086LSTSRVCFACT WHERE CMONSVRCIDISSR = 'BFT'")
+        ' The counts read the services of the user's statements alone: not one of a statement of no file of theirs.
+        Sql("DELETE FROM WMCAMT086LSTSRVCFACT WHERE IDSTMT = -1; INSERT INTO WMCAMT086LSTSRVCFACT (IDSTMT, CMONSVRCID, CMONSVRCIDISSR, SVRCPRICMTD, PMTMTD) VALUES (-1, 'BF0101', 'BFT', 'UPRC', 'PVCH')")
         Dim l_strXml As String = Imported().TypeFees("")
         Assert.Contains("<col i=""CMONSVRCID""><![CDATA[BF0101]]></col><col i=""CMONSVRCIDISSR""><![CDATA[BFT]]></col><col i=""TOT_SVRCVOL""><![CDATA[10.00000]]>", l_strXml)
         ' BF0101 is priced by unit and paid by voucher twice, on two accounts.

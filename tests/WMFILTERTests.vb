@@ -47,6 +47,7 @@ Public Class WMFILTERTests
         Assert.Contains("<id>" & l_arrIds(2) & "</id><libelle><![CDATA[FLT shared]]></libelle><type>2000</type><util/></item>", l_strXml)
         Assert.DoesNotContain("FLT private", l_strXml)
         Assert.EndsWith("<item><id>" & l_arrIds(2) & "</id><libelle><![CDATA[FLT shared]]></libelle><type>2000</type><util/></item></list>", CStr(Filter().LstFilter("2", "2", "2000,2001")))
+        Assert.EndsWith("<currentpage>3</currentpage></pagination><list></list>", CStr(Filter().LstFilter("3", "2", "2000,2001")))
     End Sub
 
     <Fact>

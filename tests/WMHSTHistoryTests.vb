@@ -7,7 +7,7 @@ Public Class WMHSTHistoryTests
             DELETE FROM SRVC WHERE VXNAME IN ('SVHIN','SVHOUT'); DELETE FROM HST_TRF WHERE HSTID BETWEEN 730900 AND 730999;
             DELETE FROM COMRELANCE WHERE HSTID BETWEEN 730900 AND 730999; DELETE FROM WMFILE WHERE VPNAME = 'HSTH';
             DELETE FROM WMSTATUS_S_TFI WHERE REF_TFI BETWEEN 730900 AND 730999; DELETE FROM EVENT WHERE IDINT LIKE 'HSTH%';
-            DELETE FROM ARC_FIC WHERE ID_ARC = 'HSTHARC1'; DELETE FROM ELEMENTPAY WHERE IDFILTER BETWEEN 730900 AND 730902;
+            DELETE FROM ARC_FIC WHERE ID_ARC = 'HSTHARC1'; DELETE FROM ELEMENTPAY WHERE IDFILTER BETWEEN 730900 AND 730903;
             INSERT INTO WMRIGHTENTITY (WMREID,VPNAME,VXNAME,VCNAME,PROTOCOLE,CONTRACTMODE) VALUES (730900,'HSTH','SVHIN','CLIH',3,0),(730900,'HSTH','SVHOUT','CLIH',3,0);
             INSERT INTO WMRIGHTUSER (WMREID,VUNAME) VALUES (730900,'UHSTH'); INSERT INTO SRVC (VXNAME,CAT_SERVICE) VALUES ('SVHIN',4),('SVHOUT',1);
             INSERT INTO HST_TRF (HSTID,IDFICVFS,IDFICARCVFS,NUMREQINT,DATETIME,TYPE,TYPE_PTC,MODETRF,ACCES,VPNAME,VCNAME,VFNAME,VBNAME,NOMDOM,SECLIBRC) VALUES
@@ -22,8 +22,8 @@ Public Class WMHSTHistoryTests
              (730911,11020,SYSDATE,'UHSTH'),(730911,11040,SYSDATE,'UHSTH'),(730912,11021,SYSDATE - INTERVAL 1 DAY,'UHSTH');
             INSERT INTO EVENT (IDINT,NOMMODULE,TYPE_EVT,DATETIME_EVT,LIBELLE1) VALUES ('HSTHREQ1','P5CCOM',7,SYSDATE,'exit ok'),
              ('HSTHS1','P5CPDS',8,SYSDATE,'sign 730910 done'),('HSTHS2','P5CPDS',9,SYSDATE,'ref:730910 done');
-            INSERT INTO ELEMENTPAY (IDFILTER,SELECTION,NATURE) VALUES (730900,'WMFILE.STATUS = 11018',1),(730901,'WMFILE.REFTFI',2000),(730901,'WMFILE.AMOUNT',2014),(730902,'HST_TRF.ACCES = 1',1)")
-        Sql("INSERT INTO ARC_FIC (ID_ARC,INFO_COMP) VALUES ('HSTHARC1',?); UPDATE HST_TRF SET NOMFICTRACE = ? WHERE HSTID = 730901", InfoComp(), s_strTrace)
+            INSERT INTO ELEMENTPAY (IDFILTER,SELECTION,NATURE) VALUES (730900,'WMFILE.STATUS = 11018',1),(730901,'WMFILE.REFTFI',2000),(730901,'WMFILE.AMOUNT',2014),(730902,'HST_TRF.ACCES = 1',1),(730903,'WMFILE.AMOUNT',2014),(730903,'WMFILE.DEVREF',2015)")
+        Sql("INSERT INTO ARC_FIC (ID_ARC,INFO_COMP) VALUES ('HSTHARC1',?); UPDATE HST_TRF SET NOMFICTRACE = ?, NUMREQEX = 'EXT1' WHERE HSTID = 730901", InfoComp(), s_strTrace)
     End Sub
 
     ''' <summary>The 120-byte Infos_Complement record: Ansi strings, Int32 aligned on 4 (Pack:=4).</summary>
@@ -69,6 +69,8 @@ Public Class WMHSTHistoryTests
         Assert.Contains("<lstfield filedid=""2000"" orderby=""desc""><item i=""2000""/><item i=""2014""/></lstfield>", l_strXml)
         Assert.Contains("<col i=""2000""><![CDATA[730910]]></col><col i=""2014""><![CDATA[1250.50]]></col><col i=""2008BIS""><![CDATA[730960]]></col>", l_strXml)
         Assert.EndsWith("<col i=""2010BIS""><![CDATA[11018]]></col></row></lstfile>", l_strXml)
+        ' A model that shows the currency beside the amount selects it once.
+        Assert.Contains("<col i=""2014""><![CDATA[1250.50]]></col><col i=""2015""><![CDATA[EUR]]></col><col i=""2000BIS"">", Hst().LstFile("", "1", "10", "0", "0", "", "", 0, 730903))
         Refused("Invalid Parameter", Function() Hst().LstFile("1=1; DROP TABLE WMFILE", "1", "10", "0", "0", "", "", 0, 0))
     End Sub
 
@@ -141,13 +143,16 @@ Public Class WMHSTHistoryTests
 
     <Fact>
     Public Sub RetryRecvAndRetrySend_AskTheTransferServerAndRecordTheRequest()
+        SERVERCOMLib.File.Requests.Clear()
         Assert.Equal(0, CInt(Hst().RetryRecv("µREF_1=730901µREF_2=730903µREF_3=730999")))
-        Assert.Equal(0, CInt(Hst().RetrySend("µREF_1=730902")))
-        Assert.Equal(3L, CLng(Sql("SELECT COUNT(*) FROM COMRELANCE WHERE HSTID IN (730901,730902,730903) AND LENGTH(CHILDNUMREQINT) = 16")))
+        Assert.Equal(0, CInt(Hst().RetrySend("µREF_1=730901µREF_2=730902")))
+        ' A transfer with no external reference is asked with none, not with the one asked before it.
+        Assert.Equal({"HSTH/SVHIN/CLIH ref EXT1", "HSTH/SVHIN/CLIH ref ", "HSTH/SVHIN/CLIH ref EXT1", "HSTH/SVHIN/CLIH ref "}, SERVERCOMLib.File.Requests)
+        Assert.Equal(4L, CLng(Sql("SELECT COUNT(*) FROM COMRELANCE WHERE HSTID IN (730901,730902,730903) AND LENGTH(CHILDNUMREQINT) = 16")))
         Assert.Equal(1, CInt(Hst().RetryRecv("730901")))
         Refused("YOU DO NOT HAVE ENOUGH PRIVILEGES.", Function() Hst(False).RetrySend("µREF_1=730902"))
         Refused("Invalid Parameter", Function() Hst().RetryRecv("µREF_1=1 OR 1=1"))
-        Assert.Equal(3L, CLng(Sql("SELECT COUNT(*) FROM COMRELANCE WHERE HSTID BETWEEN 730900 AND 730999")))
+        Assert.Equal(4L, CLng(Sql("SELECT COUNT(*) FROM COMRELANCE WHERE HSTID BETWEEN 730900 AND 730999")))
     End Sub
 
     <Fact>

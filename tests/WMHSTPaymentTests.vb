@@ -48,6 +48,7 @@ INSERT INTO AP_EXEC_HST (IDAP, IDBATCH, STATUS, LABEL, DATE_BEGIN, DATE_END, IDJ
         Assert.Equal(2, l_strXml.Split("<row>").Length - 1)
         Assert.Contains("<idremise>8630002</idremise><vir_type>2</vir_type><status>5</status><rec_date>02/05/2024</rec_date>", l_strXml)
         Assert.Contains("<lib_remise><![CDATA[Salaries]]>", l_strXml)
+        Assert.EndsWith("<currentpage>2</currentpage></pagination><lsthstrm></lsthstrm>", Hst().PayLstHstRm("8620001", "", "2", "10"))
         Assert.DoesNotContain("Salaries", Hst().PayLstHstRm("8620001", " AND REMISE.STATUS = 5", "1", "10"))
     End Sub
 
@@ -81,6 +82,8 @@ INSERT INTO AP_EXEC_HST (IDAP, IDBATCH, STATUS, LABEL, DATE_BEGIN, DATE_END, IDJ
         Assert.StartsWith("<strs><row><status>3001</status><status_date>02/04/2024 12:00:00</status_date>", l_strXml)
         Assert.Contains("<amount></amount><acct_from>FR76001</acct_from><cause><![CDATA[SWIFT nok]]></cause><idcause>12</idcause>", l_strXml)
         Assert.Contains("<op_date>02/04/2024</op_date><amount>100.50</amount><currency_amount>EUR</currency_amount>", l_strXml)
+        ' A transfer of another history of the user's is not shown through this one.
+        Assert.Equal("<strs></strs>", Hst().PayHstTrsStatusList("8640001", "8620003"))
     End Sub
 
     <Fact>
@@ -88,6 +91,7 @@ INSERT INTO AP_EXEC_HST (IDAP, IDBATCH, STATUS, LABEL, DATE_BEGIN, DATE_END, IDJ
         Assert.EndsWith("<numelmt>1</numelmt><maxpages>1</maxpages><currentpage>1</currentpage></pagination><hstbatch><row><idbatch>8650001</idbatch><app_desc><![CDATA[February run]]></app_desc>" &
             "<imptype>vdom</imptype><level>2</level><s>4</s><hstap><datatype>12</datatype><idap>8660001</idap><s>2</s><b>U1</b></hstap></row></hstbatch>", Hst().PayBatchHstList("", "10", "8620001", ""))
         Assert.DoesNotContain("<hstbatch>", Hst().PayBatchHstList("", "10", "8620001", " AND PAYBATCH.STATUS = 9"))
+        Assert.EndsWith("<currentpage>2</currentpage></pagination><hstbatch></hstbatch>", Hst().PayBatchHstList("2", "10", "8620001", ""))
     End Sub
 
     <Fact>
@@ -102,6 +106,7 @@ INSERT INTO AP_EXEC_HST (IDAP, IDBATCH, STATUS, LABEL, DATE_BEGIN, DATE_END, IDJ
         Assert.Contains("<lsthstap idbatch=""8650001"" idap=""8660001"" s=""2""><row><s>1</s><label><![CDATA[Convert]]></label><dateb>02/03/2024 08:10:00</dateb>", l_strXml)
         Assert.EndsWith("<row><s>0</s><label><![CDATA[Send]]></label><dateb></dateb><datee></datee><rpt></rpt><rj></rj><idjob>12</idjob>" &
             "<idtask></idtask><tasktype></tasktype></row></lsthstap>", l_strXml)
+        Assert.EndsWith("<currentpage>2</currentpage></pagination><lsthstap idbatch=""8650001"" idap=""8660001"" s=""2""></lsthstap>", Hst().PayEditHstSeries("8660001", "8650001", "2", "10", "8620001"))
     End Sub
 
     <Fact>

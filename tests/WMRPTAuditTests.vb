@@ -40,8 +40,8 @@ INSERT INTO HST_TRF (HSTID,VPNAME,VCNAME,VFNAME,NOMDOM,TYPE_PTC,MODETRF,ACCES,TY
 INSERT INTO AFGRPENTLIST (VPNAME,VPNAMEPRINCI) VALUES ('RASUB','RAENT'); INSERT INTO AFRIGHTUSER (WMREID,VUNAME) VALUES (71302,'RAUSR');
 INSERT INTO AFLISTANOVIR (AFVPNAME,VPNAME,VXNAME,VCNAME,PROTOCOLE,STATUS) VALUES ('RAENT','RAENT','RAX1','RACLI',1,1),('RASUB','RAENT','RAX1','RACLI',1,1),('RAOTH','RAENT','RAX1','RACLI',1,1),
  ('RAENT','RAENT','RAX1',NULL,1,1),('RAENT','RAENT','RAX1','RACLI',1,2);
-INSERT INTO VIR_TEMPLATE (TEMPLATE_NAME,VPNAME,VIR_TYPE,AS_IMPORT,IDCAT,ACTIF,ACCT_FROM,BENEF_NAME) VALUES ('RA-T1','RAENT',1,0,10,1,NULL,NULL),('RA-T2','RAENT',2,0,10,1,'FR761',NULL),
- ('RA-T3','RAENT',3,0,10,1,'FR999',NULL),('RA-T4','RAENT',4,0,11,1,NULL,NULL),('RA-T5','RAENT',5,0,10,0,NULL,NULL),('RA-T6','RAENT',6,0,10,1,NULL,'Benef A'),('RA-T7','RAENT',6,0,10,1,NULL,NULL);
+INSERT INTO VIR_TEMPLATE (TEMPLATE_NAME,VPNAME,VIR_TYPE,AS_IMPORT,IDCAT,ACTIF,ACCT_FROM,BENEF_NAME) VALUES ('RA-T1','RAENT',1,0,10,1,NULL,NULL),('RA-T2 & Co','RAENT',2,0,10,1,'FR761',NULL),
+ ('RA-T3','RAENT',3,0,10,1,'FR999',NULL),('RA-T4','RAENT',4,0,11,1,NULL,NULL),('RA-T5','RAENT',5,0,10,0,NULL,NULL),('RA-T6 & Co','RAENT',6,0,10,1,NULL,'Benef A'),('RA-T7','RAENT',6,0,10,1,NULL,NULL);
 INSERT INTO USCPT (VUNAME,COMPTE) VALUES ('RAUSR','FR761'); INSERT INTO AUTOACCTRANS (VUNAME,IDCAT) VALUES ('RAUSR',11); INSERT INTO AUTOACCMOD (VUNAME,VIR_TYPE,TEMPLATE_NAME) VALUES ('RAUSR',6,'RA-T7');
 INSERT INTO BENEF (VPNAME,BENEF_NAME) VALUES ('RAENT','Benef A'); INSERT INTO CAT_TRANS_PAY (IDCAT,VPNAME,LIBELLE,TYPETRANS) VALUES (71301,'RAENT','Cat B',2),(71302,'RAENT','Cat A',1),(71303,'RAENT','Cat Z',7)"
 
@@ -109,8 +109,8 @@ INSERT INTO BENEF (VPNAME,BENEF_NAME) VALUES ('RAENT','Benef A'); INSERT INTO CA
     <Fact>
     Public Sub GetLinkData_ListsOnlyTheTemplatesAndCategoriesTheUserMayUse()
         Assert.Equal("<row i=""CREAVIR""><link>popup</link><choice><row><srvc><![CDATA[../cgi/isapi.dll/VCPCPFRFRQ?STATUS=CHG&MODELE_LIST=]]></srvc><id>RA-T1</id><label><![CDATA[RA-T1]]></label></row>" &
-                     "<row><srvc><![CDATA[../cgi/isapi.dll/VDOMFRFRQ?STATUS=CHG&MODELE_LIST=]]></srvc><id>RA-T2</id><label><![CDATA[RA-T2]]></label></row></choice></row>", Rpt().GetLinkData("CREAVIR"))
-        Assert.Contains("<choice><row><srvc><![CDATA[../cgi/isapi.dll/PRELFRFRQ?STATUS=CHG&MODELE_LIST=]]></srvc><id>RA-T6</id><label><![CDATA[RA-T6]]></label></row></choice>", Rpt().GetLinkData("CREAPREL"))
+                     "<row><srvc><![CDATA[../cgi/isapi.dll/VDOMFRFRQ?STATUS=CHG&MODELE_LIST=]]></srvc><id>RA-T2 &amp; Co</id><label><![CDATA[RA-T2 & Co]]></label></row></choice></row>", Rpt().GetLinkData("CREAVIR"))
+        Assert.Contains("<choice><row><srvc><![CDATA[../cgi/isapi.dll/PRELFRFRQ?STATUS=CHG&MODELE_LIST=]]></srvc><id>RA-T6 &amp; Co</id><label><![CDATA[RA-T6 & Co]]></label></row></choice>", Rpt().GetLinkData("CREAPREL"))
         Assert.Matches("<id>71302</id><label><!\[CDATA\[Cat A\]\]></label></row><row><srvc><!\[CDATA\[\.\./cgi/isapi\.dll/HVDOMFRQ\?tabnum=2.*<id>71301</id>.*</choice></row>$", Rpt().GetLinkData("SEARCHTRN"))
         Assert.Contains("HVDOMFRQ?tabnum=1&", Rpt().GetLinkData("SEARCHRM"))
         Assert.DoesNotContain("Cat Z", Rpt().GetLinkData("SEARCHRM"))
@@ -136,6 +136,9 @@ INSERT INTO BENEF (VPNAME,BENEF_NAME) VALUES ('RAENT','Benef A'); INSERT INTO CA
     <Fact>
     Public Sub Jobs_RefuseMalformedArguments()
         Assert.StartsWith("[28014]", Assert.Throws(Of ApplicationException)(Function() Rpt().AuditUsrPayTrs("", "1", "", "", "", 0, 0)).Message)
+        For Each l_strAudit In {"AuditUsrOnlineBanking", "AuditUsrPayTrs", "AuditUsrPayRm", "AuditUsrSign"}
+            Assert.Equal("Invalid Parameter", Assert.Throws(Of ApplicationException)(Function() CallByName(Rpt(), l_strAudit, CallType.Method, "a;b", "1", "10", "", "", 0, 0)).Message)
+        Next
         Assert.StartsWith("[28018]", Assert.Throws(Of ApplicationException)(Function() Rpt().GetKpiData("0", "1", "")).Message)
         Assert.StartsWith("[28025]", Assert.Throws(Of ApplicationException)(Function() Rpt().GetKpiDataByMod("ANTIFRAUDE", "x")).Message)
         Assert.StartsWith("[28025]", Assert.Throws(Of ApplicationException)(Function() Rpt().GetKpiDataByMod("OTHER", "1")).Message)

@@ -54,6 +54,9 @@ Public Class WMRPTReportTests
         Assert.Equal("T|1|1|0|", CStr(Sql("SELECT RPTTITLE || '|' || RPTPERIODCHK || '|' || RPTPERIODTYPE || '|' || RPTNOTIFCHK || '|' || RPTALERT1 || RPTDATEBEGIN FROM WMREPORT WHERE RPTID = ?", l_iId)))
         Assert.Equal("listselected=4,RPTGRPBY1=10", CStr(Sql("SELECT GROUP_CONCAT(RPTDATANAME || '=' || NVL(TVARCHAR, TSHORT) ORDER BY RPTDATANAME) FROM WMREPORTDATA WHERE RPTID = ?", l_iId)))
         Assert.Contains("Unknown Period.", Assert.Throws(Of ApplicationException)(Sub() Report().ModifRpt(Values("rptid=" & l_iId & "&RPTTYPE=0&RPTPERIODCHK=P3"))).Message)
+        ' A payment report measured by an amount left empty keeps its currency alone.
+        Report().ModifRpt(Values("rptid=" & l_iId & "&RPTTYPE=2&RPTTITLE=T&RPTPERIODCHK=P2&RPTPERIODTYPE=1&ELMNTMESUREPAY=3&AMOELMNTMESU3=&CURRELMNTMESU3=EUR"))
+        Assert.Equal("CURRELMNTMESU3=EUR,ELMNTMESUREPAY=3", CStr(Sql("SELECT GROUP_CONCAT(RPTDATANAME || '=' || TVARCHAR ORDER BY RPTDATANAME) FROM WMREPORTDATA WHERE RPTID = ?", l_iId)))
     End Sub
 
     <Fact>
