@@ -299,7 +299,7 @@ Public Class BASE
             ' Statements are separated by line feeds. Trim drops the carriage return left by CRLF
             ' text, blank lines are skipped, and each remaining line runs as its own statement, in
             ' order. A null or empty setting runs nothing.
-            l_strInstructions = m_strDbSessionInstructions.Split(Convert.ToChar(10))
+            l_strInstructions = m_strDbSessionInstructions.Split(ControlChars.Lf)
             For l_iCount = 0 To l_strInstructions.Length - 1
                 If Not String.IsNullOrEmpty(l_strInstructions(l_iCount).Trim) Then
                     p_oConn.Execute(l_strInstructions(l_iCount).Trim)

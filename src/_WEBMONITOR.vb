@@ -12,9 +12,9 @@ Imports System.Runtime.InteropServices
     <DispId(6)> Function BANKFEES() As Object
 
     <DispId(100)> Property EntityName() As String
-    <DispId(101)> property UserName() As String
-    <DispId(102)> property FunctionName() As String
-    <DispId(103)> property DsnFi() As String
+    <DispId(101)> Property UserName() As String
+    <DispId(102)> Property FunctionName() As String
+    <DispId(103)> Property DsnFi() As String
     <DispId(104)> Property DsnFiType() As Int16
     <DispId(105)> Property FullUserName() As String
     <DispId(106)> Property ServiceName() As String
