@@ -28,7 +28,7 @@ Public Class ImplWMMOBBANK
                                 ByVal p_strCurrentPage As String, _
                                 ByVal p_strPageSize As String) As String
 
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -66,11 +66,11 @@ Public Class ImplWMMOBBANK
             m_strSQLCount.Append(" AND WMRIGHTENTITY.WMREID = T.WMREID ")
 
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDFILE", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDFILE", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -93,7 +93,7 @@ Public Class ImplWMMOBBANK
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
             If String.Compare(p_strPageSize, "1") <> 0 Then
-                m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+                m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             End If
 
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
@@ -111,55 +111,55 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lstfile>")
+                m_strXml.Append("<lstfile>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
                     For i = 0 To m_oRs.Fields.Count - 1
                         If String.Compare(m_oRs.Fields(i).Name, "DATE_TIME_REC") = 0 Then
 
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
                         End If
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lstfile>")
+                m_strXml.Append("</lstfile>")
             End If
 
             m_oRs.Close()
             m_oRs = Nothing
             If String.Compare(p_strPageSize, "1") <> 0 Then
 
-                m_objSQL.Append("<config>")
+                m_strXml.Append("<config>")
 
                 m_strSQLQuery.Append("SELECT WMRIGHTENTITY.VPNAME,WMRIGHTENTITY.VXNAME,WMRIGHTENTITY.PROTOCOLE,WMRIGHTENTITY.VCNAME FROM WMRIGHTUSER, WMRIGHTENTITY WHERE WMRIGHTUSER.WMREID = WMRIGHTENTITY.WMREID  AND WMRIGHTUSER.VUNAME = '")
                 m_strSQLQuery.Append(If(User_Name, "").Replace("'", "''"))
@@ -170,19 +170,19 @@ Public Class ImplWMMOBBANK
                 m_oRs = m_oCmd.Execute()
 
                 While Not m_oRs.EOF
-                    m_objSQL.Append("<vpname><![CDATA[")
-                    m_objSQL.Append(m_oRs.Fields("VPNAME").Value)
-                    m_objSQL.Append("]]></vpname>")
+                    m_strXml.Append("<vpname><![CDATA[")
+                    m_strXml.Append(m_oRs.Fields("VPNAME").Value)
+                    m_strXml.Append("]]></vpname>")
 
-                    m_objSQL.Append("<vxname><![CDATA[")
-                    m_objSQL.Append(m_oRs.Fields("VXNAME").Value)
-                    m_objSQL.Append("]]></vxname>")
-                    m_objSQL.Append("<protocole>")
-                    m_objSQL.Append(m_oRs.Fields("PROTOCOLE").Value)
-                    m_objSQL.Append("</protocole>")
-                    m_objSQL.Append("<vcname><![CDATA[")
-                    m_objSQL.Append(m_oRs.Fields("VCNAME").Value)
-                    m_objSQL.Append("]]></vcname>")
+                    m_strXml.Append("<vxname><![CDATA[")
+                    m_strXml.Append(m_oRs.Fields("VXNAME").Value)
+                    m_strXml.Append("]]></vxname>")
+                    m_strXml.Append("<protocole>")
+                    m_strXml.Append(m_oRs.Fields("PROTOCOLE").Value)
+                    m_strXml.Append("</protocole>")
+                    m_strXml.Append("<vcname><![CDATA[")
+                    m_strXml.Append(m_oRs.Fields("VCNAME").Value)
+                    m_strXml.Append("]]></vcname>")
 
                     m_oRs.MoveNext()
                 End While
@@ -191,7 +191,7 @@ Public Class ImplWMMOBBANK
                 m_oRs.Close()
                 m_oRs = Nothing
 
-                m_objSQL.Append("</config>")
+                m_strXml.Append("</config>")
             End If
 
             '------------------------------------------------------------------FIN DE LA GRANDE REQUETE----------------------------------------------
@@ -200,7 +200,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstFile = m_objSQL.ToString()
+            ImplLstFile = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
@@ -962,7 +962,7 @@ Public Class ImplWMMOBBANK
 
 
         ' Dim variables techniques
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -1002,11 +1002,11 @@ Public Class ImplWMMOBBANK
             m_strSQLCount.Append(" AND WMASISRFILE.IDMESS = WMASISRMODIF.IDMESS AND WMASISRFILE.NUMCPTE = WMASISRMODIF.NUMCPTE")
 
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDMODIF", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDMODIF", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -1031,7 +1031,7 @@ Public Class ImplWMMOBBANK
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
             If String.Compare(p_strPageSize, "1") <> 0 Then
-                m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+                m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             End If
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
 
@@ -1048,53 +1048,53 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lstmod>")
+                m_strXml.Append("<lstmod>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
                     For i = 0 To m_oRs.Fields.Count - 1
 
 
                         'mettre la date dans le format requis en fonction de la locale machine
                         If String.Compare(m_oRs.Fields(i).Name, "DATESIGN") = 0 Then
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
 
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
 
                         End If
 
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lstmod>")
+                m_strXml.Append("</lstmod>")
             End If
 
             m_oRs.Close()
@@ -1106,7 +1106,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstMod = m_objSQL.ToString()
+            ImplLstMod = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
@@ -1134,7 +1134,7 @@ Public Class ImplWMMOBBANK
 
 
         ' Dim variables techniques
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -1172,11 +1172,11 @@ Public Class ImplWMMOBBANK
             m_strSQLCount.Append(" AND WMRIGHTENTITY.WMREID = T.WMREID ")
             m_strSQLCount.Append(" AND WMASISRFILE.IDMESS = WMASISRTRN.IDMESS AND WMASISRFILE.NUMCPTE = WMASISRTRN.NUMCPTE")
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDTRN", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDTRN", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -1199,7 +1199,7 @@ Public Class ImplWMMOBBANK
             m_strSQLQuery.Append(" ORDER BY  WMASISRTRN.IDMODIF DESC ")
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
-            m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+            m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
 
             ' Etape 4 : Traitement de la requête principale
@@ -1215,11 +1215,11 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lsttrn>")
+                m_strXml.Append("<lsttrn>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
 
 
                     For i = 0 To m_oRs.Fields.Count - 1
@@ -1228,40 +1228,40 @@ Public Class ImplWMMOBBANK
                         If String.Compare(m_oRs.Fields(i).Name, "DATESIGN") = 0 Then
 
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
                         End If
 
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lsttrn>")
+                m_strXml.Append("</lsttrn>")
             End If
 
             m_oRs.Close()
@@ -1274,7 +1274,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstTrn = m_objSQL.ToString()
+            ImplLstTrn = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
@@ -1303,7 +1303,7 @@ Public Class ImplWMMOBBANK
 
 
         ' Dim variables techniques
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -1331,11 +1331,11 @@ Public Class ImplWMMOBBANK
             '------------------------------------------------------------------PAGINATION------------------------------------------------------------------
             m_strSQLCount.Append(" select count(*) AS NUMELMNT FROM BENEF_ASISR WHERE ")
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDMODIFBENEF", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDMODIFBENEF", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -1347,7 +1347,7 @@ Public Class ImplWMMOBBANK
             m_strSQLQuery.Append(" ORDER BY BENEF_ASISR.IDMESS DESC ")
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
-            m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+            m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
 
             ' Etape 4 : Traitement de la requête principale
@@ -1363,72 +1363,72 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lstmod>")
+                m_strXml.Append("<lstmod>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
                     For i = 0 To m_oRs.Fields.Count - 1
 
 
                         'mettre la date dans le format requis en fonction de la locale machine
                         If String.Compare(m_oRs.Fields(i).Name, "DATESIGN") = 0 Then
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "DATE_TIME_REC") = 0 Then
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
 
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
 
                         End If
 
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lstmod>")
+                m_strXml.Append("</lstmod>")
             End If
 
             m_oRs.Close()
@@ -1440,7 +1440,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstModBenef = m_objSQL.ToString()
+            ImplLstModBenef = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
