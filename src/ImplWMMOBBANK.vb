@@ -430,7 +430,7 @@ Public Class ImplWMMOBBANK
                                 , ByVal p_strPtc As String _
                                 , ByVal p_strNameSpace As String)
 
-        Dim m_xPnstp1 As XPathNodeIterator = Nothing
+        Dim m_xpNodes As XPathNodeIterator = Nothing
         Dim m_hsPtc As New Hashtable(30)
         Dim m_strSQLTemp As New StringBuilder("", 1024)
         Dim m_xmlNss As XmlNamespaceManager = New XmlNamespaceManager(p_objNavXml.NameTable)
@@ -489,13 +489,13 @@ Public Class ImplWMMOBBANK
             End If
 
             ' Selection des protocole des comptes clients
-            m_xPnstp1 = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Assgnmt", m_xmlNss)
+            m_xpNodes = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Assgnmt", m_xmlNss)
 
-            If (m_xPnstp1 Is Nothing = False) Then
-                m_xPnstp1.MoveNext()
+            If (m_xpNodes Is Nothing = False) Then
+                m_xpNodes.MoveNext()
                 ' Valeurs
-                p_strIdMess = m_xPnstp1.Current.SelectSingleNode(p_strNameSpace & "MsgId", m_xmlNss).Value
-                p_strNumCpte = Me.GetTagValue(p_strNameSpace & "Assgne/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp1.Current, m_xmlNss)
+                p_strIdMess = m_xpNodes.Current.SelectSingleNode(p_strNameSpace & "MsgId", m_xmlNss).Value
+                p_strNumCpte = Me.GetTagValue(p_strNameSpace & "Assgne/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(p_strNumCpte)) Then
                     Dim m_rndNumCpte As New Random()
@@ -541,7 +541,7 @@ Public Class ImplWMMOBBANK
                 RaiseComException("[" & CStr(29003) & "]" & ErrComObj.Message)
             End If
         Finally
-            m_xPnstp1 = Nothing
+            m_xpNodes = Nothing
             m_hsPtc = Nothing
             m_strSQLTemp = Nothing
             m_xmlNss = Nothing
@@ -554,7 +554,7 @@ Public Class ImplWMMOBBANK
                                     , ByVal p_strNumCpte As String _
                                     , ByVal p_strNameSpace As String)
 
-        Dim m_xPnstp2 As XPathNodeIterator = Nothing
+        Dim m_xpNodes As XPathNodeIterator = Nothing
         Dim m_intNbrTrn As Integer = 0
         Dim m_strValueOfXmlTag As String = ""
         Dim m_strSQLTemp As New System.Text.StringBuilder("", 1024)
@@ -568,12 +568,12 @@ Public Class ImplWMMOBBANK
                 m_xmlNss.AddNamespace(p_strNameSpace.Substring(0, p_strNameSpace.IndexOf(":")), "urn:iso:std:iso:20022:tech:xsd:acmt.02z.001.01:Report")
             End If
             ' Selection des protocole des comptes clients
-            m_xPnstp2 = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod", m_xmlNss)
+            m_xpNodes = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod", m_xmlNss)
 
-            If (m_xPnstp2 Is Nothing = False) Then
-                m_xPnstp2.MoveNext()
+            If (m_xpNodes Is Nothing = False) Then
+                m_xpNodes.MoveNext()
                 'Recuperation du IDMODIF 
-                m_strIdModif = m_xPnstp2.Current.SelectSingleNode(p_strNameSpace & "Id", m_xmlNss).Value.Trim()
+                m_strIdModif = m_xpNodes.Current.SelectSingleNode(p_strNameSpace & "Id", m_xmlNss).Value.Trim()
                 ' on insere le RCDMODIF
                 m_strSQLTemp.Append("INSERT INTO WMASISRMODIF (IDMESS, NUMCPTE, IDMODIF, ORINAME, ORIBIC, ORIIBAN, MODNAME, MODBIC, MODIBAN, REFMANDAT, NBRTRN, DATESIGN) VALUES (")
 
@@ -587,33 +587,33 @@ Public Class ImplWMMOBBANK
                 m_strSQLTemp.Append(m_strIdModif.Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
 
-                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
+                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xpNodes.Current, m_xmlNss)
                 End If
 
                 m_strSQLTemp.Append("'")
                 m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
 
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
 
 
                 '----------------------------------------
 
-                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
+                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xpNodes.Current, m_xmlNss)
                 End If
 
                 m_strSQLTemp.Append("'")
@@ -623,15 +623,15 @@ Public Class ImplWMMOBBANK
                 '----------------------------------------
 
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 '-------------------------------------------------
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "AcctSwtchngId", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "AcctSwtchngId", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 m_strSQLTemp.Append("0,")
 
-                m_DateSignTmp = Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "DtOfSgntr", m_xPnstp2.Current, m_xmlNss)
+                m_DateSignTmp = Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "DtOfSgntr", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(m_DateSignTmp)) Then
                     m_strSQLTemp.Append("null")
@@ -648,11 +648,11 @@ Public Class ImplWMMOBBANK
 
                 p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
-                m_xPnstp2 = Nothing
+                m_xpNodes = Nothing
                 'on insere les TRN
-                m_xPnstp2 = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod/" & p_strNameSpace & "TxRprt/" & p_strNameSpace & "TxDtls", m_xmlNss)
+                m_xpNodes = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod/" & p_strNameSpace & "TxRprt/" & p_strNameSpace & "TxDtls", m_xmlNss)
 
-                Do While m_xPnstp2.MoveNext()
+                Do While m_xpNodes.MoveNext()
                     '----------------------------------------
                     m_strSQLTemp.Append("INSERT INTO WMASISRTRN (IDMESS, NUMCPTE, IDMODIF, TRNTYPE, TRNREF, TRNNAME, TRNIDICS, TRNIBAN, TRNBIC, TRNMOTIF, TRNREFMANDAT) VALUES (")
 
@@ -666,30 +666,30 @@ Public Class ImplWMMOBBANK
                     m_strSQLTemp.Append(m_strIdModif.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
                     m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "BkTxCd/" & p_strNameSpace & "Domn/" & p_strNameSpace & "Fmly/" & p_strNameSpace & "SubFmlyCd", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "BkTxCd/" & p_strNameSpace & "Domn/" & p_strNameSpace & "Fmly/" & p_strNameSpace & "SubFmlyCd", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                     m_strSQLTemp.Append("',")
                     m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "EndToEndId", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "EndToEndId", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                     m_strSQLTemp.Append("',")
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
                     m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "AnyBIC", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "AnyBIC", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "PrvtId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "PrvtId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
@@ -697,41 +697,41 @@ Public Class ImplWMMOBBANK
                     m_strSQLTemp.Append("',")
                     'On formate une IBAN
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "CdtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss)
-                    End If
-
-                    m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
-                    m_strSQLTemp.Append("',")
-
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "DbtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
-
-                    If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "CdtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "CdtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
                     m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Ustrd", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "DbtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Strd/" & p_strNameSpace & "CdtrRefInf/" & p_strNameSpace & "Ref", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "CdtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
+                    End If
+
+                    m_strSQLTemp.Append("'")
+                    m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
+                    m_strSQLTemp.Append("',")
+
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Ustrd", m_xpNodes.Current, m_xmlNss)
+
+                    If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Strd/" & p_strNameSpace & "CdtrRefInf/" & p_strNameSpace & "Ref", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
                     m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
                     m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "MndtId", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "MndtId", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                     m_strSQLTemp.Append("')")
 
                     p_oCmd.CommandText = m_strSQLTemp.ToString()
@@ -764,7 +764,7 @@ Public Class ImplWMMOBBANK
                 p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
 
-                m_xPnstp2 = Nothing
+                m_xpNodes = Nothing
 
             End If
 
@@ -778,7 +778,7 @@ Public Class ImplWMMOBBANK
                 RaiseComException("[" & CStr(29004) & "]" & ErrComObj.Message)
             End If
         Finally
-            m_xPnstp2 = Nothing
+            m_xpNodes = Nothing
             m_strSQLTemp = Nothing
             m_strIdModif = Nothing
             m_DateSignTmp = Nothing
