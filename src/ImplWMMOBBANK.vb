@@ -28,7 +28,7 @@ Public Class ImplWMMOBBANK
                                 ByVal p_strCurrentPage As String, _
                                 ByVal p_strPageSize As String) As String
 
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -66,11 +66,11 @@ Public Class ImplWMMOBBANK
             m_strSQLCount.Append(" AND WMRIGHTENTITY.WMREID = T.WMREID ")
 
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDFILE", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDFILE", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -93,7 +93,7 @@ Public Class ImplWMMOBBANK
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
             If String.Compare(p_strPageSize, "1") <> 0 Then
-                m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+                m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             End If
 
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
@@ -111,55 +111,55 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lstfile>")
+                m_strXml.Append("<lstfile>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
                     For i = 0 To m_oRs.Fields.Count - 1
                         If String.Compare(m_oRs.Fields(i).Name, "DATE_TIME_REC") = 0 Then
 
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
                         End If
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lstfile>")
+                m_strXml.Append("</lstfile>")
             End If
 
             m_oRs.Close()
             m_oRs = Nothing
             If String.Compare(p_strPageSize, "1") <> 0 Then
 
-                m_objSQL.Append("<config>")
+                m_strXml.Append("<config>")
 
                 m_strSQLQuery.Append("SELECT WMRIGHTENTITY.VPNAME,WMRIGHTENTITY.VXNAME,WMRIGHTENTITY.PROTOCOLE,WMRIGHTENTITY.VCNAME FROM WMRIGHTUSER, WMRIGHTENTITY WHERE WMRIGHTUSER.WMREID = WMRIGHTENTITY.WMREID  AND WMRIGHTUSER.VUNAME = '")
                 m_strSQLQuery.Append(If(User_Name, "").Replace("'", "''"))
@@ -170,19 +170,19 @@ Public Class ImplWMMOBBANK
                 m_oRs = m_oCmd.Execute()
 
                 While Not m_oRs.EOF
-                    m_objSQL.Append("<vpname><![CDATA[")
-                    m_objSQL.Append(m_oRs.Fields("VPNAME").Value)
-                    m_objSQL.Append("]]></vpname>")
+                    m_strXml.Append("<vpname><![CDATA[")
+                    m_strXml.Append(m_oRs.Fields("VPNAME").Value)
+                    m_strXml.Append("]]></vpname>")
 
-                    m_objSQL.Append("<vxname><![CDATA[")
-                    m_objSQL.Append(m_oRs.Fields("VXNAME").Value)
-                    m_objSQL.Append("]]></vxname>")
-                    m_objSQL.Append("<protocole>")
-                    m_objSQL.Append(m_oRs.Fields("PROTOCOLE").Value)
-                    m_objSQL.Append("</protocole>")
-                    m_objSQL.Append("<vcname><![CDATA[")
-                    m_objSQL.Append(m_oRs.Fields("VCNAME").Value)
-                    m_objSQL.Append("]]></vcname>")
+                    m_strXml.Append("<vxname><![CDATA[")
+                    m_strXml.Append(m_oRs.Fields("VXNAME").Value)
+                    m_strXml.Append("]]></vxname>")
+                    m_strXml.Append("<protocole>")
+                    m_strXml.Append(m_oRs.Fields("PROTOCOLE").Value)
+                    m_strXml.Append("</protocole>")
+                    m_strXml.Append("<vcname><![CDATA[")
+                    m_strXml.Append(m_oRs.Fields("VCNAME").Value)
+                    m_strXml.Append("]]></vcname>")
 
                     m_oRs.MoveNext()
                 End While
@@ -191,7 +191,7 @@ Public Class ImplWMMOBBANK
                 m_oRs.Close()
                 m_oRs = Nothing
 
-                m_objSQL.Append("</config>")
+                m_strXml.Append("</config>")
             End If
 
             '------------------------------------------------------------------FIN DE LA GRANDE REQUETE----------------------------------------------
@@ -200,7 +200,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstFile = m_objSQL.ToString()
+            ImplLstFile = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
@@ -430,7 +430,7 @@ Public Class ImplWMMOBBANK
                                 , ByVal p_strPtc As String _
                                 , ByVal p_strNameSpace As String)
 
-        Dim m_xPnstp1 As XPathNodeIterator = Nothing
+        Dim m_xpNodes As XPathNodeIterator = Nothing
         Dim m_hsPtc As New Hashtable(30)
         Dim m_strSQLTemp As New StringBuilder("", 1024)
         Dim m_xmlNss As XmlNamespaceManager = New XmlNamespaceManager(p_objNavXml.NameTable)
@@ -489,13 +489,13 @@ Public Class ImplWMMOBBANK
             End If
 
             ' Selection des protocole des comptes clients
-            m_xPnstp1 = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Assgnmt", m_xmlNss)
+            m_xpNodes = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Assgnmt", m_xmlNss)
 
-            If (m_xPnstp1 Is Nothing = False) Then
-                m_xPnstp1.MoveNext()
+            If (m_xpNodes Is Nothing = False) Then
+                m_xpNodes.MoveNext()
                 ' Valeurs
-                p_strIdMess = m_xPnstp1.Current.SelectSingleNode(p_strNameSpace & "MsgId", m_xmlNss).Value
-                p_strNumCpte = Me.GetTagValue(p_strNameSpace & "Assgne/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp1.Current, m_xmlNss)
+                p_strIdMess = m_xpNodes.Current.SelectSingleNode(p_strNameSpace & "MsgId", m_xmlNss).Value
+                p_strNumCpte = Me.GetTagValue(p_strNameSpace & "Assgne/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(p_strNumCpte)) Then
                     Dim m_rndNumCpte As New Random()
@@ -541,7 +541,7 @@ Public Class ImplWMMOBBANK
                 RaiseComException("[" & CStr(29003) & "]" & ErrComObj.Message)
             End If
         Finally
-            m_xPnstp1 = Nothing
+            m_xpNodes = Nothing
             m_hsPtc = Nothing
             m_strSQLTemp = Nothing
             m_xmlNss = Nothing
@@ -554,7 +554,7 @@ Public Class ImplWMMOBBANK
                                     , ByVal p_strNumCpte As String _
                                     , ByVal p_strNameSpace As String)
 
-        Dim m_xPnstp2 As XPathNodeIterator = Nothing
+        Dim m_xpNodes As XPathNodeIterator = Nothing
         Dim m_intNbrTrn As Integer = 0
         Dim m_strValueOfXmlTag As String = ""
         Dim m_strSQLTemp As New System.Text.StringBuilder("", 1024)
@@ -568,12 +568,12 @@ Public Class ImplWMMOBBANK
                 m_xmlNss.AddNamespace(p_strNameSpace.Substring(0, p_strNameSpace.IndexOf(":")), "urn:iso:std:iso:20022:tech:xsd:acmt.02z.001.01:Report")
             End If
             ' Selection des protocole des comptes clients
-            m_xPnstp2 = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod", m_xmlNss)
+            m_xpNodes = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod", m_xmlNss)
 
-            If (m_xPnstp2 Is Nothing = False) Then
-                m_xPnstp2.MoveNext()
+            If (m_xpNodes Is Nothing = False) Then
+                m_xpNodes.MoveNext()
                 'Recuperation du IDMODIF 
-                m_strIdModif = m_xPnstp2.Current.SelectSingleNode(p_strNameSpace & "Id", m_xmlNss).Value.Trim()
+                m_strIdModif = m_xpNodes.Current.SelectSingleNode(p_strNameSpace & "Id", m_xmlNss).Value.Trim()
                 ' on insere le RCDMODIF
                 m_strSQLTemp.Append("INSERT INTO WMASISRMODIF (IDMESS, NUMCPTE, IDMODIF, ORINAME, ORIBIC, ORIIBAN, MODNAME, MODBIC, MODIBAN, REFMANDAT, NBRTRN, DATESIGN) VALUES (")
 
@@ -587,33 +587,33 @@ Public Class ImplWMMOBBANK
                 m_strSQLTemp.Append(m_strIdModif.Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
 
-                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
+                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xpNodes.Current, m_xmlNss)
                 End If
 
                 m_strSQLTemp.Append("'")
                 m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "OrgnlPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
 
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Pty/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
 
 
                 '----------------------------------------
 
-                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
+                m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Agt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BIC", m_xpNodes.Current, m_xmlNss)
                 End If
 
                 m_strSQLTemp.Append("'")
@@ -623,15 +623,15 @@ Public Class ImplWMMOBBANK
                 '----------------------------------------
 
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "UpdtdPtyAndAcctId/" & p_strNameSpace & "Acct/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 '-------------------------------------------------
                 m_strSQLTemp.Append("'")
-                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "AcctSwtchngId", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "AcctSwtchngId", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                 m_strSQLTemp.Append("',")
                 m_strSQLTemp.Append("0,")
 
-                m_DateSignTmp = Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "DtOfSgntr", m_xPnstp2.Current, m_xmlNss)
+                m_DateSignTmp = Me.GetTagValue(p_strNameSpace & "AcctSwtchngRef/" & p_strNameSpace & "DtOfSgntr", m_xpNodes.Current, m_xmlNss)
 
                 If (String.IsNullOrEmpty(m_DateSignTmp)) Then
                     m_strSQLTemp.Append("null")
@@ -648,11 +648,11 @@ Public Class ImplWMMOBBANK
 
                 p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
-                m_xPnstp2 = Nothing
+                m_xpNodes = Nothing
                 'on insere les TRN
-                m_xPnstp2 = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod/" & p_strNameSpace & "TxRprt/" & p_strNameSpace & "TxDtls", m_xmlNss)
+                m_xpNodes = p_objNavXml.Select("/" & p_strNameSpace & "Document/" & p_strNameSpace & "Mod/" & p_strNameSpace & "TxRprt/" & p_strNameSpace & "TxDtls", m_xmlNss)
 
-                Do While m_xPnstp2.MoveNext()
+                Do While m_xpNodes.MoveNext()
                     '----------------------------------------
                     m_strSQLTemp.Append("INSERT INTO WMASISRTRN (IDMESS, NUMCPTE, IDMODIF, TRNTYPE, TRNREF, TRNNAME, TRNIDICS, TRNIBAN, TRNBIC, TRNMOTIF, TRNREFMANDAT) VALUES (")
 
@@ -666,30 +666,30 @@ Public Class ImplWMMOBBANK
                     m_strSQLTemp.Append(m_strIdModif.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
                     m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "BkTxCd/" & p_strNameSpace & "Domn/" & p_strNameSpace & "Fmly/" & p_strNameSpace & "SubFmlyCd", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "BkTxCd/" & p_strNameSpace & "Domn/" & p_strNameSpace & "Fmly/" & p_strNameSpace & "SubFmlyCd", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                     m_strSQLTemp.Append("',")
                     m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "EndToEndId", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "EndToEndId", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                     m_strSQLTemp.Append("',")
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Nm", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Nm", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
                     m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "AnyBIC", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "AnyBIC", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Dbtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "OrgId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "PrvtId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "Cdtr/" & p_strNameSpace & "Id/" & p_strNameSpace & "PrvtId/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
@@ -697,41 +697,41 @@ Public Class ImplWMMOBBANK
                     m_strSQLTemp.Append("',")
                     'On formate une IBAN
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "DbtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "CdtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xPnstp2.Current, m_xmlNss)
-                    End If
-
-                    m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
-                    m_strSQLTemp.Append("',")
-
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "DbtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
-
-                    If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "CdtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdPties/" & p_strNameSpace & "CdtrAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
                     m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
 
-                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Ustrd", m_xPnstp2.Current, m_xmlNss)
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "DbtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
 
                     If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
-                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Strd/" & p_strNameSpace & "CdtrRefInf/" & p_strNameSpace & "Ref", m_xPnstp2.Current, m_xmlNss)
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RltdAgts/" & p_strNameSpace & "CdtrAgt/" & p_strNameSpace & "FinInstnId/" & p_strNameSpace & "BICFI", m_xpNodes.Current, m_xmlNss)
+                    End If
+
+                    m_strSQLTemp.Append("'")
+                    m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
+                    m_strSQLTemp.Append("',")
+
+                    m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Ustrd", m_xpNodes.Current, m_xmlNss)
+
+                    If (String.IsNullOrEmpty(m_strValueOfXmlTag)) Then
+                        m_strValueOfXmlTag = Me.GetTagValue(p_strNameSpace & "RmtInf/" & p_strNameSpace & "Strd/" & p_strNameSpace & "CdtrRefInf/" & p_strNameSpace & "Ref", m_xpNodes.Current, m_xmlNss)
                     End If
 
                     m_strSQLTemp.Append("'")
                     m_strSQLTemp.Append(m_strValueOfXmlTag.Replace("'", "''"))
                     m_strSQLTemp.Append("',")
                     m_strSQLTemp.Append("'")
-                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "MndtId", m_xPnstp2.Current, m_xmlNss).Replace("'", "''"))
+                    m_strSQLTemp.Append(Me.GetTagValue(p_strNameSpace & "Refs/" & p_strNameSpace & "MndtId", m_xpNodes.Current, m_xmlNss).Replace("'", "''"))
                     m_strSQLTemp.Append("')")
 
                     p_oCmd.CommandText = m_strSQLTemp.ToString()
@@ -764,7 +764,7 @@ Public Class ImplWMMOBBANK
                 p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
 
-                m_xPnstp2 = Nothing
+                m_xpNodes = Nothing
 
             End If
 
@@ -778,7 +778,7 @@ Public Class ImplWMMOBBANK
                 RaiseComException("[" & CStr(29004) & "]" & ErrComObj.Message)
             End If
         Finally
-            m_xPnstp2 = Nothing
+            m_xpNodes = Nothing
             m_strSQLTemp = Nothing
             m_strIdModif = Nothing
             m_DateSignTmp = Nothing
@@ -962,7 +962,7 @@ Public Class ImplWMMOBBANK
 
 
         ' Dim variables techniques
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -1002,11 +1002,11 @@ Public Class ImplWMMOBBANK
             m_strSQLCount.Append(" AND WMASISRFILE.IDMESS = WMASISRMODIF.IDMESS AND WMASISRFILE.NUMCPTE = WMASISRMODIF.NUMCPTE")
 
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDMODIF", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDMODIF", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -1031,7 +1031,7 @@ Public Class ImplWMMOBBANK
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
             If String.Compare(p_strPageSize, "1") <> 0 Then
-                m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+                m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             End If
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
 
@@ -1048,53 +1048,53 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lstmod>")
+                m_strXml.Append("<lstmod>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
                     For i = 0 To m_oRs.Fields.Count - 1
 
 
                         'mettre la date dans le format requis en fonction de la locale machine
                         If String.Compare(m_oRs.Fields(i).Name, "DATESIGN") = 0 Then
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
 
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
 
                         End If
 
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lstmod>")
+                m_strXml.Append("</lstmod>")
             End If
 
             m_oRs.Close()
@@ -1106,7 +1106,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstMod = m_objSQL.ToString()
+            ImplLstMod = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
@@ -1134,7 +1134,7 @@ Public Class ImplWMMOBBANK
 
 
         ' Dim variables techniques
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -1172,11 +1172,11 @@ Public Class ImplWMMOBBANK
             m_strSQLCount.Append(" AND WMRIGHTENTITY.WMREID = T.WMREID ")
             m_strSQLCount.Append(" AND WMASISRFILE.IDMESS = WMASISRTRN.IDMESS AND WMASISRFILE.NUMCPTE = WMASISRTRN.NUMCPTE")
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDTRN", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDTRN", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -1199,7 +1199,7 @@ Public Class ImplWMMOBBANK
             m_strSQLQuery.Append(" ORDER BY  WMASISRTRN.IDMODIF DESC ")
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
-            m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+            m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
 
             ' Etape 4 : Traitement de la requête principale
@@ -1215,11 +1215,11 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lsttrn>")
+                m_strXml.Append("<lsttrn>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
 
 
                     For i = 0 To m_oRs.Fields.Count - 1
@@ -1228,40 +1228,40 @@ Public Class ImplWMMOBBANK
                         If String.Compare(m_oRs.Fields(i).Name, "DATESIGN") = 0 Then
 
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
                         End If
 
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lsttrn>")
+                m_strXml.Append("</lsttrn>")
             End If
 
             m_oRs.Close()
@@ -1274,7 +1274,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstTrn = m_objSQL.ToString()
+            ImplLstTrn = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
@@ -1303,7 +1303,7 @@ Public Class ImplWMMOBBANK
 
 
         ' Dim variables techniques
-        Dim m_objSQL As StringBuilder = New StringBuilder("", 4096)
+        Dim m_strXml As StringBuilder = New StringBuilder("", 4096)
         Dim m_objField As Hashtable = New Hashtable(12)
         Dim m_strField As StringBuilder = New StringBuilder("", 256)
         Dim m_strSQLCount As New StringBuilder("", 1024)
@@ -1331,11 +1331,11 @@ Public Class ImplWMMOBBANK
             '------------------------------------------------------------------PAGINATION------------------------------------------------------------------
             m_strSQLCount.Append(" select count(*) AS NUMELMNT FROM BENEF_ASISR WHERE ")
             m_strSQLCount.Append(p_strSqlWhere)
-            m_objSQL.Append("<lstfield>")
+            m_strXml.Append("<lstfield>")
 
             ' Méthode qui retourne les champs a copier 
-            m_GetField(m_objField, "RCDMODIFBENEF", "0", m_objSQL, m_strField, m_oCmd)
-            m_objSQL.Append("</lstfield>")
+            m_GetField(m_objField, "RCDMODIFBENEF", "0", m_strXml, m_strField, m_oCmd)
+            m_strXml.Append("</lstfield>")
             '------------------------------------------------------------------FIN PAGINATION----------------------------------------------------------------
 
             '------------------------------------------------------------------DEBUT DE LA GRANDE REQUETE -------------------------------------------
@@ -1347,7 +1347,7 @@ Public Class ImplWMMOBBANK
             m_strSQLQuery.Append(" ORDER BY BENEF_ASISR.IDMESS DESC ")
 
             '--------------------------------------------------------Calcul de la requete pagination-----------------------------------------
-            m_objSQL.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
+            m_strXml.Append(Me.GetPagination(p_strCurrentPage, p_strPageSize, m_strSQLCount.ToString(), m_oCmd, ""))
             '-------------------------------------------------------recuperation du count de la requete principale ----------------------------------------
 
             ' Etape 4 : Traitement de la requête principale
@@ -1363,72 +1363,72 @@ Public Class ImplWMMOBBANK
 
             If (Not m_oRs.EOF) Then
 
-                m_objSQL.Append("<lstmod>")
+                m_strXml.Append("<lstmod>")
 
                 While Not m_oRs.EOF
 
-                    m_objSQL.Append("<row>")
+                    m_strXml.Append("<row>")
                     For i = 0 To m_oRs.Fields.Count - 1
 
 
                         'mettre la date dans le format requis en fonction de la locale machine
                         If String.Compare(m_oRs.Fields(i).Name, "DATESIGN") = 0 Then
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "DATE_TIME_REC") = 0 Then
                             If (m_oRs.Fields(i).Value Is DBNull.Value) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append("]]></col>")
                             ElseIf (GetThreadLocale() = 1033) Then
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             Else
-                                m_objSQL.Append("<col i=""")
-                                m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                                m_objSQL.Append("""><![CDATA[")
-                                m_objSQL.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
-                                m_objSQL.Append("]]></col>")
+                                m_strXml.Append("<col i=""")
+                                m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                                m_strXml.Append("""><![CDATA[")
+                                m_strXml.Append(Date.Parse(m_oRs.Fields(i).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
+                                m_strXml.Append("]]></col>")
                             End If
                         ElseIf String.Compare(m_oRs.Fields(i).Name, "SQLROWNUM") <> 0 Then
 
-                            m_objSQL.Append("<col i=""")
-                            m_objSQL.Append(m_objField(m_oRs.Fields(i).Name))
-                            m_objSQL.Append("""><![CDATA[")
-                            m_objSQL.Append(m_oRs.Fields(i).Value.ToString())
-                            m_objSQL.Append("]]></col>")
+                            m_strXml.Append("<col i=""")
+                            m_strXml.Append(m_objField(m_oRs.Fields(i).Name))
+                            m_strXml.Append("""><![CDATA[")
+                            m_strXml.Append(m_oRs.Fields(i).Value.ToString())
+                            m_strXml.Append("]]></col>")
 
                         End If
 
                     Next i
 
-                    m_objSQL.Append("</row>")
+                    m_strXml.Append("</row>")
 
                     m_oRs.MoveNext()
                 End While
 
                 '------------------------------------------------------------------------------------------------------------------------                
-                m_objSQL.Append("</lstmod>")
+                m_strXml.Append("</lstmod>")
             End If
 
             m_oRs.Close()
@@ -1440,7 +1440,7 @@ Public Class ImplWMMOBBANK
             m_oCn.Close()
             m_oCn = Nothing
 
-            ImplLstModBenef = m_objSQL.ToString()
+            ImplLstModBenef = m_strXml.ToString()
 
         Catch ErrComObj As System.Exception
 
