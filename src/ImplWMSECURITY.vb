@@ -272,8 +272,8 @@ Public Class ImplWMSECURITY
     ''' </summary>
     Public Function ImplLstSelectMenu(ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strTypeMenu As String, ByVal p_strOpenerFormName As String) As String
         Dim l_strXml As New StringBuilder("", 4096)
-        Dim l_strFrom As String
-        Dim l_strField As String
+        Dim l_strFrom As String = ""
+        Dim l_strField As String = ""
         Dim l_oDbConnection As New Connection
         Dim l_oDbCommand As New Command
         Dim l_oRs As Recordset = Nothing
