@@ -527,7 +527,7 @@ Public Class ImplWMSECURITY
     End Function
 
     Private Sub m_AddParam(ByRef p_oCmd As Command, ByVal p_objValue As Object)
-        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("P" & p_oCmd.Parameters.Count, 200, 1, 2147483647, p_objValue))
+        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("P" & p_oCmd.Parameters.Count, DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, p_objValue))
     End Sub
 
     Private Sub m_ClearParams(ByRef p_oCmd As Command)
