@@ -521,7 +521,7 @@ Public Class ImplWMSECURITY
         For Each l_objValue As Object In p_arrValues
             m_AddParam(p_oCmd, l_objValue)
         Next
-        p_oCmd.Execute(l_objCount, , CInt(ExecuteOptionEnum.adExecuteNoRecords))
+        p_oCmd.Execute(l_objCount, , ExecuteOptionEnum.adExecuteNoRecords)
         m_ClearParams(p_oCmd)
         Return CInt(l_objCount)
     End Function
