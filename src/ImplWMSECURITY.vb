@@ -173,8 +173,7 @@ Public Class ImplWMSECURITY
             l_oDbConnection.Close()
             l_oDbConnection = Nothing
         Catch ex As Exception
-            Dim l_oRs As Recordset = Nothing
-            FreeDbContext(l_oRs, l_oDbCommand, l_oDbConnection, l_lngTrans)
+            FreeDbContext(Nothing, l_oDbCommand, l_oDbConnection, l_lngTrans)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException(p_strErr & ex.Message & "<!--" & ex.StackTrace & "-->")
@@ -374,8 +373,7 @@ Public Class ImplWMSECURITY
             l_oDbConnection.Close()
             l_oDbConnection = Nothing
         Catch ex As Exception
-            Dim l_oRs As Recordset = Nothing
-            FreeDbContext(l_oRs, l_oDbCommand, l_oDbConnection, l_lngTrans)
+            FreeDbContext(Nothing, l_oDbCommand, l_oDbConnection, l_lngTrans)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[27007]" & ex.Message & "<!--" & ex.StackTrace & "-->")
@@ -413,8 +411,7 @@ Public Class ImplWMSECURITY
             l_oDbConnection.Close()
             l_oDbConnection = Nothing
         Catch ex As Exception
-            Dim l_oRs As Recordset = Nothing
-            FreeDbContext(l_oRs, l_oDbCommand, l_oDbConnection, 0)
+            FreeDbContext(Nothing, l_oDbCommand, l_oDbConnection, 0)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException(p_strErr & ex.Message & "<!--" & ex.StackTrace & "-->")
