@@ -173,8 +173,7 @@ Public Class ImplWMSECURITY
             l_oDbConnection.Close()
             l_oDbConnection = Nothing
         Catch ex As Exception
-            Dim l_oRs As Recordset = Nothing
-            FreeDbContext(l_oRs, l_oDbCommand, l_oDbConnection, l_lngTrans)
+            FreeDbContext(Nothing, l_oDbCommand, l_oDbConnection, l_lngTrans)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException(p_strErr & ex.Message & "<!--" & ex.StackTrace & "-->")
@@ -272,8 +271,8 @@ Public Class ImplWMSECURITY
     ''' </summary>
     Public Function ImplLstSelectMenu(ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strTypeMenu As String, ByVal p_strOpenerFormName As String) As String
         Dim l_strXml As New StringBuilder("", 4096)
-        Dim l_strFrom As String
-        Dim l_strField As String
+        Dim l_strFrom As String = ""
+        Dim l_strField As String = ""
         Dim l_oDbConnection As New Connection
         Dim l_oDbCommand As New Command
         Dim l_oRs As Recordset = Nothing
@@ -374,8 +373,7 @@ Public Class ImplWMSECURITY
             l_oDbConnection.Close()
             l_oDbConnection = Nothing
         Catch ex As Exception
-            Dim l_oRs As Recordset = Nothing
-            FreeDbContext(l_oRs, l_oDbCommand, l_oDbConnection, l_lngTrans)
+            FreeDbContext(Nothing, l_oDbCommand, l_oDbConnection, l_lngTrans)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[27007]" & ex.Message & "<!--" & ex.StackTrace & "-->")
@@ -413,8 +411,7 @@ Public Class ImplWMSECURITY
             l_oDbConnection.Close()
             l_oDbConnection = Nothing
         Catch ex As Exception
-            Dim l_oRs As Recordset = Nothing
-            FreeDbContext(l_oRs, l_oDbCommand, l_oDbConnection, 0)
+            FreeDbContext(Nothing, l_oDbCommand, l_oDbConnection, 0)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException(p_strErr & ex.Message & "<!--" & ex.StackTrace & "-->")
@@ -521,13 +518,13 @@ Public Class ImplWMSECURITY
         For Each l_objValue As Object In p_arrValues
             m_AddParam(p_oCmd, l_objValue)
         Next
-        p_oCmd.Execute(l_objCount, , CInt(ExecuteOptionEnum.adExecuteNoRecords))
+        p_oCmd.Execute(l_objCount, , ExecuteOptionEnum.adExecuteNoRecords)
         m_ClearParams(p_oCmd)
         Return CInt(l_objCount)
     End Function
 
     Private Sub m_AddParam(ByRef p_oCmd As Command, ByVal p_objValue As Object)
-        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("P" & p_oCmd.Parameters.Count, 200, 1, 2147483647, p_objValue))
+        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("P" & p_oCmd.Parameters.Count, DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, p_objValue))
     End Sub
 
     Private Sub m_ClearParams(ByRef p_oCmd As Command)
