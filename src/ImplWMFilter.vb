@@ -1061,7 +1061,7 @@ Public Class ImplWMFILTER
                    l_strSql.Append(m_SqlNumber(l_strType))
                    l_oCommand.CommandText = l_strSql.ToString
 
-                   l_oCommand.Execute(, , 128)
+                   l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                    l_strSql.Remove(0, l_strSql.Length)
 
                    l_strSql.Append("update FILTERPAY set DEFAULTFILTER = 1 where IDFILTER = ")
@@ -1072,7 +1072,7 @@ Public Class ImplWMFILTER
 
                    l_oCommand.CommandText = l_strSql.ToString
 
-                   l_oCommand.Execute(, , 128)
+                   l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                    l_strSql.Remove(0, l_strSql.Length)
                Else
                    l_strSql.Append("update FILTERPAY set DEFAULTFILTER = 0 where IDFILTER = ")
@@ -1083,7 +1083,7 @@ Public Class ImplWMFILTER
 
                    l_oCommand.CommandText = l_strSql.ToString
 
-                   l_oCommand.Execute(, , 128)
+                   l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                    l_strSql.Remove(0, l_strSql.Length)
                End If
            ElseIf String.Compare(l_strDefault, "YES") = 0 Then
@@ -1095,7 +1095,7 @@ Public Class ImplWMFILTER
                l_strSql.Append(m_SqlNumber(l_strType))
                l_oCommand.CommandText = l_strSql.ToString
 
-               l_oCommand.Execute(, , 128)
+               l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                l_strSql.Remove(0, l_strSql.Length)
 
                l_strSql.Append("update FILTERPAY set DEFAULTFILTER = 1 where IDFILTER = ")
@@ -1106,7 +1106,7 @@ Public Class ImplWMFILTER
 
                l_oCommand.CommandText = l_strSql.ToString
 
-               l_oCommand.Execute(, , 128)
+               l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                l_strSql.Remove(0, l_strSql.Length)
            Else
                l_strSql.Append("update FILTERPAY set DEFAULTFILTER = 0 where IDFILTER = ")
@@ -1117,7 +1117,7 @@ Public Class ImplWMFILTER
 
                l_oCommand.CommandText = l_strSql.ToString
 
-               l_oCommand.Execute(, , 128)
+               l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                l_strSql.Remove(0, l_strSql.Length)
            End If
 
@@ -1127,7 +1127,7 @@ Public Class ImplWMFILTER
 
            l_oCommand.CommandText = l_strSql.ToString
 
-           l_oCommand.Execute(, , 128)
+           l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
            l_strSql.Remove(0, l_strSql.Length)
 
            ' on insere une nouvelle fois les valeurs
@@ -1145,7 +1145,7 @@ Public Class ImplWMFILTER
 
                    l_oCommand.CommandText = l_strSql.ToString
 
-                   l_oCommand.Execute(, , 128)
+                   l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                    l_strSql.Remove(0, l_strSql.Length)
                End If
            End While
@@ -1215,7 +1215,7 @@ Public Class ImplWMFILTER
                l_strStrSql.Append(m_SqlNumber(p_strIdFilter))
                l_oCommand.CommandText = l_strStrSql.ToString
 
-               l_oCommand.Execute(, , 128)
+               l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                l_strStrSql.Remove(0, l_strStrSql.Length)
 
            End If
@@ -1288,7 +1288,7 @@ Public Class ImplWMFILTER
 
                    l_oCommand.CommandText = l_strSql.ToString
 
-                   l_oCommand.Execute(, , 128)
+                   l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                    l_strSql.Remove(0, l_strSql.Length)
                End If
 
@@ -1319,7 +1319,7 @@ Public Class ImplWMFILTER
 
                    l_oCommand.CommandText = l_strSql.ToString
 
-                   l_oCommand.Execute(, , 128)
+                   l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                    l_strSql.Remove(0, l_strSql.Length)
                End If
 
@@ -1355,7 +1355,7 @@ Public Class ImplWMFILTER
 
            l_oCommand.CommandText = l_strSql.ToString
 
-           l_oCommand.Execute(, , 128)
+           l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
            l_strSql.Remove(0, l_strSql.Length)
 
            ' test si le filtre existe deja avec ce nom
@@ -1414,7 +1414,7 @@ Public Class ImplWMFILTER
 
                    l_oCommand.CommandText = l_strSql.ToString
 
-                   l_oCommand.Execute(, , 128)
+                   l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                    l_strSql.Remove(0, l_strSql.Length)
                End If
            End While
