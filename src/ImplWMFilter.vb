@@ -49,7 +49,7 @@ Public Class ImplWMFILTER
    Private Function m_CheckDefaultFilter(ByRef p_oCmd As Command, ByVal p_strIdFilter As String) As String
        Dim l_strSql As New System.Text.StringBuilder("", 256)
        Dim l_oRs As Recordset = Nothing
-       Dim l_blnObj As Boolean
+       Dim l_blnDefault As Boolean
 
        m_CheckDefaultFilter = "0"
 
@@ -65,15 +65,15 @@ Public Class ImplWMFILTER
            l_oRs = p_oCmd.Execute
 
            If l_oRs.Fields("DEFAULTFILTER").Value = False Then
-               l_blnObj = False
+               l_blnDefault = False
            Else
-               l_blnObj = True
+               l_blnDefault = True
            End If
 
            l_oRs.Close()
            l_oRs = Nothing
 
-           m_CheckDefaultFilter = If(l_blnObj = True, "0", "1")
+           m_CheckDefaultFilter = If(l_blnDefault = True, "0", "1")
        Catch ex As Exception
            FreeDbContext(l_oRs, Nothing, Nothing, 0)
 
@@ -1019,7 +1019,7 @@ Public Class ImplWMFILTER
        Dim l_strSql As New System.Text.StringBuilder("", 4096)
        Dim l_strType, l_strFilterID, l_strDefault As String
        Dim l_oRs As Recordset = Nothing
-       Dim l_blnObj As Boolean
+       Dim l_blnUtilisation As Boolean
        Dim i As IEnumerator
 
        Try
@@ -1047,13 +1047,13 @@ Public Class ImplWMFILTER
 
            l_oRs = l_oCommand.Execute()
 
-           l_blnObj = l_oRs.Fields("UTILISATION").Value
+           l_blnUtilisation = l_oRs.Fields("UTILISATION").Value
 
            l_oRs.Close()
            l_oRs = Nothing
 
            ' Filtre global
-           If l_blnObj = True Then
+           If l_blnUtilisation = True Then
                If String.Compare(l_strDefault, "YES") = 0 Then
                    l_strSql.Append("update FILTERPAY set DEFAULTFILTER = 0 where UTILISATION = 1 AND VPNAME = '")
                    l_strSql.Append(Entity_Name)
