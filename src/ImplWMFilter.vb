@@ -1020,7 +1020,7 @@ Public Class ImplWMFILTER
        Dim l_strType, l_strFilterID, l_strDefault As String
        Dim l_oRs As Recordset = Nothing
        Dim l_blnUtilisation As Boolean
-       Dim i As IEnumerator
+       Dim l_oEnum As IEnumerator
 
        Try
            InitCommand(l_oCommand, True)
@@ -1131,16 +1131,16 @@ Public Class ImplWMFILTER
            l_strSql.Remove(0, l_strSql.Length)
 
            ' on insere une nouvelle fois les valeurs
-           i = p_oValues.Keys.GetEnumerator()
+           l_oEnum = p_oValues.Keys.GetEnumerator()
 
-           While i.MoveNext()
-               If (IsValidNumber(i.Current().ToString) = True) Then
+           While l_oEnum.MoveNext()
+               If (IsValidNumber(l_oEnum.Current().ToString) = True) Then
                    l_strSql.Append("insert into ELEMENTPAY (IDFILTER,SELECTION,NATURE) values (")
                    l_strSql.Append(m_SqlNumber(l_strFilterID))
                    l_strSql.Append(",'")
-                   l_strSql.Append(p_oValues.Item(i.Current().ToString).ToString.Replace("'", "''"))
+                   l_strSql.Append(p_oValues.Item(l_oEnum.Current().ToString).ToString.Replace("'", "''"))
                    l_strSql.Append("',")
-                   l_strSql.Append(i.Current().ToString)
+                   l_strSql.Append(l_oEnum.Current().ToString)
                    l_strSql.Append(")")
 
                    l_oCommand.CommandText = l_strSql.ToString
@@ -1171,7 +1171,7 @@ Public Class ImplWMFILTER
            l_strType = Nothing
            l_strFilterID = Nothing
            l_strDefault = Nothing
-           i = Nothing
+           l_oEnum = Nothing
        End Try
    End Sub
    Function ImplDelete(ByVal p_strIdFilter As String) As Integer
@@ -1251,7 +1251,7 @@ Public Class ImplWMFILTER
        Dim l_oRs As Recordset = Nothing
        Dim l_strIdFilter As String
        Dim l_iReturn As Integer = 0
-       Dim i As IEnumerator
+       Dim l_oEnum As IEnumerator
 
        Try
            InitCommand(l_oCommand, True)
@@ -1400,16 +1400,16 @@ Public Class ImplWMFILTER
            l_oRs = Nothing
 
            ' on insere les valeurs dans elementpay
-           i = p_oValues.Keys.GetEnumerator()
+           l_oEnum = p_oValues.Keys.GetEnumerator()
 
-           While i.MoveNext()
-               If (IsValidNumber(i.Current().ToString) = True) Then
+           While l_oEnum.MoveNext()
+               If (IsValidNumber(l_oEnum.Current().ToString) = True) Then
                    l_strSql.Append("insert into ELEMENTPAY (IDFILTER,SELECTION,NATURE) values (")
                    l_strSql.Append(l_strIdFilter)
                    l_strSql.Append(",'")
-                   l_strSql.Append(p_oValues.Item(i.Current().ToString).ToString.Replace("'", "''"))
+                   l_strSql.Append(p_oValues.Item(l_oEnum.Current().ToString).ToString.Replace("'", "''"))
                    l_strSql.Append("',")
-                   l_strSql.Append(i.Current().ToString())
+                   l_strSql.Append(l_oEnum.Current().ToString())
                    l_strSql.Append(")")
 
                    l_oCommand.CommandText = l_strSql.ToString
@@ -1444,7 +1444,7 @@ Public Class ImplWMFILTER
            l_strDateCreate = Nothing
            l_strRandom = Nothing
            l_strDefaultBit = Nothing
-           i = Nothing
+           l_oEnum = Nothing
            l_strIdFilter = Nothing
        End Try
    End Function
