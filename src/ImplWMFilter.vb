@@ -969,7 +969,7 @@ Public Class ImplWMFILTER
    ' a l'action "ADD" ou "MOD"
    '******************************************************
    Function ImplViewFilter(ByVal p_strCmd As String, ByVal p_strIdFilter As String, ByVal p_strType As String) As String
-       Dim l_strStrSql As New System.Text.StringBuilder("", 4096)
+       Dim l_strXml As New System.Text.StringBuilder("", 4096)
        Dim l_oConnection As New ADODB.Connection
        Dim l_oCommand As New ADODB.Command
 
@@ -984,13 +984,13 @@ Public Class ImplWMFILTER
            l_oCommand.ActiveConnection = l_oConnection
 
            If Reading_Privilege = True AndAlso Writting_Privilege = True Then
-               l_strStrSql.Append("<rwprivilege/>")
+               l_strXml.Append("<rwprivilege/>")
            End If
 
            If (String.Compare(p_strCmd, "ADD") = 0) Then
-               m_ViewAddFilter(l_strStrSql, l_oCommand, p_strType)
+               m_ViewAddFilter(l_strXml, l_oCommand, p_strType)
            ElseIf (String.Compare(p_strCmd, "MOD") = 0) Then
-               m_ViewModFilter(l_strStrSql, p_strIdFilter, l_oCommand)
+               m_ViewModFilter(l_strXml, p_strIdFilter, l_oCommand)
            End If
 
            l_oCommand = Nothing
@@ -998,7 +998,7 @@ Public Class ImplWMFILTER
            l_oConnection.Close()
            l_oConnection = Nothing
 
-           ImplViewFilter = l_strStrSql.ToString()
+           ImplViewFilter = l_strXml.ToString()
 
        Catch ex As Exception
            FreeDbContext(Nothing, l_oCommand, l_oConnection, 0)
@@ -1010,7 +1010,7 @@ Public Class ImplWMFILTER
                RaiseComException("[25003]" & ex.Message)
            End If
        Finally
-           l_strStrSql = Nothing
+           l_strXml = Nothing
        End Try
    End Function
    Sub ImplUpdate(ByRef p_oValues As REQUESTDATA)
@@ -1177,7 +1177,7 @@ Public Class ImplWMFILTER
    Function ImplDelete(ByVal p_strIdFilter As String) As Integer
        Dim l_oConnection As New ADODB.Connection
        Dim l_oCommand As New ADODB.Command
-       Dim l_strStrSql As New System.Text.StringBuilder("", 4096)
+       Dim l_strSql As New System.Text.StringBuilder("", 4096)
        Dim l_iTransaction As Integer = 0
        Dim l_oRs As Recordset = Nothing
        Dim l_iNum As Integer
@@ -1192,11 +1192,11 @@ Public Class ImplWMFILTER
            l_oCommand.ActiveConnection = l_oConnection
 
            ' on verifie d'abord si ce filtre n'existe pas pour une action de MODIFICATION MASSIVE
-           l_strStrSql.Append("select count(*) AS CN FROM AP_TASK_DATA where DATANAME in ('expfilter','modmassfilter') AND TINTEGER = ")
-           l_strStrSql.Append(m_SqlNumber(p_strIdFilter))
+           l_strSql.Append("select count(*) AS CN FROM AP_TASK_DATA where DATANAME in ('expfilter','modmassfilter') AND TINTEGER = ")
+           l_strSql.Append(m_SqlNumber(p_strIdFilter))
 
-           l_oCommand.CommandText = l_strStrSql.ToString
-           l_strStrSql.Remove(0, l_strStrSql.Length)
+           l_oCommand.CommandText = l_strSql.ToString
+           l_strSql.Remove(0, l_strSql.Length)
 
            l_oRs = l_oCommand.Execute
 
@@ -1207,16 +1207,16 @@ Public Class ImplWMFILTER
 
            If l_iNum = 0 Then
 
-               l_strStrSql.Append("DELETE FROM FILTERPAY WHERE VUNAME='")
-               l_strStrSql.Append(User_Name)
-               l_strStrSql.Append("' AND VPNAME = '")
-               l_strStrSql.Append(Entity_Name)
-               l_strStrSql.Append("' AND IDFILTER = ")
-               l_strStrSql.Append(m_SqlNumber(p_strIdFilter))
-               l_oCommand.CommandText = l_strStrSql.ToString
+               l_strSql.Append("DELETE FROM FILTERPAY WHERE VUNAME='")
+               l_strSql.Append(User_Name)
+               l_strSql.Append("' AND VPNAME = '")
+               l_strSql.Append(Entity_Name)
+               l_strSql.Append("' AND IDFILTER = ")
+               l_strSql.Append(m_SqlNumber(p_strIdFilter))
+               l_oCommand.CommandText = l_strSql.ToString
 
                l_oCommand.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-               l_strStrSql.Remove(0, l_strStrSql.Length)
+               l_strSql.Remove(0, l_strSql.Length)
 
            End If
 
@@ -1237,7 +1237,7 @@ Public Class ImplWMFILTER
                RaiseComException("[25019]" & ex.Message)
            End If
        Finally
-           l_strStrSql = Nothing
+           l_strSql = Nothing
        End Try
    End Function
    Function ImplCreate(ByRef p_oValues As REQUESTDATA) As Integer
@@ -1454,7 +1454,7 @@ Public Class ImplWMFILTER
        Dim l_oConnection As New ADODB.Connection
        Dim l_oCommand As New ADODB.Command
        Dim l_oRs As Recordset = Nothing
-       Dim l_strStrSql As New System.Text.StringBuilder("", 4096)
+       Dim l_strXml As New System.Text.StringBuilder("", 4096)
        Dim l_arrFilter As System.Array = Nothing
 
        ImplLstFilter = ""
@@ -1534,7 +1534,7 @@ Public Class ImplWMFILTER
            End If
 
            ' Obtention du nombre total d'elements
-           l_strStrSql.Append(GetPagination(p_strCurrentPage, p_strPageSize, l_strCountSql.ToString(), l_oCommand, ""))
+           l_strXml.Append(GetPagination(p_strCurrentPage, p_strPageSize, l_strCountSql.ToString(), l_oCommand, ""))
            l_oCommand.CommandText = l_strLstSql.ToString()
 
            l_oRs = l_oCommand.Execute
@@ -1555,32 +1555,32 @@ Public Class ImplWMFILTER
                l_oRs.Close()
                l_oRs = Nothing
 
-               l_strStrSql.Append("<list>")
+               l_strXml.Append("<list>")
 
                For i As Integer = 0 To l_arrFilter.GetLength(1) - 1
-                   l_strStrSql.Append("<item>")
-                   l_strStrSql.Append("<id>")
-                   l_strStrSql.Append(l_arrFilter.GetValue(0, i).ToString())
-                   l_strStrSql.Append("</id>")
-                   l_strStrSql.Append("<libelle><![CDATA[")
-                   l_strStrSql.Append(l_arrFilter.GetValue(1, i).ToString())
-                   l_strStrSql.Append("]]></libelle>")
-                   l_strStrSql.Append("<type>")
-                   l_strStrSql.Append(l_arrFilter.GetValue(2, i).ToString())
-                   l_strStrSql.Append("</type>")
+                   l_strXml.Append("<item>")
+                   l_strXml.Append("<id>")
+                   l_strXml.Append(l_arrFilter.GetValue(0, i).ToString())
+                   l_strXml.Append("</id>")
+                   l_strXml.Append("<libelle><![CDATA[")
+                   l_strXml.Append(l_arrFilter.GetValue(1, i).ToString())
+                   l_strXml.Append("]]></libelle>")
+                   l_strXml.Append("<type>")
+                   l_strXml.Append(l_arrFilter.GetValue(2, i).ToString())
+                   l_strXml.Append("</type>")
 
                    If CBool(l_arrFilter.GetValue(3, i)) = True Then
-                       l_strStrSql.Append("<util/>")
+                       l_strXml.Append("<util/>")
                    End If
 
                    If CBool(l_arrFilter.GetValue(4, i)) = True Then
-                       l_strStrSql.Append("<default/>")
+                       l_strXml.Append("<default/>")
                    End If
 
-                   l_strStrSql.Append("</item>")
+                   l_strXml.Append("</item>")
                Next
 
-               l_strStrSql.Append("</list>")
+               l_strXml.Append("</list>")
            Else
                l_oRs = Nothing
            End If
@@ -1590,7 +1590,7 @@ Public Class ImplWMFILTER
            l_oConnection.Close()
            l_oConnection = Nothing
 
-           ImplLstFilter = l_strStrSql.ToString
+           ImplLstFilter = l_strXml.ToString
 
        Catch ex As Exception
            FreeDbContext(l_oRs, l_oCommand, l_oConnection, 0)
@@ -1604,7 +1604,7 @@ Public Class ImplWMFILTER
        Finally
            l_strCountSql = Nothing
            l_strLstSql = Nothing
-           l_strStrSql = Nothing
+           l_strXml = Nothing
 
            If l_arrFilter IsNot Nothing Then
                Array.Clear(l_arrFilter, 0, l_arrFilter.Length)
@@ -2672,7 +2672,7 @@ Public Class ImplWMFILTER
        Dim l_oConnection As New ADODB.Connection
        Dim l_oCommand As New ADODB.Command
        Dim l_oRs As Recordset = Nothing
-       Dim l_strStrSql As New System.Text.StringBuilder("", 8192)
+       Dim l_strXml As New System.Text.StringBuilder("", 8192)
 
        ImplGetCritere = ""
 
@@ -2713,54 +2713,54 @@ Public Class ImplWMFILTER
            End If
 
            If Reading_Privilege = True And Writting_Privilege = True Then
-               l_strStrSql.Append("<rwprivilege/>")
+               l_strXml.Append("<rwprivilege/>")
            End If
 
-           l_strStrSql.Append("<data>")
+           l_strXml.Append("<data>")
 
-           l_strStrSql.Append("<field>")
-           l_strStrSql.Append(l_strField)
-           l_strStrSql.Append("</field>")
+           l_strXml.Append("<field>")
+           l_strXml.Append(l_strField)
+           l_strXml.Append("</field>")
 
-           l_strStrSql.Append("<filtertype>")
-           l_strStrSql.Append(l_strFilterType)
-           l_strStrSql.Append("</filtertype>")
+           l_strXml.Append("<filtertype>")
+           l_strXml.Append(l_strFilterType)
+           l_strXml.Append("</filtertype>")
 
-           l_strStrSql.Append("<order>")
-           l_strStrSql.Append(l_strOrder)
-           l_strStrSql.Append("</order>")
+           l_strXml.Append("<order>")
+           l_strXml.Append(l_strOrder)
+           l_strXml.Append("</order>")
 
-           l_strStrSql.Append("<word><![CDATA[")
-           l_strStrSql.Append(l_strWord.Trim())
-           l_strStrSql.Append("]]></word>")
+           l_strXml.Append("<word><![CDATA[")
+           l_strXml.Append(l_strWord.Trim())
+           l_strXml.Append("]]></word>")
 
-           l_strStrSql.Append("</data>")
+           l_strXml.Append("</data>")
 
-           l_strStrSql.Append(GetPagination(l_strPGCUR, l_strPGNB, l_strSqlCount.ToString(), l_oCommand, ""))
+           l_strXml.Append(GetPagination(l_strPGCUR, l_strPGNB, l_strSqlCount.ToString(), l_oCommand, ""))
            l_oCommand.CommandText = LimitSql(l_strSqlField.ToString(), l_strPGNB, l_strPGCUR, Dsn_FiType)
 
            l_strSqlField.Remove(0, l_strSqlField.Length)
 
            l_oRs = l_oCommand.Execute
 
-           l_strStrSql.Append("<list>")
+           l_strXml.Append("<list>")
 
            If Not (l_oRs.EOF) Then
                While (Not (l_oRs.EOF))
-                   l_strStrSql.Append("<item>")
-                   l_strStrSql.Append("<id><![CDATA[")
-                   l_strStrSql.Append(l_oRs.Fields("ID").Value.ToString.Trim)
-                   l_strStrSql.Append("]]></id>")
-                   l_strStrSql.Append("<libelle><![CDATA[")
-                   l_strStrSql.Append(l_oRs.Fields("LABEL").Value.ToString.Trim)
-                   l_strStrSql.Append("]]></libelle>")
-                   l_strStrSql.Append("</item>")
+                   l_strXml.Append("<item>")
+                   l_strXml.Append("<id><![CDATA[")
+                   l_strXml.Append(l_oRs.Fields("ID").Value.ToString.Trim)
+                   l_strXml.Append("]]></id>")
+                   l_strXml.Append("<libelle><![CDATA[")
+                   l_strXml.Append(l_oRs.Fields("LABEL").Value.ToString.Trim)
+                   l_strXml.Append("]]></libelle>")
+                   l_strXml.Append("</item>")
 
                    l_oRs.MoveNext()
                End While
            End If
 
-           l_strStrSql.Append("</list>")
+           l_strXml.Append("</list>")
 
            l_oRs.Close()
            l_oRs = Nothing
@@ -2770,7 +2770,7 @@ Public Class ImplWMFILTER
            l_oConnection.Close()
            l_oConnection = Nothing
 
-           ImplGetCritere = l_strStrSql.ToString()
+           ImplGetCritere = l_strXml.ToString()
 
        Catch ex As Exception
            FreeDbContext(l_oRs, l_oCommand, l_oConnection, 0)
@@ -2791,7 +2791,7 @@ Public Class ImplWMFILTER
 
            l_strSqlCount = Nothing
            l_strSqlField = Nothing
-           l_strStrSql = Nothing
+           l_strXml = Nothing
        End Try
    End Function
 
