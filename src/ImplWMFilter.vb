@@ -1244,7 +1244,6 @@ Public Class ImplWMFILTER
        Dim l_oConnection As New ADODB.Connection
        Dim l_oCommand As New ADODB.Command
        Dim l_strSql As New System.Text.StringBuilder("", 4096)
-       Dim l_ssDateCreate As Date = New Date()
        Dim l_oRandGen As New System.Random
        Dim l_iTransaction As Integer = 0
        Dim l_strDateCreate, l_strRandom, l_strDefaultBit As String
@@ -1262,8 +1261,7 @@ Public Class ImplWMFILTER
 
            l_oCommand.ActiveConnection = l_oConnection
 
-           l_ssDateCreate = System.DateTime.Now
-           l_strDateCreate = l_ssDateCreate.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)
+           l_strDateCreate = System.DateTime.Now.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)
            l_strRandom = l_oRandGen.Next(l_oRandGen.GetHashCode()).ToString()
 
            ' on devalide tout les autres filtres filtre global
@@ -1439,7 +1437,6 @@ Public Class ImplWMFILTER
            End If
        Finally
            l_strSql = Nothing
-           l_ssDateCreate = Nothing
            l_oRandGen = Nothing
            l_strDateCreate = Nothing
            l_strRandom = Nothing
