@@ -80,7 +80,7 @@ Partial Public Class ImplWMRPT
                     ' Fewer than three parts fails on the index below, which also ends in the
                     ' catch and a rollback.
                     If Not ldatesFromView.All(Function(s) s.All(Function(ch) Char.IsDigit(ch))) Then
-                        Throw New ArgumentException(ERROR1)
+                        Throw New ArgumentException(ERROR_UNKNOWN_PERIOD)
                     End If
 
                     l_strSQL.Append("{ts '")
@@ -121,7 +121,7 @@ Partial Public Class ImplWMRPT
 
                     ldatetoView = p_objValues.Item("perioddateend").ToString.Split("/"c)
                     If Not ldatetoView.All(Function(s) s.All(Function(ch) Char.IsDigit(ch))) Then
-                        Throw New ArgumentException(ERROR1)
+                        Throw New ArgumentException(ERROR_UNKNOWN_PERIOD)
                     End If
 
                     l_strSQL.Append("{ts '")
@@ -160,10 +160,10 @@ Partial Public Class ImplWMRPT
                     l_strSQL.Append(CLng(p_objValues.Item("RPTPERIODTYPE").ToString).ToString)
                     l_strSQL.Append(",")
                 Else
-                    RaiseComException(ERROR1)
+                    RaiseComException(ERROR_UNKNOWN_PERIOD)
                 End If
             Else
-                RaiseComException(ERROR1)
+                RaiseComException(ERROR_UNKNOWN_PERIOD)
             End If
 
             ' Without notification both alert groups are null. With it, a missing group is stored

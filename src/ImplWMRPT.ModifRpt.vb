@@ -370,10 +370,10 @@ Partial Public Class ImplWMRPT
                 Else
                     ' An absent or unknown period mode aborts before any SQL runs, even though the
                     ' transaction is already open.
-                    RaiseComException(ERROR1)
+                    RaiseComException(ERROR_UNKNOWN_PERIOD)
                 End If
             Else
-                RaiseComException(ERROR1)
+                RaiseComException(ERROR_UNKNOWN_PERIOD)
             End If
 
             'notifications

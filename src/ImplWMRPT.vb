@@ -17,10 +17,10 @@ Partial Public Class ImplWMRPT
 #End Region
 
 #Region "Constantes"
-	Private Const ERROR1 As String = "Unknown Period."
-	Private Const ERROR2 As String = "Unknown Report Type."
-	Private Const ERROR3 As String = "Reference currency could not be found"
-	Private Const ERROR4 As String = "Unknown Report Name."
+	Private Const ERROR_UNKNOWN_PERIOD As String = "Unknown Period."
+	Private Const ERROR_UNKNOWN_RPTTYPE As String = "Unknown Report Type."
+	Private Const ERROR_NO_DEVISE_REF As String = "Reference currency could not be found"
+	Private Const ERROR_UNKNOWN_RPTNAME As String = "Unknown Report Name."
 #End Region
 
 	''' <summary>
@@ -119,7 +119,7 @@ Partial Public Class ImplWMRPT
 				' If several rows match, the first one is used.
 				p_strDevRef = oRsTmp.Fields("DEVISE").Value.ToString()
 			Else
-				RaiseComException(ERROR3)
+				RaiseComException(ERROR_NO_DEVISE_REF)
 			End If
 			oRsTmp.Close()
 			oRsTmp = Nothing
@@ -228,7 +228,7 @@ Partial Public Class ImplWMRPT
 			l_oCmd.CommandText = "SELECT WMREPORT.RPTTYPE,WMREPORT.RPTNAME,WMREPORT.RPTALERT1,WMREPORT.RPTALERT2,WMREPORT.RPTPERIODCHK,WMREPORT.RPTDATEBEGIN,WMREPORT.RPTDATEEND,WMREPORT.RPTPERIODTYPE,WMREPORTDATA.RPTDATANAME,WMREPORTDATA.TSHORT,WMREPORTDATA.TVARCHAR,WMREPORTDATA.TFLOAT FROM WMREPORT LEFT OUTER JOIN WMREPORTDATA ON WMREPORTDATA.RPTID = WMREPORT.RPTID WHERE WMREPORT.RPTID = ? AND WMREPORT.RPTVUNAME = ? AND WMREPORT.RPTVPNAME = ?"
 			m_SetParameters(l_oCmd, CLng(p_strRptId), User_Name, Entity_Name)
 			l_oRs = l_oCmd.Execute()
-			If l_oRs.EOF Then RaiseComException(ERROR4)
+			If l_oRs.EOF Then RaiseComException(ERROR_UNKNOWN_RPTNAME)
 			l_iRptType = CInt(l_oRs.Fields("RPTTYPE").Value)
 			p_strType = l_iRptType.ToString()
 			p_strRptName = l_oRs.Fields("RPTNAME").Value.ToString()
@@ -246,10 +246,10 @@ Partial Public Class ImplWMRPT
 					Case "1" : l_dtEnd = l_dtEnd.AddDays(-((CInt(l_dtEnd.DayOfWeek) + 6) Mod 7)) : l_dtBegin = l_dtEnd.AddDays(-7)
 					Case "2" : l_dtEnd = New Date(l_dtEnd.Year, l_dtEnd.Month, 1) : l_dtBegin = l_dtEnd.AddMonths(-1)
 					Case "3" : l_dtEnd = New Date(l_dtEnd.Year, 1, 1) : l_dtBegin = l_dtEnd.AddYears(-1)
-					Case Else : RaiseComException(ERROR1)
+					Case Else : RaiseComException(ERROR_UNKNOWN_PERIOD)
 				End Select
 			Else
-				RaiseComException(ERROR1)
+				RaiseComException(ERROR_UNKNOWN_PERIOD)
 			End If
 
 			While Not l_oRs.EOF
@@ -268,7 +268,7 @@ Partial Public Class ImplWMRPT
 				l_strMeasure = "ELMNTMESUREPAY" : l_strSuffix = "2" : l_iFirstGrp = 5 : l_strTable = "VIR" : l_strDate = "VIR.OP_DATE"
 				l_arrColumns = New String() {"WMFILE.VCNAME", "VIR.VPNAME", "VIR.IDCAT", "VIR.ACCT_FROM"}
 			ElseIf l_iRptType <> 0 Then
-				RaiseComException(ERROR2)
+				RaiseComException(ERROR_UNKNOWN_RPTTYPE)
 			End If
 			p_strFormat = l_fnData("RPTFMTTYPE" & l_strSuffix)
 
