@@ -18,8 +18,8 @@ Partial Public Class ImplWMRPT
     Public Sub ImplRegisterRpt(ByRef p_oValues As REQUESTDATA)
         Dim l_listStrSQL As New StringBuilder("", 1024)
         Dim l_cmdHttpRequest As New StringBuilder("", 512)
-        Dim l_strCmdName As String = ""
-        Dim l_strFormat As String = ""
+        Dim l_strNbRef As String = ""
+        Dim l_strNbRefRmv As String = ""
         Dim l_strIdAll As String = ""
         Dim l_strListId As String = ""
         Dim l_lrstProcess As New StringBuilder("", 2048)
@@ -40,13 +40,13 @@ Partial Public Class ImplWMRPT
             InitConnection(l_db)
             l_cmdDBCmd.ActiveConnection = l_db
 
-            If p_oValues.Item("NB_REF") IsNot Nothing Then l_strCmdName = p_oValues.Item("NB_REF").ToString()
-            If p_oValues.Item("NB_REF_RMV") IsNot Nothing Then l_strFormat = p_oValues.Item("NB_REF_RMV").ToString()
+            If p_oValues.Item("NB_REF") IsNot Nothing Then l_strNbRef = p_oValues.Item("NB_REF").ToString()
+            If p_oValues.Item("NB_REF_RMV") IsNot Nothing Then l_strNbRefRmv = p_oValues.Item("NB_REF_RMV").ToString()
             If p_oValues.Item("NB_REF_ALL") IsNot Nothing Then l_strIdAll = p_oValues.Item("NB_REF_ALL").ToString()
             ' NB_REF_RQ arrives Base64 encoded and is decoded before it is checked or used.
             If p_oValues.Item("NB_REF_RQ") IsNot Nothing Then l_strListId = MyBase.Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString())
 
-            goAsyncMode(l_strIdAll, l_strListId, l_strFormat, l_strCmdName, l_lrstProcess, l_arrListId, l_cmdDBCmd, "WMREPORT", "WMREPORT.RPTID", "", False)
+            goAsyncMode(l_strIdAll, l_strListId, l_strNbRefRmv, l_strNbRef, l_lrstProcess, l_arrListId, l_cmdDBCmd, "WMREPORT", "WMREPORT.RPTID", "", False)
 
             ' l_lngTrans stays 0 until this point, so a failure before here passes 0 to
             ' FreeDbContext. The work done by goAsyncMode is outside this transaction.
@@ -238,8 +238,8 @@ Partial Public Class ImplWMRPT
 
         Finally
             ' These locals are released whether the method succeeds or fails.
-            l_strCmdName = Nothing
-            l_strFormat = Nothing
+            l_strNbRef = Nothing
+            l_strNbRefRmv = Nothing
             l_strIdAll = Nothing
             l_strListId = Nothing
             If l_arrListId IsNot Nothing Then
@@ -260,8 +260,8 @@ Partial Public Class ImplWMRPT
     ''' </summary>
     Public Function ImplDelRpt(ByRef p_oValues As REQUESTDATA) As Boolean
         Dim l_listStrSQL As New StringBuilder("", 1024)
-        Dim l_strCmdName As String = ""
-        Dim l_strFormat As String = ""
+        Dim l_strNbRef As String = ""
+        Dim l_strNbRefRmv As String = ""
         Dim l_strIdAll As String = ""
         Dim l_strListId As String = ""
         Dim l_lrstProcess As New StringBuilder("", 2048)
@@ -283,12 +283,12 @@ Partial Public Class ImplWMRPT
             InitConnection(l_db)
             l_cmdDBCmd.ActiveConnection = l_db
 
-            If p_oValues.Item("NB_REF") IsNot Nothing Then l_strCmdName = p_oValues.Item("NB_REF").ToString()
-            If p_oValues.Item("NB_REF_RMV") IsNot Nothing Then l_strFormat = p_oValues.Item("NB_REF_RMV").ToString()
+            If p_oValues.Item("NB_REF") IsNot Nothing Then l_strNbRef = p_oValues.Item("NB_REF").ToString()
+            If p_oValues.Item("NB_REF_RMV") IsNot Nothing Then l_strNbRefRmv = p_oValues.Item("NB_REF_RMV").ToString()
             If p_oValues.Item("NB_REF_ALL") IsNot Nothing Then l_strIdAll = p_oValues.Item("NB_REF_ALL").ToString()
             If p_oValues.Item("NB_REF_RQ") IsNot Nothing Then l_strListId = MyBase.Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString())
 
-            goAsyncMode(l_strIdAll, l_strListId, l_strFormat, l_strCmdName, l_lrstProcess, l_arrListId, l_cmdDBCmd, "WMREPORT", "WMREPORT.RPTID", "", False)
+            goAsyncMode(l_strIdAll, l_strListId, l_strNbRefRmv, l_strNbRef, l_lrstProcess, l_arrListId, l_cmdDBCmd, "WMREPORT", "WMREPORT.RPTID", "", False)
 
             l_lngTrans = l_db.BeginTrans()
 
@@ -362,8 +362,8 @@ Partial Public Class ImplWMRPT
         Finally
             l_listStrSQL = Nothing
             l_lrstProcess = Nothing
-            l_strCmdName = Nothing
-            l_strFormat = Nothing
+            l_strNbRef = Nothing
+            l_strNbRefRmv = Nothing
             l_strIdAll = Nothing
             l_strListId = Nothing
             If l_arrListId IsNot Nothing Then
