@@ -85,7 +85,7 @@ Partial Public Class ImplWMRPT
 
         Dim l_strCountSql As StringBuilder = New StringBuilder("", 1024)
         Dim l_strRowsSql As StringBuilder = New StringBuilder("", 1024)
-        Dim l_strOrderBy As StringBuilder = New StringBuilder("", 1024)
+        Dim l_strWhereUser As StringBuilder = New StringBuilder("", 1024)
         Dim l_strSql As StringBuilder = New StringBuilder("", 1024)
 
         Dim l_oConn As ADODB.Connection = New ADODB.Connection
@@ -368,16 +368,16 @@ Partial Public Class ImplWMRPT
 
             If l_bUserList Then
 
-                l_strOrderBy.Append(" UTILS.VUNAME IN (select DISTINCT STATUS_VIR.STATUS_VUNAME from VIR,STATUS_VIR,( SELECT distinct WMRIGHTENTITY.VPNAME AS VPNAME")
-                l_strOrderBy.Append(" FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '" & l_strUser)
-                l_strOrderBy.Append("' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
-                l_strOrderBy.Append(" UNION SELECT distinct WMRIGHTENTITY.VCNAME AS VPNAME FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '")
-                l_strOrderBy.Append(l_strUser & "' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
-                l_strOrderBy.Append(" AND WMRIGHTENTITY.VCNAME IS NOT NULL ) T WHERE ")
-                l_strOrderBy.Append(" T.VPNAME = VIR.VPNAME")
-                l_strOrderBy.Append(" AND VIR.IDTRSVIR = STATUS_VIR.IDTRSVIR)")
+                l_strWhereUser.Append(" UTILS.VUNAME IN (select DISTINCT STATUS_VIR.STATUS_VUNAME from VIR,STATUS_VIR,( SELECT distinct WMRIGHTENTITY.VPNAME AS VPNAME")
+                l_strWhereUser.Append(" FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '" & l_strUser)
+                l_strWhereUser.Append("' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
+                l_strWhereUser.Append(" UNION SELECT distinct WMRIGHTENTITY.VCNAME AS VPNAME FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '")
+                l_strWhereUser.Append(l_strUser & "' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
+                l_strWhereUser.Append(" AND WMRIGHTENTITY.VCNAME IS NOT NULL ) T WHERE ")
+                l_strWhereUser.Append(" T.VPNAME = VIR.VPNAME")
+                l_strWhereUser.Append(" AND VIR.IDTRSVIR = STATUS_VIR.IDTRSVIR)")
 
-                m_GetUserXmlData(l_strXml, l_oCmd, l_strOrderBy)
+                m_GetUserXmlData(l_strXml, l_oCmd, l_strWhereUser)
             End If
 
             ' Libère elle avant la connexion pour éviter une erreur.
@@ -402,7 +402,7 @@ Partial Public Class ImplWMRPT
 
         Finally
             l_strCountSql = Nothing
-            l_strOrderBy = Nothing
+            l_strWhereUser = Nothing
             l_stlOrderedFldLst = Nothing
             l_strRowsSql = Nothing
             l_ide = Nothing
@@ -443,7 +443,7 @@ Partial Public Class ImplWMRPT
 
         Dim l_strCountSql As StringBuilder = New StringBuilder("", 1024)
         Dim l_strRowsSql As StringBuilder = New StringBuilder("", 1024)
-        Dim l_strOrderBy As StringBuilder = New StringBuilder("", 1024)
+        Dim l_strWhereUser As StringBuilder = New StringBuilder("", 1024)
         Dim l_strSql As StringBuilder = New StringBuilder("", 1024)
 
         Dim l_oConn As ADODB.Connection = New ADODB.Connection
@@ -667,16 +667,16 @@ Partial Public Class ImplWMRPT
             ' On récupère la liste des utilisateurs
 
             If l_bUserList Then
-                l_strOrderBy.Append(" UTILS.VUNAME IN ( select DISTINCT STATUS_REMISE.STATUS_VUNAME from REMISE,STATUS_REMISE,( SELECT distinct WMRIGHTENTITY.VPNAME AS VPNAME")
-                l_strOrderBy.Append(" FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '" & l_strUser)
-                l_strOrderBy.Append("' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
-                l_strOrderBy.Append(" UNION SELECT distinct WMRIGHTENTITY.VCNAME AS VPNAME FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '")
-                l_strOrderBy.Append(l_strUser & "' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
-                l_strOrderBy.Append(" AND WMRIGHTENTITY.VCNAME IS NOT NULL ) T WHERE ")
-                l_strOrderBy.Append(" T.VPNAME = REMISE.VPNAME")
-                l_strOrderBy.Append(" AND REMISE.IDREMISE = STATUS_REMISE.IDREMISE)")
+                l_strWhereUser.Append(" UTILS.VUNAME IN ( select DISTINCT STATUS_REMISE.STATUS_VUNAME from REMISE,STATUS_REMISE,( SELECT distinct WMRIGHTENTITY.VPNAME AS VPNAME")
+                l_strWhereUser.Append(" FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '" & l_strUser)
+                l_strWhereUser.Append("' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
+                l_strWhereUser.Append(" UNION SELECT distinct WMRIGHTENTITY.VCNAME AS VPNAME FROM WMRIGHTUSER,WMRIGHTENTITY WHERE WMRIGHTUSER.VUNAME = '")
+                l_strWhereUser.Append(l_strUser & "' AND WMRIGHTENTITY.WMREID = WMRIGHTUSER.WMREID")
+                l_strWhereUser.Append(" AND WMRIGHTENTITY.VCNAME IS NOT NULL ) T WHERE ")
+                l_strWhereUser.Append(" T.VPNAME = REMISE.VPNAME")
+                l_strWhereUser.Append(" AND REMISE.IDREMISE = STATUS_REMISE.IDREMISE)")
 
-                m_GetUserXmlData(l_strXml, l_oCmd, l_strOrderBy)
+                m_GetUserXmlData(l_strXml, l_oCmd, l_strWhereUser)
             End If
 
 
@@ -702,7 +702,7 @@ Partial Public Class ImplWMRPT
 
         Finally
             l_strCountSql = Nothing
-            l_strOrderBy = Nothing
+            l_strWhereUser = Nothing
             l_stlOrderedFldLst = Nothing
             l_strRowsSql = Nothing
             l_ide = Nothing
