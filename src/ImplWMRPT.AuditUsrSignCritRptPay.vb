@@ -36,7 +36,7 @@ Partial Public Class ImplWMRPT
         Dim index As Integer
         Dim l_bActionNew As Boolean = False
         Dim l_ItHtDico As IDictionaryEnumerator = Nothing
-        Dim l_strbValueListId As New StringBuilder("", 512)
+        Dim l_strbFilter As New StringBuilder("", 512)
         Dim l_strOrderDir As String
         l_strResult = ""
 
@@ -50,8 +50,8 @@ Partial Public Class ImplWMRPT
 
             'Get Search filters if existant
             If p_iFilterId > 0 Then
-                FormatRequest(l_objCmd, p_iFilterId, l_strbValueListId)
-                p_strWhere = p_strWhere + l_strbValueListId.ToString()
+                FormatRequest(l_objCmd, p_iFilterId, l_strbFilter)
+                p_strWhere = p_strWhere + l_strbFilter.ToString()
             End If
 
             l_strbSqlcnt.Append(" select count(*) AS NUMELMNT from WMFILE,WMSTATUS_S_TFI,")
@@ -283,7 +283,7 @@ Partial Public Class ImplWMRPT
             l_ht = Nothing
             l_strbSqlData = Nothing
             l_ItHtDico = Nothing
-            l_strbValueListId = Nothing
+            l_strbFilter = Nothing
             l_strbSqlAction = Nothing
         End Try
         Return l_strResult
