@@ -73,16 +73,16 @@ Partial Public Class ImplWMRPT
             'set the field list
             If String.IsNullOrEmpty(p_strFieldId) Then
                 'default request with default values
-                l_StrbfResult.Append("<lstfield filedid=" + Chr(34) + "2000" + Chr(34) + " orderby=" + Chr(34) + "desc" + Chr(34) + ">")
+                l_StrbfResult.Append("<lstfield filedid=" + ControlChars.Quote + "2000" + ControlChars.Quote + " orderby=" + ControlChars.Quote + "desc" + ControlChars.Quote + ">")
 
             Else
                 'reqest with filters values
                 l_StrbfResult.Append("<lstfield ")
-                l_StrbfResult.Append("filedid=" + Chr(34))
+                l_StrbfResult.Append("filedid=" + ControlChars.Quote)
                 l_StrbfResult.Append(p_strFieldId)
-                l_StrbfResult.Append(Chr(34) + " orderby=" + Chr(34))
+                l_StrbfResult.Append(ControlChars.Quote + " orderby=" + ControlChars.Quote)
                 l_StrbfResult.Append(p_strOrderBy)
-                l_StrbfResult.Append(Chr(34) + ">")
+                l_StrbfResult.Append(ControlChars.Quote + ">")
 
             End If
 
@@ -171,35 +171,35 @@ Partial Public Class ImplWMRPT
                     For index = 0 To l_Rs.Fields.Count - 1
                         If String.Compare(l_Rs.Fields(index).Name, "AMOUNT") = 0 Then
                             If l_Rs.Fields("AMOUNT").Value IsNot DBNull.Value Then
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
                                 l_StrbfResult.Append(Me.FormatISOAmount(l_Rs.Fields("DEVREF").Value.ToString(),
                                     Math.Round(Me.AmountToDbl(l_Rs.Fields(index).Value.ToString()), 3)))
                                 l_StrbfResult.Append("]]></col>")
                             Else
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[]]></col>")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[]]></col>")
 
                             End If
                         ElseIf String.Compare(l_Rs.Fields(index).Name, "STATUS_DATE") = 0 Then
                             If l_Rs.Fields(index).Value Is DBNull.Value Then
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[]]></col>")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[]]></col>")
                             Else
                                 If GetThreadLocale() = 1033 Then
-                                    l_StrbfResult.Append("<col i=" + Chr(34))
+                                    l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                     l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                    l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                    l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                                     l_StrbfResult.Append(DateTime.Parse(l_Rs.Fields(index).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
                                     l_StrbfResult.Append("]]></col>")
                                 Else
-                                    l_StrbfResult.Append("<col i=" + Chr(34))
+                                    l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                     l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                    l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                    l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                                     l_StrbfResult.Append(DateTime.Parse(l_Rs.Fields(index).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
                                     l_StrbfResult.Append("]]></col>")
@@ -208,22 +208,22 @@ Partial Public Class ImplWMRPT
                             End If
                         ElseIf String.Compare(l_Rs.Fields(index).Name, "DATEEXEC") = 0 Then
                             If l_Rs.Fields(index).Value Is DBNull.Value Then
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[]]></col>")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[]]></col>")
                             Else
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                                 l_StrbfResult.Append(Me.GetDateFromJulian(CInt(l_Rs.Fields(index).Value)))
                                 l_StrbfResult.Append("]]></col>")
                             End If
                         ElseIf (String.Compare(l_Rs.Fields(index).Name, "SQLROWNUM") = 0) Then
                         Else
-                            l_StrbfResult.Append("<col i=" + Chr(34))
+                            l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                             l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                            l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                            l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                             l_StrbfResult.Append(l_Rs.Fields(index).Value.ToString())
                             l_StrbfResult.Append("]]></col>")
