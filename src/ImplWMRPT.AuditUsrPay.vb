@@ -296,7 +296,7 @@ Partial Public Class ImplWMRPT
                                 l_strXml.Append("<col i=""")
                                 l_strXml.Append(l_stlOrderedFldLst(l_oRs.Fields(i).Name))
                                 l_strXml.Append("""><![CDATA[")
-                                l_strXml.Append(FormatISOAmount(l_oRs.Fields("CURRENCY_AMOUNT").Value.ToString, Math.Round(CType(AmountToDbl(l_oRs.Fields(i).Value.ToString), Double), 3)))
+                                l_strXml.Append(FormatISOAmount(l_oRs.Fields("CURRENCY_AMOUNT").Value.ToString, Math.Round(AmountToDbl(l_oRs.Fields(i).Value.ToString), 3)))
                                 l_strXml.Append("]]></col>")
                             End If
                         Else
