@@ -12,7 +12,6 @@ Partial Public Class ImplWMRPT
         Dim l_dbConnect As ADODB.Connection = New ADODB.ConnectionClass
         Dim l_dbCmd As ADODB.Command = New ADODB.CommandClass
         Dim l_strSQL As StringBuilder = New StringBuilder("", 4096)
-        Dim l_dateRunningDate As DateTime = New DateTime
         Dim m_objRand As New Random
         Dim m_strDateInsert As String
         Dim m_strRdValue As String
@@ -35,9 +34,7 @@ Partial Public Class ImplWMRPT
             ' Get command linked to opened connection
             l_dbCmd.ActiveConnection = l_dbConnect
 
-            l_dateRunningDate = Date.Now
-            m_strDateInsert = l_dateRunningDate.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-            l_dateRunningDate = Nothing
+            m_strDateInsert = Date.Now.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             m_strRdValue = m_objRand.Next(m_objRand.GetHashCode()).ToString
             m_objRand = Nothing
 
@@ -259,7 +256,6 @@ Partial Public Class ImplWMRPT
             End If
         Finally
             l_strSQL = Nothing
-            l_dateRunningDate = Nothing
             m_objRand = Nothing
             m_strDateInsert = Nothing
         End Try
