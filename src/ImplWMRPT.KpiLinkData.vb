@@ -293,7 +293,7 @@ Partial Public Class ImplWMRPT
             l_strSQL.Append("' )))")
 
             l_strSQL.Append(" and (BENEF_NAME is null or BENEF_NAME=''")
-            ' The OR at 268 sits inside this BENEF subquery's WHERE, so the VPNAME test and the
+            ' The second OR below sits inside this BENEF subquery's WHERE, so the VPNAME test and the
             ' NOT IN bind only to the first alternative. A named beneficiary passes if it is a
             ' beneficiary of the entity that is in none of the entity's groups, or a BENEF name
             ' found in a group the user has no AUTOACCBENE row for. A name found only in groups
