@@ -255,7 +255,7 @@ Partial Public Class ImplWMRPT
         Dim oConn As ADODB.Connection = New ADODB.Connection
         Dim oCmd As ADODB.Command = New ADODB.Command
         Dim stb As StringBuilder = New StringBuilder("", 4096)
-        Dim lngIdRpt As String
+        Dim strIdRpt As String
         Dim tab1, tab2 As String()
         Dim transID As Integer = 0
         Dim rowsUpdated As Object = Nothing
@@ -273,7 +273,7 @@ Partial Public Class ImplWMRPT
 
             ' The CLng round trip makes the id numeric before it is put into SQL. A non-numeric
             ' rptid throws and ends the save with [28006].
-            lngIdRpt = CLng(p_objValues.Item("rptid").ToString).ToString
+            strIdRpt = CLng(p_objValues.Item("rptid").ToString).ToString
 
             stb.Append("UPDATE WMREPORT SET ")
             ' An absent title sets the column to null, while an empty title stores an empty
@@ -399,7 +399,7 @@ Partial Public Class ImplWMRPT
             ' The user and entity filter limits every update to reports owned by the current
             ' session.
             stb.Append(" WHERE RPTID = ")
-            stb.Append(lngIdRpt)
+            stb.Append(strIdRpt)
             stb.Append(" AND RPTVUNAME = '")
             stb.Append(User_Name.Replace("'", "''"))
             stb.Append("'")
@@ -420,13 +420,13 @@ Partial Public Class ImplWMRPT
                 ' ToString.
                 If String.Compare(p_objValues.Item("RPTTYPE").ToString, "0") = 0 Then
                     '************Insert report criteria
-                    m_insertCritRptAct(p_objValues, oCmd, lngIdRpt)
+                    m_insertCritRptAct(p_objValues, oCmd, strIdRpt)
                 ElseIf String.Compare(p_objValues.Item("RPTTYPE").ToString, "1") = 0 Then
                     '************Insert report statistics criteria
-                    m_insertCritEtatStat(p_objValues, oCmd, lngIdRpt)
+                    m_insertCritEtatStat(p_objValues, oCmd, strIdRpt)
                 ElseIf String.Compare(p_objValues.Item("RPTTYPE").ToString, "2") = 0 Then
                     ' Insert Payer report criteria
-                    m_insertCritRptPay(p_objValues, oCmd, lngIdRpt)
+                    m_insertCritRptPay(p_objValues, oCmd, strIdRpt)
                 End If
             End If
 
@@ -434,7 +434,7 @@ Partial Public Class ImplWMRPT
             ' it to the owner's report.
             If Not p_objValues.Item("RPTLOGO") Is Nothing Then
                 stb.Append("UPDATE WMREPORT SET RPTLOGO = ? WHERE RPTID = ")
-                stb.Append(lngIdRpt)
+                stb.Append(strIdRpt)
                 stb.Append(" AND RPTVUNAME = '")
                 stb.Append(User_Name.Replace("'", "''"))
                 stb.Append("'")
@@ -457,7 +457,7 @@ Partial Public Class ImplWMRPT
             If Not p_objValues.Item("SUPLOGO") Is Nothing Then
                 If String.Compare(p_objValues.Item("SUPLOGO").ToString, "DEL") = 0 Then
                     stb.Append("UPDATE WMREPORT SET RPTLOGO = NULL WHERE RPTID = ")
-                    stb.Append(lngIdRpt)
+                    stb.Append(strIdRpt)
                     stb.Append(" AND RPTVUNAME = '")
                     stb.Append(User_Name.Replace("'", "''"))
                     stb.Append("'")
@@ -489,7 +489,7 @@ Partial Public Class ImplWMRPT
             End If
         Finally
             stb = Nothing
-            lngIdRpt = Nothing
+            strIdRpt = Nothing
         End Try
     End Sub
 
