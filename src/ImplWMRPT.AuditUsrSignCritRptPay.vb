@@ -36,7 +36,7 @@ Partial Public Class ImplWMRPT
         Dim index As Integer
         Dim l_bActionNew As Boolean = False
         Dim l_ItHtDico As IDictionaryEnumerator = Nothing
-        Dim l_strbValueListId As New StringBuilder("", 512)
+        Dim l_strbFilter As New StringBuilder("", 512)
         Dim l_strOrderDir As String
         l_strResult = ""
 
@@ -50,8 +50,8 @@ Partial Public Class ImplWMRPT
 
             'Get Search filters if existant
             If p_iFilterId > 0 Then
-                FormatRequest(l_objCmd, p_iFilterId, l_strbValueListId)
-                p_strWhere = p_strWhere + l_strbValueListId.ToString()
+                FormatRequest(l_objCmd, p_iFilterId, l_strbFilter)
+                p_strWhere = p_strWhere + l_strbFilter.ToString()
             End If
 
             l_strbSqlcnt.Append(" select count(*) AS NUMELMNT from WMFILE,WMSTATUS_S_TFI,")
@@ -73,16 +73,16 @@ Partial Public Class ImplWMRPT
             'set the field list
             If String.IsNullOrEmpty(p_strFieldId) Then
                 'default request with default values
-                l_StrbfResult.Append("<lstfield filedid=" + Chr(34) + "2000" + Chr(34) + " orderby=" + Chr(34) + "desc" + Chr(34) + ">")
+                l_StrbfResult.Append("<lstfield filedid=" + ControlChars.Quote + "2000" + ControlChars.Quote + " orderby=" + ControlChars.Quote + "desc" + ControlChars.Quote + ">")
 
             Else
                 'reqest with filters values
                 l_StrbfResult.Append("<lstfield ")
-                l_StrbfResult.Append("filedid=" + Chr(34))
+                l_StrbfResult.Append("filedid=" + ControlChars.Quote)
                 l_StrbfResult.Append(p_strFieldId)
-                l_StrbfResult.Append(Chr(34) + " orderby=" + Chr(34))
+                l_StrbfResult.Append(ControlChars.Quote + " orderby=" + ControlChars.Quote)
                 l_StrbfResult.Append(p_strOrderBy)
-                l_StrbfResult.Append(Chr(34) + ">")
+                l_StrbfResult.Append(ControlChars.Quote + ">")
 
             End If
 
@@ -171,35 +171,35 @@ Partial Public Class ImplWMRPT
                     For index = 0 To l_Rs.Fields.Count - 1
                         If String.Compare(l_Rs.Fields(index).Name, "AMOUNT") = 0 Then
                             If l_Rs.Fields("AMOUNT").Value IsNot DBNull.Value Then
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
                                 l_StrbfResult.Append(Me.FormatISOAmount(l_Rs.Fields("DEVREF").Value.ToString(),
                                     Math.Round(Me.AmountToDbl(l_Rs.Fields(index).Value.ToString()), 3)))
                                 l_StrbfResult.Append("]]></col>")
                             Else
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[]]></col>")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[]]></col>")
 
                             End If
                         ElseIf String.Compare(l_Rs.Fields(index).Name, "STATUS_DATE") = 0 Then
                             If l_Rs.Fields(index).Value Is DBNull.Value Then
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[]]></col>")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[]]></col>")
                             Else
                                 If GetThreadLocale() = 1033 Then
-                                    l_StrbfResult.Append("<col i=" + Chr(34))
+                                    l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                     l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                    l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                    l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                                     l_StrbfResult.Append(DateTime.Parse(l_Rs.Fields(index).Value.ToString()).ToString("MM/dd/yyyy HH:mm:ss"))
                                     l_StrbfResult.Append("]]></col>")
                                 Else
-                                    l_StrbfResult.Append("<col i=" + Chr(34))
+                                    l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                     l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                    l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                    l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                                     l_StrbfResult.Append(DateTime.Parse(l_Rs.Fields(index).Value.ToString()).ToString("dd/MM/yyyy HH:mm:ss"))
                                     l_StrbfResult.Append("]]></col>")
@@ -208,22 +208,22 @@ Partial Public Class ImplWMRPT
                             End If
                         ElseIf String.Compare(l_Rs.Fields(index).Name, "DATEEXEC") = 0 Then
                             If l_Rs.Fields(index).Value Is DBNull.Value Then
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[]]></col>")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[]]></col>")
                             Else
-                                l_StrbfResult.Append("<col i=" + Chr(34))
+                                l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                                 l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                                l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                                l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                                 l_StrbfResult.Append(Me.GetDateFromJulian(CInt(l_Rs.Fields(index).Value)))
                                 l_StrbfResult.Append("]]></col>")
                             End If
                         ElseIf (String.Compare(l_Rs.Fields(index).Name, "SQLROWNUM") = 0) Then
                         Else
-                            l_StrbfResult.Append("<col i=" + Chr(34))
+                            l_StrbfResult.Append("<col i=" + ControlChars.Quote)
                             l_StrbfResult.Append(l_ht(l_Rs.Fields(index).Name))
-                            l_StrbfResult.Append(Chr(34) + "><![CDATA[")
+                            l_StrbfResult.Append(ControlChars.Quote + "><![CDATA[")
 
                             l_StrbfResult.Append(l_Rs.Fields(index).Value.ToString())
                             l_StrbfResult.Append("]]></col>")
@@ -283,7 +283,7 @@ Partial Public Class ImplWMRPT
             l_ht = Nothing
             l_strbSqlData = Nothing
             l_ItHtDico = Nothing
-            l_strbValueListId = Nothing
+            l_strbFilter = Nothing
             l_strbSqlAction = Nothing
         End Try
         Return l_strResult
