@@ -650,7 +650,7 @@ Public Class ImplWMBANKFEES
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORIFILE", 201, 1, 2147483647, Convert.ToBase64String(byteArray)))
 
-                            p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -878,7 +878,7 @@ Public Class ImplWMBANKFEES
 
                 p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
 
-                p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -931,7 +931,7 @@ Public Class ImplWMBANKFEES
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeChildIter.Current, nsmgr)
                     p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DESCRIPTION", 202, 1, 140, m_strXmlCache))
 
-                    p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -973,7 +973,7 @@ Public Class ImplWMBANKFEES
                     m_strXmlCache = GetTagValue(p_strNameSpace & "CcyTp", m_objNodeChildIter.Current, nsmgr)
                     p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPCCYTP", 202, 1, 4, m_strXmlCache))
 
-                    p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1072,7 +1072,7 @@ Public Class ImplWMBANKFEES
 
                     p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidSvrc.ToString()))
 
-                    p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1157,7 +1157,7 @@ Public Class ImplWMBANKFEES
 
                         p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodB.ToString()))
 
-                        p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                         m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1235,7 +1235,7 @@ Public Class ImplWMBANKFEES
                             m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, 1, 3, m_strXmlCache))
 
-                            p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1283,7 +1283,7 @@ Public Class ImplWMBANKFEES
 
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodD.ToString()))
 
-                            p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1348,7 +1348,7 @@ Public Class ImplWMBANKFEES
                                 m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
                                 p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, 1, 3, m_strXmlCache))
 
-                                p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                                 m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
