@@ -399,7 +399,7 @@ Public Class ImplWMBANKFEES
                     m_strXml.Append("<")
                     m_strXml.Append(m_strNameSpace)
                     m_strXml.Append("Document")
-                    m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & Chr(34) & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & Chr(34)))
+                    m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & ControlChars.Quote & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & ControlChars.Quote))
                     m_strXml.Append(">")
                     m_strXml.Append(m_strBodyXml.ToString)
                     m_strXml.Append("</")
@@ -428,7 +428,7 @@ Public Class ImplWMBANKFEES
                             m_strXml.Append("<")
                             m_strXml.Append(m_strNameSpace)
                             m_strXml.Append("Document")
-                            m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & Chr(34) & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & Chr(34)))
+                            m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & ControlChars.Quote & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & ControlChars.Quote))
 
                             m_strXml.Append(">")
                             m_strXml.Append(m_strBodyXml.ToString)
