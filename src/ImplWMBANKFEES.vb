@@ -640,15 +640,15 @@ Public Class ImplWMBANKFEES
 
                             m_strSQLQuery.Append("INSERT INTO WMCAMT086FILE(VPNAME,VXNAME,VCNAME,PROTOCOLE,DATE_TIME_REC,REPORTID,GUID,ORIFILE) VALUES (?,?,?,?,{fn now()},?,?,?)")
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VPNAME", 129, 1, 8, Entity_Name))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VXNAME", 129, 1, 8, p_strVxName))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VCNAME", 129, 1, 8, p_strVcName))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PROTOCOLE", 131, 1, , m_hashtablePtc(p_strPtc)))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VPNAME", 129, ParameterDirectionEnum.adParamInput, 8, Entity_Name))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VXNAME", 129, ParameterDirectionEnum.adParamInput, 8, p_strVxName))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VCNAME", 129, ParameterDirectionEnum.adParamInput, 8, p_strVcName))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PROTOCOLE", 131, ParameterDirectionEnum.adParamInput, , m_hashtablePtc(p_strPtc)))
                             p_oCmd.Parameters(3).NumericScale = 0
                             p_oCmd.Parameters(3).Precision = 16
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("REPORTID", 202, 1, 35, ReportId))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORIFILE", 201, 1, 2147483647, Convert.ToBase64String(byteArray)))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("REPORTID", 202, ParameterDirectionEnum.adParamInput, 35, ReportId))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORIFILE", DataTypeEnum.adLongVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, Convert.ToBase64String(byteArray)))
 
                             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -660,7 +660,7 @@ Public Class ImplWMBANKFEES
 
                             m_strSQLQuery.Append("SELECT IDFILE FROM WMCAMT086FILE WHERE GUID = ?")
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
 
                             m_oRdset = p_oCmd.Execute
 
@@ -818,65 +818,65 @@ Public Class ImplWMBANKFEES
 
                 p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDFILE", 131, 1, , p_strFileId))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDFILE", 131, ParameterDirectionEnum.adParamInput, , p_strFileId))
                 p_oCmd.Parameters(0).NumericScale = 0
                 p_oCmd.Parameters(0).Precision = 16
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GROUPID", 202, 1, 35, m_strGrpId))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERID", 202, 1, 35, m_strSenderAnyBic))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERNM", 202, 1, 140, m_strSenderNm))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERID", 202, 1, 35, m_strRcvrAnyBic))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERNM", 202, 1, 140, m_strRcvrNm))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GROUPID", 202, ParameterDirectionEnum.adParamInput, 35, m_strGrpId))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERID", 202, ParameterDirectionEnum.adParamInput, 35, m_strSenderAnyBic))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERNM", 202, ParameterDirectionEnum.adParamInput, 140, m_strSenderNm))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERID", 202, ParameterDirectionEnum.adParamInput, 35, m_strRcvrAnyBic))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERNM", 202, ParameterDirectionEnum.adParamInput, 140, m_strRcvrNm))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "StmtId", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATEMENTID", 202, 1, 35, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATEMENTID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FROMDATE", 135, 1, , m_objFromDate))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TODATE", 135, 1, , m_objToDate))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CREATIONDATETIME", 135, 1, , m_objCreDtTm))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FROMDATE", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, , m_objFromDate))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TODATE", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, , m_objToDate))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CREATIONDATETIME", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, , m_objCreDtTm))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "Sts", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATUS", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATUS", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "AcctLvl", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTLEVEL", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTLEVEL", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CshAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_objNodeIter.Current, nsmgr)
                 If String.IsNullOrEmpty(m_strXmlCache) Then
                     m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CshAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_objNodeIter.Current, nsmgr)
                 End If
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTID", 202, 1, 34, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTID", 202, ParameterDirectionEnum.adParamInput, 34, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CshAcct/" & p_strNameSpace & "Ccy", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTCCY", 202, 1, 3, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CompstnMtd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPMETHOD", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPMETHOD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "DbtAcct/" & p_strNameSpace & "IBAN", m_objNodeIter.Current, nsmgr)
                 If String.IsNullOrEmpty(m_strXmlCache) Then
                     m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "DbtAcct/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_objNodeIter.Current, nsmgr)
                 End If
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEBITACCTID", 202, 1, 34, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEBITACCTID", 202, ParameterDirectionEnum.adParamInput, 34, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "AcctBalCcyCd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTBALCCY", 202, 1, 3, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTBALCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "SttlmCcyCd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SETTLECCY", 202, 1, 3, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SETTLECCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "Tax/" & p_strNameSpace & "ClctnMtd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXCALCMTD", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXCALCMTD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "Tax/" & p_strNameSpace & "Rgn", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRGN", 202, 1, 140, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRGN", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "Tax/" & p_strNameSpace & "NonResCtry/" & p_strNameSpace & "Ctry", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXNONRESCTRY", 202, 1, 2, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXNONRESCTRY", 202, ParameterDirectionEnum.adParamInput, 2, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "AcctSvcrCtct/" & p_strNameSpace & "Nm", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTSVRCT", 202, 1, 140, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTSVRCT", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
 
                 p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -889,7 +889,7 @@ Public Class ImplWMBANKFEES
                 m_strSQLQuery.Append("SELECT IDSTMT FROM WMCAMT086FEESSTMT WHERE GUID = ?")
                 p_oCmd.CommandText = m_strSQLQuery.ToString()
                 m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
 
                 m_oRdset = p_oCmd.Execute
 
@@ -912,24 +912,24 @@ Public Class ImplWMBANKFEES
 
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, 1, , m_strIdStmt))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, ParameterDirectionEnum.adParamInput, , m_strIdStmt))
                     p_oCmd.Parameters(0).NumericScale = 0
                     p_oCmd.Parameters(0).Precision = 16
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SrcCcy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SRCCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SRCCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "TrgtCcy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TGTCCT", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TGTCCT", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "XchgRate", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("XCHGRATE", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("XCHGRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(3).NumericScale = 5
                     p_oCmd.Parameters(3).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DESCRIPTION", 202, 1, 140, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DESCRIPTION", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
                     p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -950,12 +950,12 @@ Public Class ImplWMBANKFEES
 
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, 1, , m_strIdStmt))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, ParameterDirectionEnum.adParamInput, , m_strIdStmt))
                     p_oCmd.Parameters(0).NumericScale = 0
                     p_oCmd.Parameters(0).Precision = 16
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Tp/" & p_strNameSpace & "Cd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTPCD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTPCD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "Val/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Val/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -963,15 +963,15 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALAMT", 14, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALAMT", 14, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(2).NumericScale = 5
                     p_oCmd.Parameters(2).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Val/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "CcyTp", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPCCYTP", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPCCYTP", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                     p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -994,29 +994,29 @@ Public Class ImplWMBANKFEES
 
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, 1, , m_strIdStmt))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, ParameterDirectionEnum.adParamInput, , m_strIdStmt))
                     p_oCmd.Parameters(0).NumericScale = 0
                     p_oCmd.Parameters(0).Precision = 16
 
                     m_strBkSvrcId = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "Id", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "Desc", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCDESC", 202, 1, 70, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCDESC", 202, ParameterDirectionEnum.adParamInput, 70, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "CmonCd/" & p_strNameSpace & "Id", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCID", 202, 1, 8, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCID", 202, ParameterDirectionEnum.adParamInput, 8, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "CmonCd/" & p_strNameSpace & "Issr", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCIDISSR", 202, 1, 8, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCIDISSR", 202, ParameterDirectionEnum.adParamInput, 8, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "Vol", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCVOL", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCVOL", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(5).NumericScale = 5
                     p_oCmd.Parameters(5).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "UnitPric/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "UnitPric/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -1024,18 +1024,18 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(7).NumericScale = 5
                     p_oCmd.Parameters(7).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "UnitPric/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "Mtd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCPRICMTD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCPRICMTD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "PmtMtd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PMTMTD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PMTMTD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "OrgnlChrgPric/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgPric/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -1043,12 +1043,12 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(11).NumericScale = 5
                     p_oCmd.Parameters(11).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgPric/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "OrgnlChrgSttlmAmt/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgSttlmAmt/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -1056,21 +1056,21 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(13).NumericScale = 5
                     p_oCmd.Parameters(13).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgSttlmAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "TaxDsgnt/" & p_strNameSpace & "Cd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNCD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNCD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "TaxDsgnt/" & p_strNameSpace & "Rgn", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNRGN", 202, 1, 35, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNRGN", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidSvrc.ToString()))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidSvrc.ToString()))
 
                     p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -1083,7 +1083,7 @@ Public Class ImplWMBANKFEES
                     m_strSQLQuery.Append("SELECT IDSRVC FROM WMCAMT086LSTSRVCFACT WHERE GUID = ?")
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidSvrc.ToString()))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidSvrc.ToString()))
 
                     m_oRdset = p_oCmd.Execute
 
@@ -1110,11 +1110,11 @@ Public Class ImplWMBANKFEES
 
                         p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, 1, , m_strIdSvrc))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, ParameterDirectionEnum.adParamInput, , m_strIdSvrc))
                         p_oCmd.Parameters(0).NumericScale = 0
                         p_oCmd.Parameters(0).Precision = 16
 
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                         m_strSign = GetTagValue(p_strNameSpace & "SvcChrgHstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodB.Current, nsmgr)
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcChrgHstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodB.Current, nsmgr)
@@ -1122,12 +1122,12 @@ Public Class ImplWMBANKFEES
                             m_strXmlCache = "-" & m_strXmlCache
                         End If
                         m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                         p_oCmd.Parameters(2).NumericScale = 5
                         p_oCmd.Parameters(2).Precision = 19
 
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcChrgHstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodB.Current, nsmgr)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTCCY", 202, 1, 3, m_strXmlCache))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                         m_strSign = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "HstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodB.Current, nsmgr)
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodB.Current, nsmgr)
@@ -1135,12 +1135,12 @@ Public Class ImplWMBANKFEES
                             m_strXmlCache = "-" & m_strXmlCache
                         End If
                         m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                         p_oCmd.Parameters(4).NumericScale = 5
                         p_oCmd.Parameters(4).Precision = 19
 
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodB.Current, nsmgr)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTCCY", 202, 1, 3, m_strXmlCache))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                         m_strSign = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodB.Current, nsmgr)
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodB.Current, nsmgr)
@@ -1148,14 +1148,14 @@ Public Class ImplWMBANKFEES
                             m_strXmlCache = "-" & m_strXmlCache
                         End If
                         m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                         p_oCmd.Parameters(6).NumericScale = 5
                         p_oCmd.Parameters(6).Precision = 19
 
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodB.Current, nsmgr)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodB.ToString()))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodB.ToString()))
 
                         p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -1168,7 +1168,7 @@ Public Class ImplWMBANKFEES
                         m_strSQLQuery.Append("SELECT IDMETHODB FROM WMCAMT086CALMETHODB WHERE GUID = ?")
                         p_oCmd.CommandText = m_strSQLQuery.ToString()
                         m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodB.ToString()))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodB.ToString()))
 
                         m_oRdset = p_oCmd.Execute
 
@@ -1191,21 +1191,21 @@ Public Class ImplWMBANKFEES
 
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODB", 131, 1, , m_strIdCalMethodB))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODB", 131, ParameterDirectionEnum.adParamInput, , m_strIdCalMethodB))
                             p_oCmd.Parameters(0).NumericScale = 0
                             p_oCmd.Parameters(0).Precision = 16
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                             m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, 1, 35, m_strXmlCache))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
                             m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, 1, 140, m_strXmlCache))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
                             m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodBDetails.Current, nsmgr)
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(4).NumericScale = 5
                             p_oCmd.Parameters(4).Precision = 19
 
@@ -1215,12 +1215,12 @@ Public Class ImplWMBANKFEES
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(5).NumericScale = 5
                             p_oCmd.Parameters(5).Precision = 19
 
                             m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTCCY", 202, 1, 3, m_strXmlCache))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                             m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodBDetails.Current, nsmgr)
                             m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodBDetails.Current, nsmgr)
@@ -1228,12 +1228,12 @@ Public Class ImplWMBANKFEES
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(7).NumericScale = 5
                             p_oCmd.Parameters(7).Precision = 19
 
                             m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -1262,11 +1262,11 @@ Public Class ImplWMBANKFEES
 
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, 1, , m_strIdSvrc))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, ParameterDirectionEnum.adParamInput, , m_strIdSvrc))
                             p_oCmd.Parameters(0).NumericScale = 0
                             p_oCmd.Parameters(0).Precision = 16
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                             m_strSign = GetTagValue(p_strNameSpace & "SvcTaxPricAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodD.Current, nsmgr)
                             m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTaxPricAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodD.Current, nsmgr)
@@ -1274,14 +1274,14 @@ Public Class ImplWMBANKFEES
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(2).NumericScale = 5
                             p_oCmd.Parameters(2).Precision = 19
 
                             m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTaxPricAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodD.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodD.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodD.ToString()))
 
                             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
@@ -1294,7 +1294,7 @@ Public Class ImplWMBANKFEES
                             m_strSQLQuery.Append("SELECT IDMETHODD FROM WMCAMT086CALMETHODD WHERE GUID = ?")
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodD.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodD.ToString()))
 
                             m_oRdset = p_oCmd.Execute
 
@@ -1317,21 +1317,21 @@ Public Class ImplWMBANKFEES
 
                                 p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODD", 131, 1, , m_strIdCalMethodD))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODD", 131, ParameterDirectionEnum.adParamInput, , m_strIdCalMethodD))
                                 p_oCmd.Parameters(0).NumericScale = 0
                                 p_oCmd.Parameters(0).Precision = 16
 
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                                 m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, 1, 35, m_strXmlCache))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
                                 m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, 1, 140, m_strXmlCache))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
                                 m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodBDetails.Current, nsmgr)
                                 m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                                 p_oCmd.Parameters(4).NumericScale = 5
                                 p_oCmd.Parameters(4).Precision = 19
 
@@ -1341,12 +1341,12 @@ Public Class ImplWMBANKFEES
                                     m_strXmlCache = "-" & m_strXmlCache
                                 End If
                                 m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                                 p_oCmd.Parameters(5).NumericScale = 5
                                 p_oCmd.Parameters(5).Precision = 19
 
                                 m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                                 p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
