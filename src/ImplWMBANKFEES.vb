@@ -469,9 +469,8 @@ Public Class ImplWMBANKFEES
             Exit Sub
 
         Catch e As Exception
-            Dim m_oRdset1 As ADODB.Recordset = Nothing
             If m_objXmlDoc IsNot Nothing Then m_objXmlDoc.CloseDoc()
-            FreeDbContext(m_oRdset1, m_oCmd1, m_oCn1, m_intTB)
+            FreeDbContext(Nothing, m_oCmd1, m_oCn1, m_intTB)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30001]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -687,9 +686,7 @@ Public Class ImplWMBANKFEES
             Exit Sub
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30003]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -1376,9 +1373,7 @@ Public Class ImplWMBANKFEES
             Exit Sub
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30004]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -1966,9 +1961,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30011]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -2060,9 +2053,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30012]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -2121,9 +2112,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30012]" & e.Message & "<!--" & e.StackTrace & "-->")
