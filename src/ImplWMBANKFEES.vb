@@ -347,8 +347,8 @@ Public Class ImplWMBANKFEES
         Dim m_strBodyXml As Object = Nothing
         Dim m_stRsTraceId As String = "" 'IDFILE 
         Dim m_intTB As Integer = 0
-        Dim m_oCn1 As ADODB.Connection = New ADODB.Connection
-        Dim m_oCmd1 As ADODB.Command = New ADODB.Command
+        Dim m_oCn As ADODB.Connection = New ADODB.Connection
+        Dim m_oCmd As ADODB.Command = New ADODB.Command
         Dim m_cmdText As New StringBuilder("", 1024)
 
         Dim Stream As IO.MemoryStream = Nothing
@@ -379,15 +379,15 @@ Public Class ImplWMBANKFEES
             'Une transaction est démarrée lors de l'ouverture de la connexion
             '********************************************************************
 
-            m_oCn1.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-            m_oCn1.Open(Dsn_Fi)
+            m_oCn.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+            m_oCn.Open(Dsn_Fi)
 
-            InitConnection(m_oCn1)
+            InitConnection(m_oCn)
 
-            m_intTB = m_oCn1.BeginTrans()
+            m_intTB = m_oCn.BeginTrans()
 
             'Association objet command et connexion
-            m_oCmd1.ActiveConnection = m_oCn1
+            m_oCmd.ActiveConnection = m_oCn
 
             If m_BANKFEESXmlLevelOk(m_objXmlDoc, (m_strNameSpace & "BkSvcsBllgStmt")) Then
                 'Récupère XMLValue(1)
@@ -410,7 +410,7 @@ Public Class ImplWMBANKFEES
                     Dim document As New XPathDocument(Stream)
                     XMLNavigator = document.CreateNavigator()
 
-                    m_InsertCAMT086File(m_oCmd1, XMLNavigator, m_strIdStmt, p_strVxName, p_strVcName, p_strPtc, m_strNameSpace, p_strFilePath)
+                    m_InsertCAMT086File(m_oCmd, XMLNavigator, m_strIdStmt, p_strVxName, p_strVcName, p_strPtc, m_strNameSpace, p_strFilePath)
 
                     m_strXml.Remove(0, m_strXml.Length)
                     m_strBodyXml = Nothing
@@ -441,7 +441,7 @@ Public Class ImplWMBANKFEES
                             document = New XPathDocument(Stream)
                             XMLNavigator = document.CreateNavigator()
 
-                            m_InsertCAMT086FeesStmt(m_oCmd1, XMLNavigator, m_strIdStmt, m_strNameSpace)
+                            m_InsertCAMT086FeesStmt(m_oCmd, XMLNavigator, m_strIdStmt, m_strNameSpace)
 
 
                             m_strXml.Remove(0, m_strXml.Length)
@@ -460,17 +460,17 @@ Public Class ImplWMBANKFEES
 
             m_objXmlDoc.CloseDoc()
 
-            m_oCn1.CommitTrans()
+            m_oCn.CommitTrans()
 
-            m_oCmd1 = Nothing
-            m_oCn1.Close()
-            m_oCn1 = Nothing
+            m_oCmd = Nothing
+            m_oCn.Close()
+            m_oCn = Nothing
 
             Exit Sub
 
         Catch e As Exception
             If m_objXmlDoc IsNot Nothing Then m_objXmlDoc.CloseDoc()
-            FreeDbContext(Nothing, m_oCmd1, m_oCn1, m_intTB)
+            FreeDbContext(Nothing, m_oCmd, m_oCn, m_intTB)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30001]" & e.Message & "<!--" & e.StackTrace & "-->")
