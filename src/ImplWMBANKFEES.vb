@@ -743,7 +743,7 @@ Public Class ImplWMBANKFEES
         Dim m_strGuidCalMethodB As System.Guid = New Guid()
         Dim m_strIdCalMethodB As String = ""
         Dim m_objNodeIterCalMethodB As XPathNodeIterator = Nothing
-        Dim m_objNodeIterCalMethodBDetails As XPathNodeIterator = Nothing
+        Dim m_objNodeIterCalMethodDetails As XPathNodeIterator = Nothing
         Dim m_strGuidCalMethodD As System.Guid = New Guid()
         Dim m_strIdCalMethodD As String = ""
         Dim m_objNodeIterCalMethodD As XPathNodeIterator = Nothing
@@ -1180,9 +1180,9 @@ Public Class ImplWMBANKFEES
                         m_oRdset.Close()
                         m_oRdset = Nothing
 
-                        m_objNodeIterCalMethodBDetails = m_objNodeIterCalMethodB.Current.Select(p_strNameSpace & "TaxId", nsmgr)
+                        m_objNodeIterCalMethodDetails = m_objNodeIterCalMethodB.Current.Select(p_strNameSpace & "TaxId", nsmgr)
 
-                        While m_objNodeIterCalMethodBDetails.MoveNext
+                        While m_objNodeIterCalMethodDetails.MoveNext
 
                             m_strSQLQuery.Append("INSERT INTO WMCAMT086CALMETHODBDETAILS (IDMETHODB, BKSVRCID, TAXID, TAXDESC, TAXRATE, TAXHSTAMT, TAXHSTCCY, TAXPRICAMT, TAXPRICCCY) VALUES (?,?,?,?,?,?,?,?,?)")
 
@@ -1194,20 +1194,20 @@ Public Class ImplWMBANKFEES
 
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(4).NumericScale = 5
                             p_oCmd.Parameters(4).Precision = 19
 
-                            m_strSign = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strSign = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             If String.Compare(m_strSign, "false", True) = 0 Then
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
@@ -1216,11 +1216,11 @@ Public Class ImplWMBANKFEES
                             p_oCmd.Parameters(5).NumericScale = 5
                             p_oCmd.Parameters(5).Precision = 19
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                            m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             If String.Compare(m_strSign, "false", True) = 0 Then
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
@@ -1229,7 +1229,7 @@ Public Class ImplWMBANKFEES
                             p_oCmd.Parameters(7).NumericScale = 5
                             p_oCmd.Parameters(7).Precision = 19
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                             p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
@@ -1242,7 +1242,7 @@ Public Class ImplWMBANKFEES
 
                         End While
 
-                        m_objNodeIterCalMethodBDetails = Nothing
+                        m_objNodeIterCalMethodDetails = Nothing
                         m_objNodeIterCalMethodB = Nothing
 
                     Else
@@ -1306,9 +1306,9 @@ Public Class ImplWMBANKFEES
                             m_oRdset.Close()
                             m_oRdset = Nothing
 
-                            m_objNodeIterCalMethodBDetails = m_objNodeIterCalMethodD.Current.Select(p_strNameSpace & "TaxId", nsmgr)
+                            m_objNodeIterCalMethodDetails = m_objNodeIterCalMethodD.Current.Select(p_strNameSpace & "TaxId", nsmgr)
 
-                            While m_objNodeIterCalMethodBDetails.MoveNext
+                            While m_objNodeIterCalMethodDetails.MoveNext
 
                                 m_strSQLQuery.Append("INSERT INTO WMCAMT086CALMETHODDDETAILS (IDMETHODD, BKSVRCID, TAXID, TAXDESC, TAXRATE, TAXPRICAMT, TAXPRICCCY) VALUES (?,?,?,?,?,?,?)")
 
@@ -1320,20 +1320,20 @@ Public Class ImplWMBANKFEES
 
                                 p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodDetails.Current, nsmgr)
                                 p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodDetails.Current, nsmgr)
                                 p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodDetails.Current, nsmgr)
                                 m_strXmlCache = m_strXmlCache.Replace(",", ".")
                                 p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                                 p_oCmd.Parameters(4).NumericScale = 5
                                 p_oCmd.Parameters(4).Precision = 19
 
-                                m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                                m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodDetails.Current, nsmgr)
                                 If String.Compare(m_strSign, "false", True) = 0 Then
                                     m_strXmlCache = "-" & m_strXmlCache
                                 End If
@@ -1342,7 +1342,7 @@ Public Class ImplWMBANKFEES
                                 p_oCmd.Parameters(5).NumericScale = 5
                                 p_oCmd.Parameters(5).Precision = 19
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodDetails.Current, nsmgr)
                                 p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                                 p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
@@ -1355,7 +1355,7 @@ Public Class ImplWMBANKFEES
 
                             End While
 
-                            m_objNodeIterCalMethodBDetails = Nothing
+                            m_objNodeIterCalMethodDetails = Nothing
                             m_objNodeIterCalMethodD = Nothing
 
                         End If
@@ -1400,7 +1400,7 @@ Public Class ImplWMBANKFEES
             m_strGuidCalMethodB = Nothing
             m_strIdCalMethodB = Nothing
             m_objNodeIterCalMethodB = Nothing
-            m_objNodeIterCalMethodBDetails = Nothing
+            m_objNodeIterCalMethodDetails = Nothing
             m_strGuidCalMethodD = Nothing
             m_strIdCalMethodD = Nothing
             m_objNodeIterCalMethodD = Nothing
