@@ -355,7 +355,7 @@ Public Class ImplWMBANKFEES
         Dim m_strXml As New StringBuilder("", 8192)
         Dim EncodeUTF8 As New System.Text.UTF8Encoding()
         Dim XMLNavigator As XPathNavigator = Nothing
-        Dim m_strIdStmt As String = ""
+        Dim m_strIdFile As String = ""
         Dim m_strNameSpace As String = ""
         Dim m_intCptr As Integer = 0
 
@@ -410,7 +410,7 @@ Public Class ImplWMBANKFEES
                     Dim document As New XPathDocument(Stream)
                     XMLNavigator = document.CreateNavigator()
 
-                    m_InsertCAMT086File(m_oCmd, XMLNavigator, m_strIdStmt, p_strVxName, p_strVcName, p_strPtc, m_strNameSpace, p_strFilePath)
+                    m_InsertCAMT086File(m_oCmd, XMLNavigator, m_strIdFile, p_strVxName, p_strVcName, p_strPtc, m_strNameSpace, p_strFilePath)
 
                     m_strXml.Remove(0, m_strXml.Length)
                     m_strBodyXml = Nothing
@@ -419,7 +419,7 @@ Public Class ImplWMBANKFEES
                     XMLNavigator = Nothing
 
                     'Boucle principale : traitement du Body
-                    If Not String.IsNullOrEmpty(m_strIdStmt) AndAlso m_BANKFEESXmlLevelOk(m_objXmlDoc, (m_strNameSpace & "BllgStmtGrp")) Then
+                    If Not String.IsNullOrEmpty(m_strIdFile) AndAlso m_BANKFEESXmlLevelOk(m_objXmlDoc, (m_strNameSpace & "BllgStmtGrp")) Then
 
                         m_strBodyXml = m_objXmlDoc.FirstXMLValue(m_strNameSpace & "BllgStmtGrp")
                         While Not String.IsNullOrEmpty(m_strBodyXml.ToString)
@@ -441,7 +441,7 @@ Public Class ImplWMBANKFEES
                             document = New XPathDocument(Stream)
                             XMLNavigator = document.CreateNavigator()
 
-                            m_InsertCAMT086FeesStmt(m_oCmd, XMLNavigator, m_strIdStmt, m_strNameSpace)
+                            m_InsertCAMT086FeesStmt(m_oCmd, XMLNavigator, m_strIdFile, m_strNameSpace)
 
 
                             m_strXml.Remove(0, m_strXml.Length)
@@ -485,7 +485,7 @@ Public Class ImplWMBANKFEES
             XMLNavigator = Nothing
             Stream = Nothing
             EncodeUTF8 = Nothing
-            m_strIdStmt = Nothing
+            m_strIdFile = Nothing
         End Try
 
     End Sub
