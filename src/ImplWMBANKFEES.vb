@@ -347,15 +347,15 @@ Public Class ImplWMBANKFEES
         Dim m_strBodyXml As Object = Nothing
         Dim m_stRsTraceId As String = "" 'IDFILE 
         Dim m_intTB As Integer = 0
-        Dim m_oCn1 As ADODB.Connection = New ADODB.Connection
-        Dim m_oCmd1 As ADODB.Command = New ADODB.Command
+        Dim m_oCn As ADODB.Connection = New ADODB.Connection
+        Dim m_oCmd As ADODB.Command = New ADODB.Command
         Dim m_cmdText As New StringBuilder("", 1024)
 
         Dim Stream As IO.MemoryStream = Nothing
         Dim m_strXml As New StringBuilder("", 8192)
         Dim EncodeUTF8 As New System.Text.UTF8Encoding()
         Dim XMLNavigator As XPathNavigator = Nothing
-        Dim m_strIdStmt As String = ""
+        Dim m_strIdFile As String = ""
         Dim m_strNameSpace As String = ""
         Dim m_intCptr As Integer = 0
 
@@ -379,15 +379,15 @@ Public Class ImplWMBANKFEES
             'Une transaction est démarrée lors de l'ouverture de la connexion
             '********************************************************************
 
-            m_oCn1.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-            m_oCn1.Open(Dsn_Fi)
+            m_oCn.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+            m_oCn.Open(Dsn_Fi)
 
-            InitConnection(m_oCn1)
+            InitConnection(m_oCn)
 
-            m_intTB = m_oCn1.BeginTrans()
+            m_intTB = m_oCn.BeginTrans()
 
             'Association objet command et connexion
-            m_oCmd1.ActiveConnection = m_oCn1
+            m_oCmd.ActiveConnection = m_oCn
 
             If m_BANKFEESXmlLevelOk(m_objXmlDoc, (m_strNameSpace & "BkSvcsBllgStmt")) Then
                 'Récupère XMLValue(1)
@@ -399,7 +399,7 @@ Public Class ImplWMBANKFEES
                     m_strXml.Append("<")
                     m_strXml.Append(m_strNameSpace)
                     m_strXml.Append("Document")
-                    m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & Chr(34) & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & Chr(34)))
+                    m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & ControlChars.Quote & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & ControlChars.Quote))
                     m_strXml.Append(">")
                     m_strXml.Append(m_strBodyXml.ToString)
                     m_strXml.Append("</")
@@ -410,7 +410,7 @@ Public Class ImplWMBANKFEES
                     Dim document As New XPathDocument(Stream)
                     XMLNavigator = document.CreateNavigator()
 
-                    m_InsertCAMT086File(m_oCmd1, XMLNavigator, m_strIdStmt, p_strVxName, p_strVcName, p_strPtc, m_strNameSpace, p_strFilePath)
+                    m_InsertCAMT086File(m_oCmd, XMLNavigator, m_strIdFile, p_strVxName, p_strVcName, p_strPtc, m_strNameSpace, p_strFilePath)
 
                     m_strXml.Remove(0, m_strXml.Length)
                     m_strBodyXml = Nothing
@@ -419,7 +419,7 @@ Public Class ImplWMBANKFEES
                     XMLNavigator = Nothing
 
                     'Boucle principale : traitement du Body
-                    If Not String.IsNullOrEmpty(m_strIdStmt) AndAlso m_BANKFEESXmlLevelOk(m_objXmlDoc, (m_strNameSpace & "BllgStmtGrp")) Then
+                    If Not String.IsNullOrEmpty(m_strIdFile) AndAlso m_BANKFEESXmlLevelOk(m_objXmlDoc, (m_strNameSpace & "BllgStmtGrp")) Then
 
                         m_strBodyXml = m_objXmlDoc.FirstXMLValue(m_strNameSpace & "BllgStmtGrp")
                         While Not String.IsNullOrEmpty(m_strBodyXml.ToString)
@@ -428,7 +428,7 @@ Public Class ImplWMBANKFEES
                             m_strXml.Append("<")
                             m_strXml.Append(m_strNameSpace)
                             m_strXml.Append("Document")
-                            m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & Chr(34) & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & Chr(34)))
+                            m_strXml.Append(If(String.IsNullOrEmpty(m_strNameSpace), "", " xmlns:" & m_strNameSpace.Substring(0, m_strNameSpace.IndexOf(":")) & "=" & ControlChars.Quote & "urn:iso:std:iso:20022:tech:xsd:camt.086.001.01" & ControlChars.Quote))
 
                             m_strXml.Append(">")
                             m_strXml.Append(m_strBodyXml.ToString)
@@ -441,7 +441,7 @@ Public Class ImplWMBANKFEES
                             document = New XPathDocument(Stream)
                             XMLNavigator = document.CreateNavigator()
 
-                            m_InsertCAMT086FeesStmt(m_oCmd1, XMLNavigator, m_strIdStmt, m_strNameSpace)
+                            m_InsertCAMT086FeesStmt(m_oCmd, XMLNavigator, m_strIdFile, m_strNameSpace)
 
 
                             m_strXml.Remove(0, m_strXml.Length)
@@ -460,18 +460,17 @@ Public Class ImplWMBANKFEES
 
             m_objXmlDoc.CloseDoc()
 
-            m_oCn1.CommitTrans()
+            m_oCn.CommitTrans()
 
-            m_oCmd1 = Nothing
-            m_oCn1.Close()
-            m_oCn1 = Nothing
+            m_oCmd = Nothing
+            m_oCn.Close()
+            m_oCn = Nothing
 
             Exit Sub
 
         Catch e As Exception
-            Dim m_oRdset1 As ADODB.Recordset = Nothing
             If m_objXmlDoc IsNot Nothing Then m_objXmlDoc.CloseDoc()
-            FreeDbContext(m_oRdset1, m_oCmd1, m_oCn1, m_intTB)
+            FreeDbContext(Nothing, m_oCmd, m_oCn, m_intTB)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30001]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -486,7 +485,7 @@ Public Class ImplWMBANKFEES
             XMLNavigator = Nothing
             Stream = Nothing
             EncodeUTF8 = Nothing
-            m_strIdStmt = Nothing
+            m_strIdFile = Nothing
         End Try
 
     End Sub
@@ -640,17 +639,17 @@ Public Class ImplWMBANKFEES
 
                             m_strSQLQuery.Append("INSERT INTO WMCAMT086FILE(VPNAME,VXNAME,VCNAME,PROTOCOLE,DATE_TIME_REC,REPORTID,GUID,ORIFILE) VALUES (?,?,?,?,{fn now()},?,?,?)")
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VPNAME", 129, 1, 8, Entity_Name))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VXNAME", 129, 1, 8, p_strVxName))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VCNAME", 129, 1, 8, p_strVcName))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PROTOCOLE", 131, 1, , m_hashtablePtc(p_strPtc)))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VPNAME", 129, ParameterDirectionEnum.adParamInput, 8, Entity_Name))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VXNAME", 129, ParameterDirectionEnum.adParamInput, 8, p_strVxName))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("VCNAME", 129, ParameterDirectionEnum.adParamInput, 8, p_strVcName))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PROTOCOLE", 131, ParameterDirectionEnum.adParamInput, , m_hashtablePtc(p_strPtc)))
                             p_oCmd.Parameters(3).NumericScale = 0
                             p_oCmd.Parameters(3).Precision = 16
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("REPORTID", 202, 1, 35, ReportId))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORIFILE", 201, 1, 2147483647, Convert.ToBase64String(byteArray)))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("REPORTID", 202, ParameterDirectionEnum.adParamInput, 35, ReportId))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORIFILE", DataTypeEnum.adLongVarChar, ParameterDirectionEnum.adParamInput, Integer.MaxValue, Convert.ToBase64String(byteArray)))
 
-                            p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -660,7 +659,7 @@ Public Class ImplWMBANKFEES
 
                             m_strSQLQuery.Append("SELECT IDFILE FROM WMCAMT086FILE WHERE GUID = ?")
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
 
                             m_oRdset = p_oCmd.Execute
 
@@ -687,9 +686,7 @@ Public Class ImplWMBANKFEES
             Exit Sub
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30003]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -746,7 +743,7 @@ Public Class ImplWMBANKFEES
         Dim m_strGuidCalMethodB As System.Guid = New Guid()
         Dim m_strIdCalMethodB As String = ""
         Dim m_objNodeIterCalMethodB As XPathNodeIterator = Nothing
-        Dim m_objNodeIterCalMethodBDetails As XPathNodeIterator = Nothing
+        Dim m_objNodeIterCalMethodDetails As XPathNodeIterator = Nothing
         Dim m_strGuidCalMethodD As System.Guid = New Guid()
         Dim m_strIdCalMethodD As String = ""
         Dim m_objNodeIterCalMethodD As XPathNodeIterator = Nothing
@@ -818,67 +815,67 @@ Public Class ImplWMBANKFEES
 
                 p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDFILE", 131, 1, , p_strFileId))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDFILE", 131, ParameterDirectionEnum.adParamInput, , p_strFileId))
                 p_oCmd.Parameters(0).NumericScale = 0
                 p_oCmd.Parameters(0).Precision = 16
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GROUPID", 202, 1, 35, m_strGrpId))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERID", 202, 1, 35, m_strSenderAnyBic))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERNM", 202, 1, 140, m_strSenderNm))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERID", 202, 1, 35, m_strRcvrAnyBic))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERNM", 202, 1, 140, m_strRcvrNm))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GROUPID", 202, ParameterDirectionEnum.adParamInput, 35, m_strGrpId))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERID", 202, ParameterDirectionEnum.adParamInput, 35, m_strSenderAnyBic))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SENDERNM", 202, ParameterDirectionEnum.adParamInput, 140, m_strSenderNm))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERID", 202, ParameterDirectionEnum.adParamInput, 35, m_strRcvrAnyBic))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("RECEIVERNM", 202, ParameterDirectionEnum.adParamInput, 140, m_strRcvrNm))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "StmtId", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATEMENTID", 202, 1, 35, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATEMENTID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FROMDATE", 135, 1, , m_objFromDate))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TODATE", 135, 1, , m_objToDate))
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CREATIONDATETIME", 135, 1, , m_objCreDtTm))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("FROMDATE", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, , m_objFromDate))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TODATE", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, , m_objToDate))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CREATIONDATETIME", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, , m_objCreDtTm))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "Sts", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATUS", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("STATUS", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "AcctLvl", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTLEVEL", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTLEVEL", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CshAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "IBAN", m_objNodeIter.Current, nsmgr)
                 If String.IsNullOrEmpty(m_strXmlCache) Then
                     m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CshAcct/" & p_strNameSpace & "Id/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_objNodeIter.Current, nsmgr)
                 End If
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTID", 202, 1, 34, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTID", 202, ParameterDirectionEnum.adParamInput, 34, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CshAcct/" & p_strNameSpace & "Ccy", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTCCY", 202, 1, 3, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CASHACCTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "CompstnMtd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPMETHOD", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPMETHOD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "DbtAcct/" & p_strNameSpace & "IBAN", m_objNodeIter.Current, nsmgr)
                 If String.IsNullOrEmpty(m_strXmlCache) Then
                     m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "DbtAcct/" & p_strNameSpace & "Othr/" & p_strNameSpace & "Id", m_objNodeIter.Current, nsmgr)
                 End If
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEBITACCTID", 202, 1, 34, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DEBITACCTID", 202, ParameterDirectionEnum.adParamInput, 34, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "AcctBalCcyCd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTBALCCY", 202, 1, 3, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTBALCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "SttlmCcyCd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SETTLECCY", 202, 1, 3, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SETTLECCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "Tax/" & p_strNameSpace & "ClctnMtd", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXCALCMTD", 202, 1, 4, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXCALCMTD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "Tax/" & p_strNameSpace & "Rgn", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRGN", 202, 1, 140, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRGN", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "Tax/" & p_strNameSpace & "NonResCtry/" & p_strNameSpace & "Ctry", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXNONRESCTRY", 202, 1, 2, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXNONRESCTRY", 202, ParameterDirectionEnum.adParamInput, 2, m_strXmlCache))
 
                 m_strXmlCache = GetTagValue(p_strNameSpace & "AcctChrtcs/" & p_strNameSpace & "AcctSvcrCtct/" & p_strNameSpace & "Nm", m_objNodeIter.Current, nsmgr)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTSVRCT", 202, 1, 140, m_strXmlCache))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ACCTSVRCT", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
 
-                p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                 m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -889,7 +886,7 @@ Public Class ImplWMBANKFEES
                 m_strSQLQuery.Append("SELECT IDSTMT FROM WMCAMT086FEESSTMT WHERE GUID = ?")
                 p_oCmd.CommandText = m_strSQLQuery.ToString()
                 m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuid.ToString()))
+                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuid.ToString()))
 
                 m_oRdset = p_oCmd.Execute
 
@@ -912,26 +909,26 @@ Public Class ImplWMBANKFEES
 
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, 1, , m_strIdStmt))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, ParameterDirectionEnum.adParamInput, , m_strIdStmt))
                     p_oCmd.Parameters(0).NumericScale = 0
                     p_oCmd.Parameters(0).Precision = 16
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SrcCcy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SRCCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SRCCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "TrgtCcy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TGTCCT", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TGTCCT", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "XchgRate", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("XCHGRATE", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("XCHGRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(3).NumericScale = 5
                     p_oCmd.Parameters(3).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DESCRIPTION", 202, 1, 140, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("DESCRIPTION", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
-                    p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -950,12 +947,12 @@ Public Class ImplWMBANKFEES
 
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, 1, , m_strIdStmt))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, ParameterDirectionEnum.adParamInput, , m_strIdStmt))
                     p_oCmd.Parameters(0).NumericScale = 0
                     p_oCmd.Parameters(0).Precision = 16
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Tp/" & p_strNameSpace & "Cd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTPCD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPTPCD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "Val/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Val/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -963,17 +960,17 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALAMT", 14, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALAMT", 14, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(2).NumericScale = 5
                     p_oCmd.Parameters(2).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Val/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPVALCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "CcyTp", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPCCYTP", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("COMPCCYTP", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
-                    p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -994,29 +991,29 @@ Public Class ImplWMBANKFEES
 
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, 1, , m_strIdStmt))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSTMT", 131, ParameterDirectionEnum.adParamInput, , m_strIdStmt))
                     p_oCmd.Parameters(0).NumericScale = 0
                     p_oCmd.Parameters(0).Precision = 16
 
                     m_strBkSvrcId = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "Id", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "Desc", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCDESC", 202, 1, 70, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCDESC", 202, ParameterDirectionEnum.adParamInput, 70, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "CmonCd/" & p_strNameSpace & "Id", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCID", 202, 1, 8, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCID", 202, ParameterDirectionEnum.adParamInput, 8, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "BkSvc/" & p_strNameSpace & "CmonCd/" & p_strNameSpace & "Issr", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCIDISSR", 202, 1, 8, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("CMONSVRCIDISSR", 202, ParameterDirectionEnum.adParamInput, 8, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "SvcDtl/" & p_strNameSpace & "Vol", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCVOL", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCVOL", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(5).NumericScale = 5
                     p_oCmd.Parameters(5).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "UnitPric/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "UnitPric/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -1024,18 +1021,18 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(7).NumericScale = 5
                     p_oCmd.Parameters(7).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "UnitPric/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCUNITPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "Pric/" & p_strNameSpace & "Mtd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCPRICMTD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCPRICMTD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "PmtMtd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PMTMTD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PMTMTD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "OrgnlChrgPric/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgPric/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -1043,12 +1040,12 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(11).NumericScale = 5
                     p_oCmd.Parameters(11).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgPric/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strSign = GetTagValue(p_strNameSpace & "OrgnlChrgSttlmAmt/" & p_strNameSpace & "Sgn", m_objNodeChildIter.Current, nsmgr)
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgSttlmAmt/" & p_strNameSpace & "Amt", m_objNodeChildIter.Current, nsmgr)
@@ -1056,23 +1053,23 @@ Public Class ImplWMBANKFEES
                         m_strXmlCache = "-" & m_strXmlCache
                     End If
                     m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                     p_oCmd.Parameters(13).NumericScale = 5
                     p_oCmd.Parameters(13).Precision = 19
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "OrgnlChrgSttlmAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLCCY", 202, 1, 3, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("ORGCHGSTTLCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "TaxDsgnt/" & p_strNameSpace & "Cd", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNCD", 202, 1, 4, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNCD", 202, ParameterDirectionEnum.adParamInput, 4, m_strXmlCache))
 
 
                     m_strXmlCache = GetTagValue(p_strNameSpace & "TaxDsgnt/" & p_strNameSpace & "Rgn", m_objNodeChildIter.Current, nsmgr)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNRGN", 202, 1, 35, m_strXmlCache))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESIGNRGN", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidSvrc.ToString()))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidSvrc.ToString()))
 
-                    p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                    p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1083,7 +1080,7 @@ Public Class ImplWMBANKFEES
                     m_strSQLQuery.Append("SELECT IDSRVC FROM WMCAMT086LSTSRVCFACT WHERE GUID = ?")
                     p_oCmd.CommandText = m_strSQLQuery.ToString()
                     m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidSvrc.ToString()))
+                    p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidSvrc.ToString()))
 
                     m_oRdset = p_oCmd.Execute
 
@@ -1110,11 +1107,11 @@ Public Class ImplWMBANKFEES
 
                         p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, 1, , m_strIdSvrc))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, ParameterDirectionEnum.adParamInput, , m_strIdSvrc))
                         p_oCmd.Parameters(0).NumericScale = 0
                         p_oCmd.Parameters(0).Precision = 16
 
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                         m_strSign = GetTagValue(p_strNameSpace & "SvcChrgHstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodB.Current, nsmgr)
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcChrgHstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodB.Current, nsmgr)
@@ -1122,12 +1119,12 @@ Public Class ImplWMBANKFEES
                             m_strXmlCache = "-" & m_strXmlCache
                         End If
                         m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                         p_oCmd.Parameters(2).NumericScale = 5
                         p_oCmd.Parameters(2).Precision = 19
 
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcChrgHstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodB.Current, nsmgr)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTCCY", 202, 1, 3, m_strXmlCache))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCCHGHSTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                         m_strSign = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "HstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodB.Current, nsmgr)
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodB.Current, nsmgr)
@@ -1135,12 +1132,12 @@ Public Class ImplWMBANKFEES
                             m_strXmlCache = "-" & m_strXmlCache
                         End If
                         m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                         p_oCmd.Parameters(4).NumericScale = 5
                         p_oCmd.Parameters(4).Precision = 19
 
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodB.Current, nsmgr)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTCCY", 202, 1, 3, m_strXmlCache))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXHSTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
                         m_strSign = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodB.Current, nsmgr)
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodB.Current, nsmgr)
@@ -1148,16 +1145,16 @@ Public Class ImplWMBANKFEES
                             m_strXmlCache = "-" & m_strXmlCache
                         End If
                         m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                         p_oCmd.Parameters(6).NumericScale = 5
                         p_oCmd.Parameters(6).Precision = 19
 
                         m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTax/" & p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodB.Current, nsmgr)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodB.ToString()))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodB.ToString()))
 
-                        p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                        p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                         m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1168,7 +1165,7 @@ Public Class ImplWMBANKFEES
                         m_strSQLQuery.Append("SELECT IDMETHODB FROM WMCAMT086CALMETHODB WHERE GUID = ?")
                         p_oCmd.CommandText = m_strSQLQuery.ToString()
                         m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodB.ToString()))
+                        p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodB.ToString()))
 
                         m_oRdset = p_oCmd.Execute
 
@@ -1183,59 +1180,59 @@ Public Class ImplWMBANKFEES
                         m_oRdset.Close()
                         m_oRdset = Nothing
 
-                        m_objNodeIterCalMethodBDetails = m_objNodeIterCalMethodB.Current.Select(p_strNameSpace & "TaxId", nsmgr)
+                        m_objNodeIterCalMethodDetails = m_objNodeIterCalMethodB.Current.Select(p_strNameSpace & "TaxId", nsmgr)
 
-                        While m_objNodeIterCalMethodBDetails.MoveNext
+                        While m_objNodeIterCalMethodDetails.MoveNext
 
                             m_strSQLQuery.Append("INSERT INTO WMCAMT086CALMETHODBDETAILS (IDMETHODB, BKSVRCID, TAXID, TAXDESC, TAXRATE, TAXHSTAMT, TAXHSTCCY, TAXPRICAMT, TAXPRICCCY) VALUES (?,?,?,?,?,?,?,?,?)")
 
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODB", 131, 1, , m_strIdCalMethodB))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODB", 131, ParameterDirectionEnum.adParamInput, , m_strIdCalMethodB))
                             p_oCmd.Parameters(0).NumericScale = 0
                             p_oCmd.Parameters(0).Precision = 16
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, 1, 35, m_strXmlCache))
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, 1, 140, m_strXmlCache))
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(4).NumericScale = 5
                             p_oCmd.Parameters(4).Precision = 19
 
-                            m_strSign = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strSign = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             If String.Compare(m_strSign, "false", True) = 0 Then
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(5).NumericScale = 5
                             p_oCmd.Parameters(5).Precision = 19
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTCCY", 202, 1, 3, m_strXmlCache))
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "HstAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXHSTCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                            m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                            m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodDetails.Current, nsmgr)
                             If String.Compare(m_strSign, "false", True) = 0 Then
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(7).NumericScale = 5
                             p_oCmd.Parameters(7).Precision = 19
 
-                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                            m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                            p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1245,7 +1242,7 @@ Public Class ImplWMBANKFEES
 
                         End While
 
-                        m_objNodeIterCalMethodBDetails = Nothing
+                        m_objNodeIterCalMethodDetails = Nothing
                         m_objNodeIterCalMethodB = Nothing
 
                     Else
@@ -1262,11 +1259,11 @@ Public Class ImplWMBANKFEES
 
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, 1, , m_strIdSvrc))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDSRVC", 131, ParameterDirectionEnum.adParamInput, , m_strIdSvrc))
                             p_oCmd.Parameters(0).NumericScale = 0
                             p_oCmd.Parameters(0).Precision = 16
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
                             m_strSign = GetTagValue(p_strNameSpace & "SvcTaxPricAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodD.Current, nsmgr)
                             m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTaxPricAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodD.Current, nsmgr)
@@ -1274,16 +1271,16 @@ Public Class ImplWMBANKFEES
                                 m_strXmlCache = "-" & m_strXmlCache
                             End If
                             m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                             p_oCmd.Parameters(2).NumericScale = 5
                             p_oCmd.Parameters(2).Precision = 19
 
                             m_strXmlCache = GetTagValue(p_strNameSpace & "SvcTaxPricAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodD.Current, nsmgr)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("SVRCTAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodD.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodD.ToString()))
 
-                            p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                            p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1294,7 +1291,7 @@ Public Class ImplWMBANKFEES
                             m_strSQLQuery.Append("SELECT IDMETHODD FROM WMCAMT086CALMETHODD WHERE GUID = ?")
                             p_oCmd.CommandText = m_strSQLQuery.ToString()
                             m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
-                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, 1, 50, m_strGuidCalMethodD.ToString()))
+                            p_oCmd.Parameters.Append(p_oCmd.CreateParameter("GUID", 130, ParameterDirectionEnum.adParamInput, 50, m_strGuidCalMethodD.ToString()))
 
                             m_oRdset = p_oCmd.Execute
 
@@ -1309,46 +1306,46 @@ Public Class ImplWMBANKFEES
                             m_oRdset.Close()
                             m_oRdset = Nothing
 
-                            m_objNodeIterCalMethodBDetails = m_objNodeIterCalMethodD.Current.Select(p_strNameSpace & "TaxId", nsmgr)
+                            m_objNodeIterCalMethodDetails = m_objNodeIterCalMethodD.Current.Select(p_strNameSpace & "TaxId", nsmgr)
 
-                            While m_objNodeIterCalMethodBDetails.MoveNext
+                            While m_objNodeIterCalMethodDetails.MoveNext
 
                                 m_strSQLQuery.Append("INSERT INTO WMCAMT086CALMETHODDDETAILS (IDMETHODD, BKSVRCID, TAXID, TAXDESC, TAXRATE, TAXPRICAMT, TAXPRICCCY) VALUES (?,?,?,?,?,?,?)")
 
                                 p_oCmd.CommandText = m_strSQLQuery.ToString()
 
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODD", 131, 1, , m_strIdCalMethodD))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("IDMETHODD", 131, ParameterDirectionEnum.adParamInput, , m_strIdCalMethodD))
                                 p_oCmd.Parameters(0).NumericScale = 0
                                 p_oCmd.Parameters(0).Precision = 16
 
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, 1, 35, m_strBkSvrcId))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("BKSVRCID", 202, ParameterDirectionEnum.adParamInput, 35, m_strBkSvrcId))
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, 1, 35, m_strXmlCache))
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "Nb", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXID", 202, ParameterDirectionEnum.adParamInput, 35, m_strXmlCache))
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, 1, 140, m_strXmlCache))
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "Desc", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXDESC", 202, ParameterDirectionEnum.adParamInput, 140, m_strXmlCache))
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "Rate", m_objNodeIterCalMethodDetails.Current, nsmgr)
                                 m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXRATE", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                                 p_oCmd.Parameters(4).NumericScale = 5
                                 p_oCmd.Parameters(4).Precision = 19
 
-                                m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodBDetails.Current, nsmgr)
+                                m_strSign = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Sgn", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt", m_objNodeIterCalMethodDetails.Current, nsmgr)
                                 If String.Compare(m_strSign, "false", True) = 0 Then
                                     m_strXmlCache = "-" & m_strXmlCache
                                 End If
                                 m_strXmlCache = m_strXmlCache.Replace(",", ".")
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, 1, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICAMT", 131, ParameterDirectionEnum.adParamInput, , If(String.IsNullOrEmpty(m_strXmlCache), 0, Convert.ToDecimal(m_strXmlCache, NumberFormatInfo.InvariantInfo))))
                                 p_oCmd.Parameters(5).NumericScale = 5
                                 p_oCmd.Parameters(5).Precision = 19
 
-                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodBDetails.Current, nsmgr)
-                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, 1, 3, m_strXmlCache))
+                                m_strXmlCache = GetTagValue(p_strNameSpace & "PricgAmt/" & p_strNameSpace & "Amt/@Ccy", m_objNodeIterCalMethodDetails.Current, nsmgr)
+                                p_oCmd.Parameters.Append(p_oCmd.CreateParameter("TAXPRICCCY", 202, ParameterDirectionEnum.adParamInput, 3, m_strXmlCache))
 
-                                p_oCmd.Execute(, , CInt(ADODB.ExecuteOptionEnum.adExecuteNoRecords))
+                                p_oCmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
 
                                 m_strSQLQuery.Remove(0, m_strSQLQuery.Length)
 
@@ -1358,7 +1355,7 @@ Public Class ImplWMBANKFEES
 
                             End While
 
-                            m_objNodeIterCalMethodBDetails = Nothing
+                            m_objNodeIterCalMethodDetails = Nothing
                             m_objNodeIterCalMethodD = Nothing
 
                         End If
@@ -1376,9 +1373,7 @@ Public Class ImplWMBANKFEES
             Exit Sub
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30004]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -1405,7 +1400,7 @@ Public Class ImplWMBANKFEES
             m_strGuidCalMethodB = Nothing
             m_strIdCalMethodB = Nothing
             m_objNodeIterCalMethodB = Nothing
-            m_objNodeIterCalMethodBDetails = Nothing
+            m_objNodeIterCalMethodDetails = Nothing
             m_strGuidCalMethodD = Nothing
             m_strIdCalMethodD = Nothing
             m_objNodeIterCalMethodD = Nothing
@@ -1966,9 +1961,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30011]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -2060,9 +2053,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30012]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -2121,9 +2112,7 @@ Public Class ImplWMBANKFEES
             Exit Function
 
         Catch e As Exception
-            Dim m_oCmd1 As ADODB.Command = Nothing
-            Dim m_oCn1 As ADODB.Connection = Nothing
-            FreeDbContext(m_oRdset, m_oCmd1, m_oCn1)
+            FreeDbContext(m_oRdset, Nothing, Nothing)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[30012]" & e.Message & "<!--" & e.StackTrace & "-->")
