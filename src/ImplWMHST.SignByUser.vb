@@ -3,14 +3,14 @@ Imports ADODB
 
 Partial Public Class ImplWMHST : Inherits BASE
 
-	Private Const ERROR1 As String = "Day of week unknown."
-	Private Const ERROR2 As String = "Period unknown."
+	Private Const ERROR_DAY_OF_WEEK As String = "Day of week unknown."
+	Private Const ERROR_PERIOD As String = "Period unknown."
 
 
 	''' <summary>
 	''' Returns an XML fragment chosen by p_strDateTime. "-1" gives "count;total", "0", "1", "7" and
 	''' "14" give bare row lists, "*" gives daily and weekly counts, and "D-K" gives detail rows.
-	''' Any other value raises ERROR2. Only statuses 11018 to 11027 and 11031 to 11036 for the
+	''' Any other value raises ERROR_PERIOD. Only statuses 11018 to 11027 and 11031 to 11036 for the
 	''' current user are counted.
 	''' </summary>
 	Public Function ImplHstSignByUsr(ByVal p_strDateTime As String) As String
@@ -110,7 +110,7 @@ Partial Public Class ImplWMHST : Inherits BASE
 					Case "1" : m_GetDayRq(1, strSQL, True)
 					Case "7" : m_GetDayRq(7, strSQL, False) 'Semaine
 					Case "14" : m_GetDayRq(14, strSQL, False) 'Quinzaine
-					Case Else : RaiseComException(ERROR2)
+					Case Else : RaiseComException(ERROR_PERIOD)
 
 				End Select
 
@@ -222,7 +222,7 @@ Partial Public Class ImplWMHST : Inherits BASE
 							strSQL.Append(" UNION ALL ")
 						Next
 					Case Else
-						RaiseComException(ERROR1)
+						RaiseComException(ERROR_DAY_OF_WEEK)
 				End Select
 
 				For intCurDay = 1 To 3
@@ -303,7 +303,7 @@ Partial Public Class ImplWMHST : Inherits BASE
 					Case "1-3", "2-4", "3-5", "4-6", "5-7", "6-8", "7-9"
 						m_GetWeekRq(3, strSQL)
 					Case Else
-						RaiseComException(ERROR2)
+						RaiseComException(ERROR_PERIOD)
 				End Select
 
 				strSQL.Append(" ORDER BY WMSTATUS_S_TFI.STATUS_DATE DESC")
