@@ -13,7 +13,7 @@ Partial Public Class ImplWMHST
                                 ByVal p_iModelId As Integer) As String
         'Definition des variables
         Dim l_strSQL As New StringBuilder("", 4096)
-        Dim p_ParamHashTable As New Hashtable(12)
+        Dim l_objField As New Hashtable(12)
         Dim l_strSqlCount As New StringBuilder("", 1024)
         Dim l_strSqlfield As New StringBuilder("", 1024)
         Dim l_strSqlOrder As New StringBuilder("", 1024)
@@ -74,44 +74,44 @@ Partial Public Class ImplWMHST
                     l_strSQL.Append(""">")
                 End If
 
-                m_GetField(p_ParamHashTable, "FILE", p_iModelId.ToString, l_strSQL, l_strSqlfield, l_adoCommand)
+                m_GetField(l_objField, "FILE", p_iModelId.ToString, l_strSQL, l_strSqlfield, l_adoCommand)
                 l_strSQL.Append("</lstfield>")
                 If String.Compare(p_strContratSens, "0") = 0 Then
                     'Entree
-                    If Not p_ParamHashTable.ContainsValue("2000") Then
+                    If Not l_objField.ContainsValue("2000") Then
                         'Ajout du champs REFTFI dans la selection
                         l_strSqlfield.Append(",WMFILE.REFTFI")
-                        p_ParamHashTable.Add("REFTFI", "2000BIS")
+                        l_objField.Add("REFTFI", "2000BIS")
                     End If
-                    If Not p_ParamHashTable.ContainsValue("2008") Then
+                    If Not l_objField.ContainsValue("2008") Then
                         'Ajout du champs CORRID dans la selection
                         l_strSqlfield.Append(",WMFILE.CORRID")
-                        p_ParamHashTable.Add("CORRID", "2008BIS")
+                        l_objField.Add("CORRID", "2008BIS")
                     End If
 
                 End If
 
-                If Not p_ParamHashTable.ContainsValue("2001") Then
+                If Not l_objField.ContainsValue("2001") Then
                     'Ajout du champs IDFIC dans la selection
                     l_strSqlfield.Append(",WMFILE.IDFIC")
-                    p_ParamHashTable.Add("IDFIC", "2001BIS")
+                    l_objField.Add("IDFIC", "2001BIS")
                 End If
                 'For additional field PSWCAN STAT
-                If p_ParamHashTable.ContainsValue("2013") Then
-                    If Not p_ParamHashTable.ContainsValue("2010") Then
+                If l_objField.ContainsValue("2013") Then
+                    If Not l_objField.ContainsValue("2010") Then
                         ' p_GetField doesn't take STATUS field due to PSW RXM
                         l_strSqlfield.Append(",WMFILE.STATUS")
-                        p_ParamHashTable.Add("STATUS", "2010BIS")
+                        l_objField.Add("STATUS", "2010BIS")
                     End If
                 End If
-                If p_ParamHashTable.ContainsValue("2014") Then
-                    If Not p_ParamHashTable.ContainsValue("2015") Then
+                If l_objField.ContainsValue("2014") Then
+                    If Not l_objField.ContainsValue("2015") Then
                         l_strSqlfield.Append(",WMFILE.DEVREF")
-                        p_ParamHashTable.Add("DEVREF", "2015")
+                        l_objField.Add("DEVREF", "2015")
                     End If
-                    If Not p_ParamHashTable.ContainsValue("2010") And Not p_ParamHashTable.ContainsValue("2010BIS") Then
+                    If Not l_objField.ContainsValue("2010") And Not l_objField.ContainsValue("2010BIS") Then
                         l_strSqlfield.Append(",WMFILE.STATUS")
-                        p_ParamHashTable.Add("STATUS", "2010BIS")
+                        l_objField.Add("STATUS", "2010BIS")
                     End If
                 End If
 
@@ -134,8 +134,8 @@ Partial Public Class ImplWMHST
                 If String.IsNullOrEmpty(p_strFieldId) Then
                     l_strSqlOrder.Append(" order by REFTFI DESC")
                 Else
-                    If p_ParamHashTable.ContainsValue(p_strFieldId) Then
-                        l_oEnum = p_ParamHashTable.GetEnumerator
+                    If l_objField.ContainsValue(p_strFieldId) Then
+                        l_oEnum = l_objField.GetEnumerator
                         While l_oEnum.MoveNext()
                             If String.Compare(l_oEnum.Value.ToString, p_strFieldId) = 0 Then
                                 l_strSqlOrder.Append(" order by WMFILE.")
@@ -166,13 +166,13 @@ Partial Public Class ImplWMHST
                             If String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "AMOUNT") = 0 Then
                                 If l_adoRecordSet.Fields.Item("AMOUNT").Value IsNot DBNull.Value Then
                                     l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                     l_strSQL.Append("""><![CDATA[")
                                     l_strSQL.Append(FormatISOAmount(l_adoRecordSet.Fields.Item("DEVREF").Value.ToString, Math.Round(AmountToDbl(l_adoRecordSet.Fields(l_lngIndex).Value.ToString), 3)))
                                     l_strSQL.Append("]]></col>")
                                 Else
                                     l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                     l_strSQL.Append("""><![CDATA[]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "AFSTATUS") = 0 Then
@@ -182,17 +182,17 @@ Partial Public Class ImplWMHST
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "STATUS_DATE") = 0 Then
                                 If l_adoRecordSet.Fields(l_lngIndex).Value() Is DBNull.Value Then
                                     l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                     l_strSQL.Append("""><![CDATA[]]></col>")
                                 ElseIf (GetThreadLocale() = 1033) Then ' BUG11145
                                     l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                     l_strSQL.Append("""><![CDATA[")
                                     l_strSQL.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("MM/dd/yyyy HH:mm:ss"))
                                     l_strSQL.Append("]]></col>")
                                 Else
                                     l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                     l_strSQL.Append("""><![CDATA[")
                                     l_strSQL.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("dd/MM/yyyy HH:mm:ss"))
                                     l_strSQL.Append("]]></col>")
@@ -200,19 +200,19 @@ Partial Public Class ImplWMHST
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "DATEEXEC") = 0 Then
                                 If l_adoRecordSet.Fields(l_lngIndex).Value() Is DBNull.Value Then
                                     l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                     l_strSQL.Append("""><![CDATA[]]></col>")
                                 Else
                                     ' P0020_CL_PSW_0090
                                     l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                     l_strSQL.Append("""><![CDATA[")
                                     l_strSQL.Append(GetDateFromJulian(CInt(l_adoRecordSet.Fields(l_lngIndex).Value)))
                                     l_strSQL.Append("]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "SQLROWNUM") <> 0 Then
                                 l_strSQL.Append("<col i=""")
-                                l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
                                 l_strSQL.Append("""><![CDATA[")
                                 l_strSQL.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
                                 l_strSQL.Append("]]></col>")
@@ -245,7 +245,7 @@ Partial Public Class ImplWMHST
 
             l_strSqlCount = Nothing
             l_strSqlOrder = Nothing
-            p_ParamHashTable = Nothing
+            l_objField = Nothing
             l_strSqlfield = Nothing
             l_oEnum = Nothing
             l_strSqlWhereRq = Nothing
