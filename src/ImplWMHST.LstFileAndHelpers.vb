@@ -12,7 +12,7 @@ Partial Public Class ImplWMHST
                                 ByVal p_strOrderBy As String, ByVal p_iFilterId As Integer, _
                                 ByVal p_iModelId As Integer) As String
         'Definition des variables
-        Dim l_strSQL As New StringBuilder("", 4096)
+        Dim l_strXml As New StringBuilder("", 4096)
         Dim l_objField As New Hashtable(12)
         Dim l_strSqlCount As New StringBuilder("", 1024)
         Dim l_strSqlfield As New StringBuilder("", 1024)
@@ -59,23 +59,23 @@ Partial Public Class ImplWMHST
                     'Tri par defaut par REFTFI
                     If String.Compare(p_strContratSens, "0") = 0 Then
                         'Entree
-                        l_strSQL.Append("<lstfield filedid=""2000"" orderby=""desc"">")
+                        l_strXml.Append("<lstfield filedid=""2000"" orderby=""desc"">")
                     Else
                         'Sortie
-                        l_strSQL.Append("<lstfield filedid=""2001"" orderby=""desc"">")
+                        l_strXml.Append("<lstfield filedid=""2001"" orderby=""desc"">")
                     End If
                 Else
                     'Tri et chaine par defaut
-                    l_strSQL.Append("<lstfield ")
-                    l_strSQL.Append("filedid=""")
-                    l_strSQL.Append(p_strFieldId)
-                    l_strSQL.Append(""" orderby=""")
-                    l_strSQL.Append(p_strOrderBy)
-                    l_strSQL.Append(""">")
+                    l_strXml.Append("<lstfield ")
+                    l_strXml.Append("filedid=""")
+                    l_strXml.Append(p_strFieldId)
+                    l_strXml.Append(""" orderby=""")
+                    l_strXml.Append(p_strOrderBy)
+                    l_strXml.Append(""">")
                 End If
 
-                m_GetField(l_objField, "FILE", p_iModelId.ToString, l_strSQL, l_strSqlfield, l_adoCommand)
-                l_strSQL.Append("</lstfield>")
+                m_GetField(l_objField, "FILE", p_iModelId.ToString, l_strXml, l_strSqlfield, l_adoCommand)
+                l_strXml.Append("</lstfield>")
                 If String.Compare(p_strContratSens, "0") = 0 Then
                     'Entree
                     If Not l_objField.ContainsValue("2000") Then
@@ -151,7 +151,7 @@ Partial Public Class ImplWMHST
                     End If
                 End If
                 'Compte Elmnt
-                l_strSQL.Append(GetPagination(p_strCurrentPage, p_strPageSize, l_strSqlCount.ToString, l_adoCommand, ""))
+                l_strXml.Append(GetPagination(p_strCurrentPage, p_strPageSize, l_strSqlCount.ToString, l_adoCommand, ""))
 
                 l_adoCommand.CommandText = LimitSql(l_strSqlOrder.ToString, p_strPageSize, p_strCurrentPage, Dsn_FiType)
                 l_strSqlOrder.Remove(0, l_strSqlOrder.Length)
@@ -159,70 +159,70 @@ Partial Public Class ImplWMHST
 
                 'Bindind information
                 If Not l_adoRecordSet.EOF Then
-                    l_strSQL.Append("<lstfile>")
+                    l_strXml.Append("<lstfile>")
                     While Not l_adoRecordSet.EOF
-                        l_strSQL.Append("<row>")
+                        l_strXml.Append("<row>")
                         For l_lngIndex = 0 To l_adoRecordSet.Fields.Count - 1
                             If String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "AMOUNT") = 0 Then
                                 If l_adoRecordSet.Fields.Item("AMOUNT").Value IsNot DBNull.Value Then
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(FormatISOAmount(l_adoRecordSet.Fields.Item("DEVREF").Value.ToString, Math.Round(AmountToDbl(l_adoRecordSet.Fields(l_lngIndex).Value.ToString), 3)))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(FormatISOAmount(l_adoRecordSet.Fields.Item("DEVREF").Value.ToString, Math.Round(AmountToDbl(l_adoRecordSet.Fields(l_lngIndex).Value.ToString), 3)))
+                                    l_strXml.Append("]]></col>")
                                 Else
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "AFSTATUS") = 0 Then
-                                l_strSQL.Append("<col i=""100ANOCOM""><![CDATA[")
-                                l_strSQL.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
-                                l_strSQL.Append("]]></col>")
+                                l_strXml.Append("<col i=""100ANOCOM""><![CDATA[")
+                                l_strXml.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
+                                l_strXml.Append("]]></col>")
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "STATUS_DATE") = 0 Then
                                 If l_adoRecordSet.Fields(l_lngIndex).Value() Is DBNull.Value Then
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[]]></col>")
                                 ElseIf (GetThreadLocale() = 1033) Then ' BUG11145
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("MM/dd/yyyy HH:mm:ss"))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("MM/dd/yyyy HH:mm:ss"))
+                                    l_strXml.Append("]]></col>")
                                 Else
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("dd/MM/yyyy HH:mm:ss"))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("dd/MM/yyyy HH:mm:ss"))
+                                    l_strXml.Append("]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "DATEEXEC") = 0 Then
                                 If l_adoRecordSet.Fields(l_lngIndex).Value() Is DBNull.Value Then
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[]]></col>")
                                 Else
                                     ' P0020_CL_PSW_0090
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(GetDateFromJulian(CInt(l_adoRecordSet.Fields(l_lngIndex).Value)))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(GetDateFromJulian(CInt(l_adoRecordSet.Fields(l_lngIndex).Value)))
+                                    l_strXml.Append("]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "SQLROWNUM") <> 0 Then
-                                l_strSQL.Append("<col i=""")
-                                l_strSQL.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                l_strSQL.Append("""><![CDATA[")
-                                l_strSQL.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
-                                l_strSQL.Append("]]></col>")
+                                l_strXml.Append("<col i=""")
+                                l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                l_strXml.Append("""><![CDATA[")
+                                l_strXml.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
+                                l_strXml.Append("]]></col>")
                             End If
                         Next
-                        l_strSQL.Append("</row>")
+                        l_strXml.Append("</row>")
                         'Enreg. Suivant de la table 
                         l_adoRecordSet.MoveNext()
                     End While
-                    l_strSQL.Append("</lstfile>")
+                    l_strXml.Append("</lstfile>")
                 End If
 
                 l_adoRecordSet.Close()
@@ -231,7 +231,7 @@ Partial Public Class ImplWMHST
                 l_adoConnection.Close()
                 l_adoConnection = Nothing
 
-                ImplLstFile = l_strSQL.ToString()
+                ImplLstFile = l_strXml.ToString()
             Catch p_oEx As Exception
                 FreeDbContext(l_adoRecordSet, l_adoCommand, l_adoConnection, 0)
                 If Not WriteStackTrace Then
