@@ -417,7 +417,7 @@ Partial Public Class ImplWMHST
 
     Public Function ImplPayLstHstRm(ByVal p_strHstId As String, ByVal p_strSqlWhere As String, ByVal p_strCurrentPage As String, _
                                       ByVal p_strPageSize As String) As String
-        Dim L_sql As New StringBuilder(4096)
+        Dim L_xmlResultat As New StringBuilder(4096)
         Dim L_sql_count As New StringBuilder(1024)
         Dim L_sql_data As New StringBuilder(1024)
         Dim L_CnADO As New ADODB.Connection
@@ -462,7 +462,7 @@ Partial Public Class ImplWMHST
             L_sql_data.Append(" AND VIR.IDREMISE=REMISE.IDREMISE ORDER BY VIR.IDREMISE DESC")
 
             '-- CONFIGURATION DE LA PAGINATION
-            L_sql.Append(GetPagination(p_strCurrentPage, p_strPageSize, L_sql_count.ToString, L_CmdADO, ""))
+            L_xmlResultat.Append(GetPagination(p_strCurrentPage, p_strPageSize, L_sql_count.ToString, L_CmdADO, ""))
 
             '-- REQUETE
             L_CmdADO.CommandText = L_sql_data.ToString
@@ -486,41 +486,41 @@ Partial Public Class ImplWMHST
                 L_RsADO.Close()
                 L_RsADO = Nothing
 
-                L_sql.Append("<lsthstrm>")
+                L_xmlResultat.Append("<lsthstrm>")
                 For i = 0 To L_tabValues2.GetLength(1) - 1
-                    L_sql.Append("<row>")
-                    L_sql.Append("<idbatch>")
-                    L_sql.Append(L_tabValues2.GetValue(0, i).ToString)
-                    L_sql.Append("</idbatch>")
-                    L_sql.Append("<idremise>")
-                    L_sql.Append(L_tabValues2.GetValue(1, i).ToString)
-                    L_sql.Append("</idremise>")
-                    L_sql.Append("<vir_type>")
-                    L_sql.Append(L_tabValues2.GetValue(2, i).ToString)
-                    L_sql.Append("</vir_type>")
-                    L_sql.Append("<status>")
-                    L_sql.Append(L_tabValues2.GetValue(3, i).ToString)
-                    L_sql.Append("</status>")
+                    L_xmlResultat.Append("<row>")
+                    L_xmlResultat.Append("<idbatch>")
+                    L_xmlResultat.Append(L_tabValues2.GetValue(0, i).ToString)
+                    L_xmlResultat.Append("</idbatch>")
+                    L_xmlResultat.Append("<idremise>")
+                    L_xmlResultat.Append(L_tabValues2.GetValue(1, i).ToString)
+                    L_xmlResultat.Append("</idremise>")
+                    L_xmlResultat.Append("<vir_type>")
+                    L_xmlResultat.Append(L_tabValues2.GetValue(2, i).ToString)
+                    L_xmlResultat.Append("</vir_type>")
+                    L_xmlResultat.Append("<status>")
+                    L_xmlResultat.Append(L_tabValues2.GetValue(3, i).ToString)
+                    L_xmlResultat.Append("</status>")
                     If GetThreadLocale = 1033 Then
                         L_strTemp = (CType(L_tabValues2.GetValue(4, i), DateTime)).ToString("MM/dd/yyyy")
                     Else
                         L_strTemp = (CType(L_tabValues2.GetValue(4, i), DateTime)).ToString("dd/MM/yyyy")
                     End If
-                    L_sql.Append("<rec_date>")
-                    L_sql.Append(L_strTemp)
-                    L_sql.Append("</rec_date>")
-                    L_sql.Append("<vuname>")
-                    L_sql.Append(L_tabValues2.GetValue(5, i).ToString)
-                    L_sql.Append("</vuname>")
-                    L_sql.Append("<fullvuname><![CDATA[")
-                    L_sql.Append(L_tabValues2.GetValue(6, i).ToString)
-                    L_sql.Append("]]></fullvuname>")
-                    L_sql.Append("<lib_remise><![CDATA[")
-                    L_sql.Append(L_tabValues2.GetValue(7, i).ToString)
-                    L_sql.Append("]]></lib_remise>")
-                    L_sql.Append("</row>")
+                    L_xmlResultat.Append("<rec_date>")
+                    L_xmlResultat.Append(L_strTemp)
+                    L_xmlResultat.Append("</rec_date>")
+                    L_xmlResultat.Append("<vuname>")
+                    L_xmlResultat.Append(L_tabValues2.GetValue(5, i).ToString)
+                    L_xmlResultat.Append("</vuname>")
+                    L_xmlResultat.Append("<fullvuname><![CDATA[")
+                    L_xmlResultat.Append(L_tabValues2.GetValue(6, i).ToString)
+                    L_xmlResultat.Append("]]></fullvuname>")
+                    L_xmlResultat.Append("<lib_remise><![CDATA[")
+                    L_xmlResultat.Append(L_tabValues2.GetValue(7, i).ToString)
+                    L_xmlResultat.Append("]]></lib_remise>")
+                    L_xmlResultat.Append("</row>")
                 Next i
-                L_sql.Append("</lsthstrm>")
+                L_xmlResultat.Append("</lsthstrm>")
             Else ' Si aucun enregistrement alors on retourne le nombre d'enregistrement à 0 et pas d'enregistrement
                 L_RsADO = Nothing
             End If
@@ -530,7 +530,7 @@ Partial Public Class ImplWMHST
             L_CnADO.Close()
             L_CnADO = Nothing
 
-            ImplPayLstHstRm = L_sql.ToString()
+            ImplPayLstHstRm = L_xmlResultat.ToString()
         Catch exADO As System.Exception
             FreeDbContext(L_RsADO, L_CmdADO, L_CnADO, L_iIdTrans)
             If Not WriteStackTrace Then
@@ -547,7 +547,7 @@ Partial Public Class ImplWMHST
 
 
     Public Function ImplPayHstRmStatusList(ByVal p_strHstId As String, ByVal p_strIdRemise As String) As String
-        Dim L_sql As New StringBuilder(4096)
+        Dim L_xmlResultat As New StringBuilder(4096)
         Dim L_sql_data As New StringBuilder(1024)
         Dim L_CnADO As New ADODB.Connection
         Dim L_CmdADO As New ADODB.Command
@@ -589,26 +589,26 @@ Partial Public Class ImplWMHST
             L_RsADO = L_CmdADO.Execute
 
             '-- TRAITEMENT DU RESULTAT
-            L_sql.Append("<srm>")
+            L_xmlResultat.Append("<srm>")
             While Not L_RsADO.EOF
                 L_intStatus = CType(L_RsADO.Fields("STATUS").Value, Integer)
-                L_sql.Append("<item i=""")
-                L_sql.Append(L_RsADO.Fields("IDREMISE").Value)
-                L_sql.Append(""">")
+                L_xmlResultat.Append("<item i=""")
+                L_xmlResultat.Append(L_RsADO.Fields("IDREMISE").Value)
+                L_xmlResultat.Append(""">")
                 If GetThreadLocale = 1033 Then
                     L_strTemp = (CType(L_RsADO.Fields("STATUS_DATE").Value, DateTime)).ToString("MM/dd/yyyy HH:mm:ss")
                 Else
                     L_strTemp = (CType(L_RsADO.Fields("STATUS_DATE").Value, DateTime)).ToString("dd/MM/yyyy HH:mm:ss")
                 End If
-                L_sql.Append("<sd>")
-                L_sql.Append(L_strTemp)
-                L_sql.Append("</sd>")
-                L_sql.Append("<s>")
-                L_sql.Append(L_RsADO.Fields("STATUS").Value)
-                L_sql.Append("</s>")
-                L_sql.Append("<sf><![CDATA[")
-                L_sql.Append(L_RsADO.Fields("STATUS_FULLVUNAME").Value)
-                L_sql.Append("]]></sf>")
+                L_xmlResultat.Append("<sd>")
+                L_xmlResultat.Append(L_strTemp)
+                L_xmlResultat.Append("</sd>")
+                L_xmlResultat.Append("<s>")
+                L_xmlResultat.Append(L_RsADO.Fields("STATUS").Value)
+                L_xmlResultat.Append("</s>")
+                L_xmlResultat.Append("<sf><![CDATA[")
+                L_xmlResultat.Append(L_RsADO.Fields("STATUS_FULLVUNAME").Value)
+                L_xmlResultat.Append("]]></sf>")
                 If L_RsADO.Fields("CAUSE").Value IsNot DBNull.Value Then
                     If L_intStatus >= 3001 AndAlso L_intStatus <= 3009 Then
                         Dim cause As String
@@ -626,22 +626,22 @@ Partial Public Class ImplWMHST
                             Case cause.StartsWith("MT019")
                                 cause = cause.Replace("MT019", "SWIFT")
                         End Select
-                        L_sql.Append("<sc><![CDATA[")
-                        L_sql.Append(TranslateCause(cause))
-                        L_sql.Append("]]></sc>")
+                        L_xmlResultat.Append("<sc><![CDATA[")
+                        L_xmlResultat.Append(TranslateCause(cause))
+                        L_xmlResultat.Append("]]></sc>")
                     Else
-                        L_sql.Append("<sc><![CDATA[")
-                        L_sql.Append(L_RsADO.Fields("CAUSE").Value)
-                        L_sql.Append("]]></sc>")
+                        L_xmlResultat.Append("<sc><![CDATA[")
+                        L_xmlResultat.Append(L_RsADO.Fields("CAUSE").Value)
+                        L_xmlResultat.Append("]]></sc>")
                     End If
                 Else
-                    L_sql.Append("<sc><![CDATA[]]></sc>")
+                    L_xmlResultat.Append("<sc><![CDATA[]]></sc>")
                 End If
 
-                L_sql.Append("</item>")
+                L_xmlResultat.Append("</item>")
                 L_RsADO.MoveNext()
             End While
-            L_sql.Append("</srm>")
+            L_xmlResultat.Append("</srm>")
 
             '-- FERMETURE DE LA CONNECTION
             L_RsADO = Nothing
@@ -650,9 +650,9 @@ Partial Public Class ImplWMHST
             L_CnADO.Close()
             L_CnADO = Nothing
 
-            ImplPayHstRmStatusList = L_sql.ToString()
+            ImplPayHstRmStatusList = L_xmlResultat.ToString()
         Catch exADO As System.Exception
-            L_sql = Nothing
+            L_xmlResultat = Nothing
             FreeDbContext(L_RsADO, L_CmdADO, L_CnADO, L_iIdTrans)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
