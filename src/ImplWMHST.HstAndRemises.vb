@@ -423,9 +423,9 @@ Partial Public Class ImplWMHST
         Dim L_CnADO As New ADODB.Connection
         Dim L_CmdADO As New ADODB.Command
         Dim L_RsADO As Recordset = Nothing
-        Dim L_tabValues2 As System.Array
+        Dim L_tabValues As System.Array
         Dim i As Integer
-        Dim L_strTemp As String
+        Dim L_strDate As String
         Dim L_iIdTrans As Integer = 0
 
         ImplPayLstHstRm = String.Empty
@@ -475,48 +475,48 @@ Partial Public Class ImplWMHST
                     '-- S'il existe une page courante
                     L_RsADO.Move(((CType(p_strCurrentPage, Integer)) - 1) * (CType(p_strPageSize, Integer)))
                     If Not L_RsADO.EOF Then
-                        L_tabValues2 = L_RsADO.GetRows(CType(p_strPageSize, Integer))
+                        L_tabValues = L_RsADO.GetRows(CType(p_strPageSize, Integer))
                     Else
-                        L_tabValues2 = Array.CreateInstance(GetType(System.String), 0, 0)
+                        L_tabValues = Array.CreateInstance(GetType(System.String), 0, 0)
                     End If
                 Else
-                    L_tabValues2 = L_RsADO.GetRows(CType(p_strPageSize, Integer))
+                    L_tabValues = L_RsADO.GetRows(CType(p_strPageSize, Integer))
                 End If
 
                 L_RsADO.Close()
                 L_RsADO = Nothing
 
                 L_xmlResultat.Append("<lsthstrm>")
-                For i = 0 To L_tabValues2.GetLength(1) - 1
+                For i = 0 To L_tabValues.GetLength(1) - 1
                     L_xmlResultat.Append("<row>")
                     L_xmlResultat.Append("<idbatch>")
-                    L_xmlResultat.Append(L_tabValues2.GetValue(0, i).ToString)
+                    L_xmlResultat.Append(L_tabValues.GetValue(0, i).ToString)
                     L_xmlResultat.Append("</idbatch>")
                     L_xmlResultat.Append("<idremise>")
-                    L_xmlResultat.Append(L_tabValues2.GetValue(1, i).ToString)
+                    L_xmlResultat.Append(L_tabValues.GetValue(1, i).ToString)
                     L_xmlResultat.Append("</idremise>")
                     L_xmlResultat.Append("<vir_type>")
-                    L_xmlResultat.Append(L_tabValues2.GetValue(2, i).ToString)
+                    L_xmlResultat.Append(L_tabValues.GetValue(2, i).ToString)
                     L_xmlResultat.Append("</vir_type>")
                     L_xmlResultat.Append("<status>")
-                    L_xmlResultat.Append(L_tabValues2.GetValue(3, i).ToString)
+                    L_xmlResultat.Append(L_tabValues.GetValue(3, i).ToString)
                     L_xmlResultat.Append("</status>")
                     If GetThreadLocale = 1033 Then
-                        L_strTemp = (CType(L_tabValues2.GetValue(4, i), DateTime)).ToString("MM/dd/yyyy")
+                        L_strDate = (CType(L_tabValues.GetValue(4, i), DateTime)).ToString("MM/dd/yyyy")
                     Else
-                        L_strTemp = (CType(L_tabValues2.GetValue(4, i), DateTime)).ToString("dd/MM/yyyy")
+                        L_strDate = (CType(L_tabValues.GetValue(4, i), DateTime)).ToString("dd/MM/yyyy")
                     End If
                     L_xmlResultat.Append("<rec_date>")
-                    L_xmlResultat.Append(L_strTemp)
+                    L_xmlResultat.Append(L_strDate)
                     L_xmlResultat.Append("</rec_date>")
                     L_xmlResultat.Append("<vuname>")
-                    L_xmlResultat.Append(L_tabValues2.GetValue(5, i).ToString)
+                    L_xmlResultat.Append(L_tabValues.GetValue(5, i).ToString)
                     L_xmlResultat.Append("</vuname>")
                     L_xmlResultat.Append("<fullvuname><![CDATA[")
-                    L_xmlResultat.Append(L_tabValues2.GetValue(6, i).ToString)
+                    L_xmlResultat.Append(L_tabValues.GetValue(6, i).ToString)
                     L_xmlResultat.Append("]]></fullvuname>")
                     L_xmlResultat.Append("<lib_remise><![CDATA[")
-                    L_xmlResultat.Append(L_tabValues2.GetValue(7, i).ToString)
+                    L_xmlResultat.Append(L_tabValues.GetValue(7, i).ToString)
                     L_xmlResultat.Append("]]></lib_remise>")
                     L_xmlResultat.Append("</row>")
                 Next i
@@ -552,7 +552,7 @@ Partial Public Class ImplWMHST
         Dim L_CnADO As New ADODB.Connection
         Dim L_CmdADO As New ADODB.Command
         Dim L_RsADO As Recordset = Nothing
-        Dim L_strTemp As String
+        Dim L_strDate As String
         Dim L_intStatus As Integer
         Dim L_iIdTrans As Integer = 0
 
@@ -596,12 +596,12 @@ Partial Public Class ImplWMHST
                 L_xmlResultat.Append(L_RsADO.Fields("IDREMISE").Value)
                 L_xmlResultat.Append(""">")
                 If GetThreadLocale = 1033 Then
-                    L_strTemp = (CType(L_RsADO.Fields("STATUS_DATE").Value, DateTime)).ToString("MM/dd/yyyy HH:mm:ss")
+                    L_strDate = (CType(L_RsADO.Fields("STATUS_DATE").Value, DateTime)).ToString("MM/dd/yyyy HH:mm:ss")
                 Else
-                    L_strTemp = (CType(L_RsADO.Fields("STATUS_DATE").Value, DateTime)).ToString("dd/MM/yyyy HH:mm:ss")
+                    L_strDate = (CType(L_RsADO.Fields("STATUS_DATE").Value, DateTime)).ToString("dd/MM/yyyy HH:mm:ss")
                 End If
                 L_xmlResultat.Append("<sd>")
-                L_xmlResultat.Append(L_strTemp)
+                L_xmlResultat.Append(L_strDate)
                 L_xmlResultat.Append("</sd>")
                 L_xmlResultat.Append("<s>")
                 L_xmlResultat.Append(L_RsADO.Fields("STATUS").Value)
