@@ -612,9 +612,8 @@ Partial Public Class ImplWMHST
                 If L_RsADO.Fields("CAUSE").Value IsNot DBNull.Value Then
                     If L_intStatus >= 3001 AndAlso L_intStatus <= 3009 Then
                         Dim cause As String
-                        Dim test As Boolean = True
                         cause = L_RsADO.Fields("CAUSE").Value.ToString
-                        Select Case test
+                        Select Case True
                             Case cause.StartsWith("ACK SWIFT")
                                 cause = cause.Replace("ACK SWIFT", "SWIFT")
 
