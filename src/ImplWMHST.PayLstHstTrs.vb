@@ -16,14 +16,14 @@ Partial Public Class ImplWMHST
         Dim l_strSqlQuery As New StringBuilder("", 1024)
         Dim l_strSqlCount As New StringBuilder("", 1024)
         Dim l_objSQLCmd As New Command
-        Dim l_lngError As Integer
+        Dim l_lngTransaction As Integer
         Dim m_objRs As Recordset = Nothing
         Dim i As Integer
         Dim l_objValues As Array
         Dim l_S_Date As String
         Dim l_strType As String = ""
 
-        l_lngError = 0
+        l_lngTransaction = 0
         l_strResult = ""
         Try
 
@@ -37,7 +37,7 @@ Partial Public Class ImplWMHST
 
             l_objSQLCmd.ActiveConnection = l_objSQLConn
 
-            l_lngError = l_objSQLConn.BeginTrans
+            l_lngTransaction = l_objSQLConn.BeginTrans
             Call Me.m_TestSecurity(l_objSQLCmd, p_strHstId, "", "")
 
             '---> 
@@ -357,7 +357,7 @@ Partial Public Class ImplWMHST
 
         Catch ex As Exception
             l_strWorkXml = Nothing
-            Call Me.FreeDbContext(m_objRs, l_objSQLCmd, l_objSQLConn, l_lngError)
+            Call Me.FreeDbContext(m_objRs, l_objSQLCmd, l_objSQLConn, l_lngTransaction)
             If Not Me.WriteStackTrace Then
                 Me.WriteStackTrace = True
                 Call Me.RaiseComException("[26008]" & ex.Message & "<!--" & ex.StackTrace & "-->")

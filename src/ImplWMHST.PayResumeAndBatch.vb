@@ -10,7 +10,7 @@ Partial Public Class ImplWMHST
         Dim m_rs As ADODB.Recordset = Nothing
         Dim m_xmlDom As New Text.StringBuilder("", 512)
         Dim m_sql As New Text.StringBuilder("", 1024)
-        Dim m_lngErrNum As Integer = 0
+        Dim m_lngTransaction As Integer = 0
         Dim m_strVirType As String = ""
 
         ImplPayResumeHstBatch = ""
@@ -24,7 +24,7 @@ Partial Public Class ImplWMHST
             m_cnADO.Open(MyBase.Dsn_Fi)
             Call InitConnection(m_cnADO)
             m_cmdExec.ActiveConnection = m_cnADO
-            m_lngErrNum = m_cnADO.BeginTrans
+            m_lngTransaction = m_cnADO.BeginTrans
             'Test security
             Call m_TestSecurity(m_cmdExec, p_strHstId, "", "")
             p_strHstId = CLng(p_strHstId).ToString()
@@ -106,7 +106,7 @@ Partial Public Class ImplWMHST
             ImplPayResumeHstBatch = m_xmlDom.ToString()
         Catch e As Exception
             m_xmlDom = Nothing
-            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngErrNum)
+            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngTransaction)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[26009]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -125,7 +125,7 @@ Partial Public Class ImplWMHST
         Dim m_rs As ADODB.Recordset = Nothing
         Dim m_xmlDom As New Text.StringBuilder("", 512)
         Dim m_sql As New Text.StringBuilder("", 1024)
-        Dim m_lngErrNum As Integer = 0
+        Dim m_lngTransaction As Integer = 0
         Dim m_strVirType As String = ""
 
         ImplPayResumeHstRm = ""
@@ -139,7 +139,7 @@ Partial Public Class ImplWMHST
             m_cnADO.Open(MyBase.Dsn_Fi)
             Call InitConnection(m_cnADO)
             m_cmdExec.ActiveConnection = m_cnADO
-            m_lngErrNum = m_cnADO.BeginTrans
+            m_lngTransaction = m_cnADO.BeginTrans
             'Test security
             Call m_TestSecurity(m_cmdExec, p_strHstId, "", "")
             p_strHstId = CLng(p_strHstId).ToString()
@@ -216,7 +216,7 @@ Partial Public Class ImplWMHST
             ImplPayResumeHstRm = m_xmlDom.ToString()
         Catch e As Exception
             m_xmlDom = Nothing
-            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngErrNum)
+            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngTransaction)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[26010]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -235,7 +235,7 @@ Partial Public Class ImplWMHST
         Dim m_rs As ADODB.Recordset = Nothing
         Dim m_xmlDom As New Text.StringBuilder("", 512)
         Dim m_sql As New Text.StringBuilder("", 1024)
-        Dim m_lngErrNum As Integer = 0
+        Dim m_lngTransaction As Integer = 0
         Dim m_strDate As String
         Dim m_intStatus As Integer
         Dim m_strCause As String = Nothing
@@ -251,7 +251,7 @@ Partial Public Class ImplWMHST
             m_cnADO.Open(MyBase.Dsn_Fi)
             Call InitConnection(m_cnADO)
             m_cmdExec.ActiveConnection = m_cnADO
-            m_lngErrNum = m_cnADO.BeginTrans
+            m_lngTransaction = m_cnADO.BeginTrans
             'Test security
             Call m_TestSecurity(m_cmdExec, p_strHstId, "", "")
             p_strIdTrs = CLng(p_strIdTrs).ToString()
@@ -367,7 +367,7 @@ Partial Public Class ImplWMHST
             ImplPayHstTrsStatusList = m_xmlDom.ToString()
         Catch e As Exception
             m_xmlDom = Nothing
-            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngErrNum)
+            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngTransaction)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[26011]" & e.Message & "<!--" & e.StackTrace & "-->")
@@ -391,7 +391,7 @@ Partial Public Class ImplWMHST
         Dim m_strSQLCount As New Text.StringBuilder("", 2048)
         Dim m_strSqlWhere As New Text.StringBuilder("", 128)
         Dim m_strSql As New Text.StringBuilder("", 2048)
-        Dim m_lngErrNum As Integer = 0
+        Dim m_lngTransaction As Integer = 0
         Dim m_strVirType As String = ""
         Dim m_strImptype As String = ""
 
@@ -406,7 +406,7 @@ Partial Public Class ImplWMHST
             m_cnADO.Open(MyBase.Dsn_Fi)
             Call InitConnection(m_cnADO)
             m_cmdExec.ActiveConnection = m_cnADO
-            m_lngErrNum = m_cnADO.BeginTrans
+            m_lngTransaction = m_cnADO.BeginTrans
             'Test security
             Call m_TestSecurity(m_cmdExec, p_strHstId, "", "")
             p_strHstId = CLng(p_strHstId).ToString()
@@ -547,7 +547,7 @@ Partial Public Class ImplWMHST
             m_strSql = Nothing
             m_CTools = Nothing
             m_xmlDom = Nothing
-            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngErrNum)
+            FreeDbContext(m_rs, m_cmdExec, m_cnADO, m_lngTransaction)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[26012]" & e.Message & "<!--" & e.StackTrace & "-->")
