@@ -263,7 +263,7 @@ Partial Public Class ImplWMHST
             m_sql.Append(p_strIdTrs)
             ' Only a transaction of the history the security test passed.
             m_sql.Append(" AND IDTRSVIR IN (SELECT IDTRSVIR FROM PAYCORRID WHERE IDFIC = ?)")
-            m_cmdExec.Parameters.Append(m_cmdExec.CreateParameter("IDFIC", 131, 1, , p_strHstId))
+            m_cmdExec.Parameters.Append(m_cmdExec.CreateParameter("IDFIC", 131, ParameterDirectionEnum.adParamInput, , p_strHstId))
             m_sql.Append(" ORDER BY STATUS_DATE DESC")
             m_cmdExec.CommandText = m_sql.ToString
             m_rs = m_cmdExec.Execute
