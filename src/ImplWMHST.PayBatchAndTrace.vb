@@ -56,7 +56,7 @@ Partial Public Class ImplWMHST
 	End Structure
 
 Public Function ImplPayBatchHstViewList(ByVal p_strIdBatch As String, ByVal p_strHstId As String) As String
-	Dim l_strSQLQuery As New StringBuilder("", 4096)
+	Dim l_strXml As New StringBuilder("", 4096)
 	Dim l_cnnConnection As ADODB.Connection = New ADODB.Connection()
 	Dim l_rdoPayServerCmd As ADODB.Command = New ADODB.Command()
 	Dim l_recRecordset As ADODB.Recordset = Nothing
@@ -90,9 +90,9 @@ Public Function ImplPayBatchHstViewList(ByVal p_strIdBatch As String, ByVal p_st
 		m_TestSecurity(l_rdoPayServerCmd, p_strHstId, "", "")
 
 		'BUG JIRA WEBMONITOR-191 probleme datatype et tri
-		l_strSQLQuery.Append("<idbatch>")
-		l_strSQLQuery.Append(p_strIdBatch)
-		l_strSQLQuery.Append("</idbatch>")
+		l_strXml.Append("<idbatch>")
+		l_strXml.Append(p_strIdBatch)
+		l_strXml.Append("</idbatch>")
 
 		l_strExec.Append("SELECT STATUS_PAYBATCH.STATUS,STATUS_PAYBATCH.STATUS_DATE,STATUS_PAYBATCH.STATUS_VUNAME,STATUS_PAYBATCH.STATUS_FULLVUNAME")
 		l_strExec.Append(" FROM STATUS_PAYBATCH WHERE STATUS_PAYBATCH.IDBATCH = ")
@@ -106,7 +106,7 @@ Public Function ImplPayBatchHstViewList(ByVal p_strIdBatch As String, ByVal p_st
 		l_recRecordset = l_rdoPayServerCmd.Execute()
 
 		If Not l_recRecordset.EOF Then
-			l_strSQLQuery.Append("<hstviewbatch>")
+			l_strXml.Append("<hstviewbatch>")
 			' GetRows returns the array as (column, row). GetLength(1) is therefore the row count,
 			' and columns 0 to 3 follow the SELECT order.
 			l_arrResult = l_recRecordset.GetRows()
@@ -114,32 +114,32 @@ Public Function ImplPayBatchHstViewList(ByVal p_strIdBatch As String, ByVal p_st
 			l_recRecordset = Nothing
 			For l_intIndex = 0 To l_arrResult.GetLength(1) - 1
 				'15918 tris sur les listes d'évènements
-				l_strSQLQuery.Append("<row>")
+				l_strXml.Append("<row>")
 
-				l_strSQLQuery.Append("<s>")
-				l_strSQLQuery.Append(l_arrResult.GetValue(0, l_intIndex).ToString)
-				l_strSQLQuery.Append("</s>")
-				l_strSQLQuery.Append("<date>")
+				l_strXml.Append("<s>")
+				l_strXml.Append(l_arrResult.GetValue(0, l_intIndex).ToString)
+				l_strXml.Append("</s>")
+				l_strXml.Append("<date>")
                 ' Locale 1033 puts the month first and any other locale puts the day first. The
                 ' time is always 24-hour, in the form HH:mm:ss.
                 If GetThreadLocale() = 1033 Then
-                    l_strSQLQuery.Append(CDate(l_arrResult.GetValue(1, l_intIndex)).ToString("MM/dd/yyyy HH:mm:ss"))
+                    l_strXml.Append(CDate(l_arrResult.GetValue(1, l_intIndex)).ToString("MM/dd/yyyy HH:mm:ss"))
                 Else
-                    l_strSQLQuery.Append(CDate(l_arrResult.GetValue(1, l_intIndex)).ToString("dd/MM/yyyy HH:mm:ss"))
+                    l_strXml.Append(CDate(l_arrResult.GetValue(1, l_intIndex)).ToString("dd/MM/yyyy HH:mm:ss"))
                 End If
-                l_strSQLQuery.Append("</date>")
+                l_strXml.Append("</date>")
 				' Names go in CDATA so that characters such as < or & do not break the XML.
-				l_strSQLQuery.Append("<vuname><![CDATA[")
-				l_strSQLQuery.Append(l_arrResult.GetValue(2, l_intIndex).ToString)
-				l_strSQLQuery.Append("]]></vuname>")
+				l_strXml.Append("<vuname><![CDATA[")
+				l_strXml.Append(l_arrResult.GetValue(2, l_intIndex).ToString)
+				l_strXml.Append("]]></vuname>")
 
-				l_strSQLQuery.Append("<fullvuname><![CDATA[")
-				l_strSQLQuery.Append(l_arrResult.GetValue(3, l_intIndex).ToString)
-				l_strSQLQuery.Append("]]></fullvuname>")
+				l_strXml.Append("<fullvuname><![CDATA[")
+				l_strXml.Append(l_arrResult.GetValue(3, l_intIndex).ToString)
+				l_strXml.Append("]]></fullvuname>")
 
-				l_strSQLQuery.Append("</row>")
+				l_strXml.Append("</row>")
 			Next
-			l_strSQLQuery.Append("</hstviewbatch>")
+			l_strXml.Append("</hstviewbatch>")
 		End If
 		' Nothing was written, so the rollback below only ends the read transaction.
 		l_rdoPayServerCmd = Nothing
@@ -151,11 +151,11 @@ Public Function ImplPayBatchHstViewList(ByVal p_strIdBatch As String, ByVal p_st
 		l_cnnConnection = Nothing
 		l_strExec = Nothing
 
-		ImplPayBatchHstViewList = l_strSQLQuery.ToString
+		ImplPayBatchHstViewList = l_strXml.ToString
 
 	Catch ErrCode As Exception
 		l_strExec = Nothing
-		l_strSQLQuery = Nothing
+		l_strXml = Nothing
 		' The transaction handle is passed so that FreeDbContext can end the open transaction. The
 		' other methods pass 0 because they never begin one.
 		FreeDbContext(l_recRecordset, l_rdoPayServerCmd, l_cnnConnection, l_lngTransaction)
@@ -177,7 +177,7 @@ End Function
 	''' </summary>
 	Public Function ImplPayEditHstSeries(ByVal p_strIdSerie As String, ByVal p_strIdBatch As String, ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, ByVal p_strHstId As String) As String
 
-		Dim l_strSQLPagination As New StringBuilder("", 4096)
+		Dim l_strXml As New StringBuilder("", 4096)
 		Dim l_strSQLNumElmt As New StringBuilder("", 1024)
 		Dim l_strSQLCommand As New StringBuilder("", 1024)
 		Dim l_cnnConnection As ADODB.Connection = New ADODB.Connection()
@@ -234,7 +234,7 @@ End Function
 
 			' GetPagination runs the count query through the same command. The page query's
 			' CommandText must therefore be assigned after this call.
-			l_strSQLPagination.Append(MyBase.GetPagination(p_strCurrentPage, p_strPageSize, l_strSQLNumElmt.ToString, l_rdoPayServerCmd, ""))
+			l_strXml.Append(MyBase.GetPagination(p_strCurrentPage, p_strPageSize, l_strSQLNumElmt.ToString, l_rdoPayServerCmd, ""))
 
 			l_rdoPayServerCmd.CommandText = l_strSQLCommand.ToString
 			l_strSQLCommand.Remove(0, l_strSQLCommand.Length)
@@ -260,62 +260,62 @@ End Function
 				l_recRecordset.Close()
 				l_recRecordset = Nothing
 
-				l_strSQLPagination.Append("<lsthstap idbatch=""")
-                l_strSQLPagination.Append(p_strIdBatch)
-                l_strSQLPagination.Append(""" idap=""")
-                l_strSQLPagination.Append(p_strIdSerie)
-                l_strSQLPagination.Append(""" s=""")
-                l_strSQLPagination.Append(l_strStatus)
-                l_strSQLPagination.Append(""">")
+				l_strXml.Append("<lsthstap idbatch=""")
+                l_strXml.Append(p_strIdBatch)
+                l_strXml.Append(""" idap=""")
+                l_strXml.Append(p_strIdSerie)
+                l_strXml.Append(""" s=""")
+                l_strXml.Append(l_strStatus)
+                l_strXml.Append(""">")
 
 				For l_intIndex = 0 To l_arrResult.GetLength(1) - 1
 
-					l_strSQLPagination.Append("<row>")
+					l_strXml.Append("<row>")
 
-					l_strSQLPagination.Append("<s>")
-					l_strSQLPagination.Append(l_arrResult.GetValue(0, l_intIndex).ToString)
-					l_strSQLPagination.Append("</s>")
-					l_strSQLPagination.Append("<label><![CDATA[")
-					l_strSQLPagination.Append(l_arrResult.GetValue(1, l_intIndex).ToString)
-					l_strSQLPagination.Append("]]></label>")
-					l_strSQLPagination.Append("<dateb>")
+					l_strXml.Append("<s>")
+					l_strXml.Append(l_arrResult.GetValue(0, l_intIndex).ToString)
+					l_strXml.Append("</s>")
+					l_strXml.Append("<label><![CDATA[")
+					l_strXml.Append(l_arrResult.GetValue(1, l_intIndex).ToString)
+					l_strXml.Append("]]></label>")
+					l_strXml.Append("<dateb>")
 					' A null date turns into an empty string through DBNull.ToString, which leaves
 					' an empty dateb or datee element.
 					If Not String.IsNullOrEmpty(l_arrResult.GetValue(2, l_intIndex).ToString) Then
                         If GetThreadLocale() = 1033 Then
-                            l_strSQLPagination.Append(CDate(l_arrResult.GetValue(2, l_intIndex)).ToString("MM/dd/yyyy HH:mm:ss"))
+                            l_strXml.Append(CDate(l_arrResult.GetValue(2, l_intIndex)).ToString("MM/dd/yyyy HH:mm:ss"))
                         Else
-                            l_strSQLPagination.Append(CDate(l_arrResult.GetValue(2, l_intIndex)).ToString("dd/MM/yyyy HH:mm:ss"))
+                            l_strXml.Append(CDate(l_arrResult.GetValue(2, l_intIndex)).ToString("dd/MM/yyyy HH:mm:ss"))
                         End If
                     End If
-                    l_strSQLPagination.Append("</dateb>")
-					l_strSQLPagination.Append("<datee>")
+                    l_strXml.Append("</dateb>")
+					l_strXml.Append("<datee>")
 					If Not String.IsNullOrEmpty(l_arrResult.GetValue(3, l_intIndex).ToString) Then
                         If GetThreadLocale() = 1033 Then
-                            l_strSQLPagination.Append(CDate(l_arrResult.GetValue(3, l_intIndex)).ToString("MM/dd/yyyy HH:mm:ss"))
+                            l_strXml.Append(CDate(l_arrResult.GetValue(3, l_intIndex)).ToString("MM/dd/yyyy HH:mm:ss"))
                         Else
-                            l_strSQLPagination.Append(CDate(l_arrResult.GetValue(3, l_intIndex)).ToString("dd/MM/yyyy HH:mm:ss"))
+                            l_strXml.Append(CDate(l_arrResult.GetValue(3, l_intIndex)).ToString("dd/MM/yyyy HH:mm:ss"))
                         End If
                     End If
-                    l_strSQLPagination.Append("</datee>")
-					l_strSQLPagination.Append("<rpt>")
-					l_strSQLPagination.Append(l_arrResult.GetValue(4, l_intIndex).ToString)
-					l_strSQLPagination.Append("</rpt>")
-					l_strSQLPagination.Append("<rj>")
-					l_strSQLPagination.Append(l_arrResult.GetValue(5, l_intIndex).ToString)
-					l_strSQLPagination.Append("</rj>")
-					l_strSQLPagination.Append("<idjob>")
-					l_strSQLPagination.Append(l_arrResult.GetValue(6, l_intIndex).ToString)
-					l_strSQLPagination.Append("</idjob>")
-					l_strSQLPagination.Append("<idtask>")
-					l_strSQLPagination.Append(l_arrResult.GetValue(7, l_intIndex).ToString)
-					l_strSQLPagination.Append("</idtask>")
-					l_strSQLPagination.Append("<tasktype>")
-					l_strSQLPagination.Append(l_arrResult.GetValue(8, l_intIndex).ToString)
-					l_strSQLPagination.Append("</tasktype>")
-					l_strSQLPagination.Append("</row>")
+                    l_strXml.Append("</datee>")
+					l_strXml.Append("<rpt>")
+					l_strXml.Append(l_arrResult.GetValue(4, l_intIndex).ToString)
+					l_strXml.Append("</rpt>")
+					l_strXml.Append("<rj>")
+					l_strXml.Append(l_arrResult.GetValue(5, l_intIndex).ToString)
+					l_strXml.Append("</rj>")
+					l_strXml.Append("<idjob>")
+					l_strXml.Append(l_arrResult.GetValue(6, l_intIndex).ToString)
+					l_strXml.Append("</idjob>")
+					l_strXml.Append("<idtask>")
+					l_strXml.Append(l_arrResult.GetValue(7, l_intIndex).ToString)
+					l_strXml.Append("</idtask>")
+					l_strXml.Append("<tasktype>")
+					l_strXml.Append(l_arrResult.GetValue(8, l_intIndex).ToString)
+					l_strXml.Append("</tasktype>")
+					l_strXml.Append("</row>")
 				Next
-				l_strSQLPagination.Append("</lsthstap>")
+				l_strXml.Append("</lsthstap>")
 			Else
 				' With no history rows, only the pagination XML is returned.
 				l_recRecordset.Close()
@@ -326,7 +326,7 @@ End Function
 			l_cnnConnection.Close()
 			l_cnnConnection = Nothing
 
-			ImplPayEditHstSeries = l_strSQLPagination.ToString
+			ImplPayEditHstSeries = l_strXml.ToString
 
 
 		Catch ErrCode As Exception
