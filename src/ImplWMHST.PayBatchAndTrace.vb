@@ -356,7 +356,7 @@ End Function
 		Dim l_rdoWebMonitorCmd As ADODB.Command = New ADODB.Command()
 		Dim l_recRecordset As ADODB.Recordset = Nothing
 
-		Dim l_lngCount As Boolean = False
+		Dim l_blnExist As Boolean = False
 
 		ImplExistPayBatch = True
 
@@ -382,13 +382,13 @@ End Function
 			' COUNT(*) always returns exactly one row, so no EOF check is needed before reading
 			' CNT.
 			If CLng(l_recRecordset.Fields.Item("CNT").Value) > 0 Then
-				l_lngCount = True
+				l_blnExist = True
 			End If
 
 			l_recRecordset.Close()
 			l_recRecordset = Nothing
 
-			ImplExistPayBatch = l_lngCount
+			ImplExistPayBatch = l_blnExist
 
 
 		Catch ErrCode As Exception
@@ -447,10 +447,10 @@ End Function
 					' blocks other openers while it is read.
 					l_nstream = File.Open(l_recRecordset.Fields.Item("NOMFICTRACE").Value.ToString, FileMode.Open, FileAccess.Read, FileShare.None)
 					' StreamReader reads as UTF-8 unless a byte-order mark names another encoding.
-					Dim tmpStream As StreamReader = New StreamReader(l_nstream)
-					l_strresult = tmpStream.ReadToEnd()
-					tmpStream.Close()
-					tmpStream.Dispose()
+					Dim l_oReader As StreamReader = New StreamReader(l_nstream)
+					l_strresult = l_oReader.ReadToEnd()
+					l_oReader.Close()
+					l_oReader.Dispose()
 					l_nstream.Close()
 					l_nstream.Dispose()
 					l_nstream = Nothing
