@@ -68,9 +68,7 @@ Partial Public Class ImplWMHST
         Catch l_excError As Exception
             ' Only the recordset is released here. The command and its connection belong to the
             ' caller, so empty ones are passed.
-            Dim l_oCmdVide As Command = Nothing
-            Dim l_oConnVide As Connection = Nothing
-            FreeDbContext(l_oRecordset, l_oCmdVide, l_oConnVide, 0)
+            FreeDbContext(l_oRecordset, Nothing, Nothing, 0)
             ' The stack trace is sent once, inside an HTML comment. After the flag is set, later
             ' errors carry only the message.
             If WriteStackTrace = False Then
