@@ -99,7 +99,7 @@ Partial Public Class ImplWMHST
                 'For additional field PSWCAN STAT
                 If l_objField.ContainsValue("2013") Then
                     If Not l_objField.ContainsValue("2010") Then
-                        ' p_GetField doesn't take STATUS field due to PSW RXM
+                        ' m_GetField doesn't take STATUS field due to PSW RXM
                         l_strSqlfield.Append(",WMFILE.STATUS")
                         l_objField.Add("STATUS", "2010BIS")
                     End If

@@ -157,7 +157,7 @@ Public Function ImplPayBatchHstViewList(ByVal p_strIdBatch As String, ByVal p_st
 		l_strExec = Nothing
 		l_strXml = Nothing
 		' The transaction handle is passed so that FreeDbContext can end the open transaction. The
-		' other methods pass 0 because they never begin one.
+		' methods that begin none pass 0.
 		FreeDbContext(l_recRecordset, l_rdoPayServerCmd, l_cnnConnection, l_lngTransaction)
 		'14550 et 14548
         If Not WriteStackTrace Then
