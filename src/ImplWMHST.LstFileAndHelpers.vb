@@ -12,8 +12,8 @@ Partial Public Class ImplWMHST
                                 ByVal p_strOrderBy As String, ByVal p_iFilterId As Integer, _
                                 ByVal p_iModelId As Integer) As String
         'Definition des variables
-        Dim l_strSQL As New StringBuilder("", 4096)
-        Dim p_ParamHashTable As New Hashtable(12)
+        Dim l_strXml As New StringBuilder("", 4096)
+        Dim l_objField As New Hashtable(12)
         Dim l_strSqlCount As New StringBuilder("", 1024)
         Dim l_strSqlfield As New StringBuilder("", 1024)
         Dim l_strSqlOrder As New StringBuilder("", 1024)
@@ -59,59 +59,59 @@ Partial Public Class ImplWMHST
                     'Tri par defaut par REFTFI
                     If String.Compare(p_strContratSens, "0") = 0 Then
                         'Entree
-                        l_strSQL.Append("<lstfield filedid=""2000"" orderby=""desc"">")
+                        l_strXml.Append("<lstfield filedid=""2000"" orderby=""desc"">")
                     Else
                         'Sortie
-                        l_strSQL.Append("<lstfield filedid=""2001"" orderby=""desc"">")
+                        l_strXml.Append("<lstfield filedid=""2001"" orderby=""desc"">")
                     End If
                 Else
                     'Tri et chaine par defaut
-                    l_strSQL.Append("<lstfield ")
-                    l_strSQL.Append("filedid=""")
-                    l_strSQL.Append(p_strFieldId)
-                    l_strSQL.Append(""" orderby=""")
-                    l_strSQL.Append(p_strOrderBy)
-                    l_strSQL.Append(""">")
+                    l_strXml.Append("<lstfield ")
+                    l_strXml.Append("filedid=""")
+                    l_strXml.Append(p_strFieldId)
+                    l_strXml.Append(""" orderby=""")
+                    l_strXml.Append(p_strOrderBy)
+                    l_strXml.Append(""">")
                 End If
 
-                m_GetField(p_ParamHashTable, "FILE", p_iModelId.ToString, l_strSQL, l_strSqlfield, l_adoCommand)
-                l_strSQL.Append("</lstfield>")
+                m_GetField(l_objField, "FILE", p_iModelId.ToString, l_strXml, l_strSqlfield, l_adoCommand)
+                l_strXml.Append("</lstfield>")
                 If String.Compare(p_strContratSens, "0") = 0 Then
                     'Entree
-                    If Not p_ParamHashTable.ContainsValue("2000") Then
+                    If Not l_objField.ContainsValue("2000") Then
                         'Ajout du champs REFTFI dans la selection
                         l_strSqlfield.Append(",WMFILE.REFTFI")
-                        p_ParamHashTable.Add("REFTFI", "2000BIS")
+                        l_objField.Add("REFTFI", "2000BIS")
                     End If
-                    If Not p_ParamHashTable.ContainsValue("2008") Then
+                    If Not l_objField.ContainsValue("2008") Then
                         'Ajout du champs CORRID dans la selection
                         l_strSqlfield.Append(",WMFILE.CORRID")
-                        p_ParamHashTable.Add("CORRID", "2008BIS")
+                        l_objField.Add("CORRID", "2008BIS")
                     End If
 
                 End If
 
-                If Not p_ParamHashTable.ContainsValue("2001") Then
+                If Not l_objField.ContainsValue("2001") Then
                     'Ajout du champs IDFIC dans la selection
                     l_strSqlfield.Append(",WMFILE.IDFIC")
-                    p_ParamHashTable.Add("IDFIC", "2001BIS")
+                    l_objField.Add("IDFIC", "2001BIS")
                 End If
                 'For additional field PSWCAN STAT
-                If p_ParamHashTable.ContainsValue("2013") Then
-                    If Not p_ParamHashTable.ContainsValue("2010") Then
-                        ' p_GetField doesn't take STATUS field due to PSW RXM
+                If l_objField.ContainsValue("2013") Then
+                    If Not l_objField.ContainsValue("2010") Then
+                        ' m_GetField doesn't take STATUS field due to PSW RXM
                         l_strSqlfield.Append(",WMFILE.STATUS")
-                        p_ParamHashTable.Add("STATUS", "2010BIS")
+                        l_objField.Add("STATUS", "2010BIS")
                     End If
                 End If
-                If p_ParamHashTable.ContainsValue("2014") Then
-                    If Not p_ParamHashTable.ContainsValue("2015") Then
+                If l_objField.ContainsValue("2014") Then
+                    If Not l_objField.ContainsValue("2015") Then
                         l_strSqlfield.Append(",WMFILE.DEVREF")
-                        p_ParamHashTable.Add("DEVREF", "2015")
+                        l_objField.Add("DEVREF", "2015")
                     End If
-                    If Not p_ParamHashTable.ContainsValue("2010") And Not p_ParamHashTable.ContainsValue("2010BIS") Then
+                    If Not l_objField.ContainsValue("2010") And Not l_objField.ContainsValue("2010BIS") Then
                         l_strSqlfield.Append(",WMFILE.STATUS")
-                        p_ParamHashTable.Add("STATUS", "2010BIS")
+                        l_objField.Add("STATUS", "2010BIS")
                     End If
                 End If
 
@@ -134,8 +134,8 @@ Partial Public Class ImplWMHST
                 If String.IsNullOrEmpty(p_strFieldId) Then
                     l_strSqlOrder.Append(" order by REFTFI DESC")
                 Else
-                    If p_ParamHashTable.ContainsValue(p_strFieldId) Then
-                        l_oEnum = p_ParamHashTable.GetEnumerator
+                    If l_objField.ContainsValue(p_strFieldId) Then
+                        l_oEnum = l_objField.GetEnumerator
                         While l_oEnum.MoveNext()
                             If String.Compare(l_oEnum.Value.ToString, p_strFieldId) = 0 Then
                                 l_strSqlOrder.Append(" order by WMFILE.")
@@ -151,7 +151,7 @@ Partial Public Class ImplWMHST
                     End If
                 End If
                 'Compte Elmnt
-                l_strSQL.Append(GetPagination(p_strCurrentPage, p_strPageSize, l_strSqlCount.ToString, l_adoCommand, ""))
+                l_strXml.Append(GetPagination(p_strCurrentPage, p_strPageSize, l_strSqlCount.ToString, l_adoCommand, ""))
 
                 l_adoCommand.CommandText = LimitSql(l_strSqlOrder.ToString, p_strPageSize, p_strCurrentPage, Dsn_FiType)
                 l_strSqlOrder.Remove(0, l_strSqlOrder.Length)
@@ -159,70 +159,70 @@ Partial Public Class ImplWMHST
 
                 'Bindind information
                 If Not l_adoRecordSet.EOF Then
-                    l_strSQL.Append("<lstfile>")
+                    l_strXml.Append("<lstfile>")
                     While Not l_adoRecordSet.EOF
-                        l_strSQL.Append("<row>")
+                        l_strXml.Append("<row>")
                         For l_lngIndex = 0 To l_adoRecordSet.Fields.Count - 1
                             If String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "AMOUNT") = 0 Then
                                 If l_adoRecordSet.Fields.Item("AMOUNT").Value IsNot DBNull.Value Then
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(FormatISOAmount(l_adoRecordSet.Fields.Item("DEVREF").Value.ToString, Math.Round(AmountToDbl(l_adoRecordSet.Fields(l_lngIndex).Value.ToString), 3)))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(FormatISOAmount(l_adoRecordSet.Fields.Item("DEVREF").Value.ToString, Math.Round(AmountToDbl(l_adoRecordSet.Fields(l_lngIndex).Value.ToString), 3)))
+                                    l_strXml.Append("]]></col>")
                                 Else
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "AFSTATUS") = 0 Then
-                                l_strSQL.Append("<col i=""100ANOCOM""><![CDATA[")
-                                l_strSQL.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
-                                l_strSQL.Append("]]></col>")
+                                l_strXml.Append("<col i=""100ANOCOM""><![CDATA[")
+                                l_strXml.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
+                                l_strXml.Append("]]></col>")
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "STATUS_DATE") = 0 Then
                                 If l_adoRecordSet.Fields(l_lngIndex).Value() Is DBNull.Value Then
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[]]></col>")
                                 ElseIf (GetThreadLocale() = 1033) Then ' BUG11145
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("MM/dd/yyyy HH:mm:ss"))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("MM/dd/yyyy HH:mm:ss"))
+                                    l_strXml.Append("]]></col>")
                                 Else
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("dd/MM/yyyy HH:mm:ss"))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(Date.Parse(l_adoRecordSet.Fields(l_lngIndex).Value.ToString).ToString("dd/MM/yyyy HH:mm:ss"))
+                                    l_strXml.Append("]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "DATEEXEC") = 0 Then
                                 If l_adoRecordSet.Fields(l_lngIndex).Value() Is DBNull.Value Then
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[]]></col>")
                                 Else
                                     ' P0020_CL_PSW_0090
-                                    l_strSQL.Append("<col i=""")
-                                    l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                    l_strSQL.Append("""><![CDATA[")
-                                    l_strSQL.Append(GetDateFromJulian(CInt(l_adoRecordSet.Fields(l_lngIndex).Value)))
-                                    l_strSQL.Append("]]></col>")
+                                    l_strXml.Append("<col i=""")
+                                    l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                    l_strXml.Append("""><![CDATA[")
+                                    l_strXml.Append(GetDateFromJulian(CInt(l_adoRecordSet.Fields(l_lngIndex).Value)))
+                                    l_strXml.Append("]]></col>")
                                 End If
                             ElseIf String.Compare(l_adoRecordSet.Fields(l_lngIndex).Name(), "SQLROWNUM") <> 0 Then
-                                l_strSQL.Append("<col i=""")
-                                l_strSQL.Append(p_ParamHashTable(l_adoRecordSet.Fields(l_lngIndex).Name()))
-                                l_strSQL.Append("""><![CDATA[")
-                                l_strSQL.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
-                                l_strSQL.Append("]]></col>")
+                                l_strXml.Append("<col i=""")
+                                l_strXml.Append(l_objField(l_adoRecordSet.Fields(l_lngIndex).Name()))
+                                l_strXml.Append("""><![CDATA[")
+                                l_strXml.Append(l_adoRecordSet.Fields(l_lngIndex).Value.ToString)
+                                l_strXml.Append("]]></col>")
                             End If
                         Next
-                        l_strSQL.Append("</row>")
+                        l_strXml.Append("</row>")
                         'Enreg. Suivant de la table 
                         l_adoRecordSet.MoveNext()
                     End While
-                    l_strSQL.Append("</lstfile>")
+                    l_strXml.Append("</lstfile>")
                 End If
 
                 l_adoRecordSet.Close()
@@ -231,7 +231,7 @@ Partial Public Class ImplWMHST
                 l_adoConnection.Close()
                 l_adoConnection = Nothing
 
-                ImplLstFile = l_strSQL.ToString()
+                ImplLstFile = l_strXml.ToString()
             Catch p_oEx As Exception
                 FreeDbContext(l_adoRecordSet, l_adoCommand, l_adoConnection, 0)
                 If Not WriteStackTrace Then
@@ -245,7 +245,7 @@ Partial Public Class ImplWMHST
 
             l_strSqlCount = Nothing
             l_strSqlOrder = Nothing
-            p_ParamHashTable = Nothing
+            l_objField = Nothing
             l_strSqlfield = Nothing
             l_oEnum = Nothing
             l_strSqlWhereRq = Nothing
